@@ -33,7 +33,7 @@ global using RecentLastTradeSizeRenderer = TradingPlatform.PresentationLayer.Plu
 global using IClientColumn = 너.IScalperCacheClientRenderer;
 // The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s ScalperLiquidityChangesRendererBase (cols20).
 global using ScalperLiquidityChangesRendererBase = 냤.ScalperLiquidityChangesRendererBase;
-// The DOM's comment column is src/_'s price notes column OrderCommentRenderer (OrderCommentRenderer.cs on __.3.2.cs's 냤낛) (cols20).
+// The DOM's comment column is src/_'s price notes column OrderCommentRenderer (OrderCommentRenderer.cs on CommentRendererBase.cs's CommentRendererBase) (cols20).
 global using OrderCommentRenderer = 냤.OrderCommentRenderer;
 // The DOM's volume-analysis columns are src/_'s volume profile of a range VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs) (cols20b).
 global using VolumeAnalysisRenderer = 냤.VolumeAnalysisRenderer;

@@ -217,7 +217,7 @@ namespace 난
     using TradingPlatform.PresentationLayer.Plugins;
 
     /// <summary>
-    /// The price notes column's controller (written from 냤낛/OrderCommentRenderer, cols20): switched with the column's visibility, its
+    /// The price notes column's controller (written from CommentRendererBase/OrderCommentRenderer, cols20): switched with the column's visibility, its
     /// settings shown in the column's basic group and its menu items added to the column's menu. Its jobs are the notes'
     /// import and export (src/_'s ScalperComment*Action), which stand on absent wrappers and are out: it offers none.
     /// </summary>
@@ -242,7 +242,7 @@ namespace 냣
     internal class 냣냇 : 난.난넇
     {
         /// <summary>Over the column's notes cache (what the import/export would read and fill).</summary>
-        public 냣냇(너.너냻 cache)
+        public 냣냇(너.ScalperCommentCache cache)
         {
         }
     }

@@ -73,7 +73,7 @@ class DomSurfaceHistoryProcessor : HistoryProcessor
  {
   var result = new List<IHistoryItem>();
 
-  if (!(historyHolder is 너나 holder) || holder.BidAskHistory == null || holder.History == null)
+  if (!(historyHolder is BidAskHistoryHolder holder) || holder.BidAskHistory == null || holder.History == null)
   {
    return result;
   }

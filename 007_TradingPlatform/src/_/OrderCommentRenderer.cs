@@ -15,7 +15,7 @@ namespace 냤
     /// Interactive notes column: clicking a price row opens an editor, the context menu offers
     /// edit, remove and clear-all, and the hovered row is outlined.
     /// </summary>
-    internal class OrderCommentRenderer : 냤낛
+    internal class OrderCommentRenderer : CommentRendererBase
     {
         private readonly INativeControl _nativeControl;
         private bool _isEditing;
@@ -190,7 +190,7 @@ namespace 냤
             _commentLines?.낰();
         }
 
-        private void OpenCommentEditor(너.너냱 line)
+        private void OpenCommentEditor(너.ScalperComment line)
         {
             Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
             {
@@ -200,9 +200,9 @@ namespace 냤
             });
         }
 
-        private 너.너냱 CreateLine(double price)
+        private 너.ScalperComment CreateLine(double price)
         {
-            var result = new 너.너냱(price);
+            var result = new 너.ScalperComment(price);
             // The cast assumes both the configured brush and the fallback are SolidBrush.
             var brush = (SolidBrush)(_commentTextBrush ?? 넌(0));
             // The font is cloned so the line owns its own copy instead of sharing the theme font.

@@ -24,11 +24,11 @@ namespace 난
         private int autoActionPeriod = 0;
         private ReadOnlyDictionary<난넃, 난낖> wrappers = null;
         protected 난낖 currentWrapper = null;
-        private 너냻 scalperCommentCache = null;
+        private ScalperCommentCache scalperCommentCache = null;
         protected readonly Timer autoActionTimer = null;
         public Action ActionExecuted = null;
 
-        public ScalperCommentActionBase(너냻 인스턴스)
+        public ScalperCommentActionBase(ScalperCommentCache 인스턴스)
         {
             ScalperCommentCache = 인스턴스;
             autoActionTimer = new Timer();
@@ -124,7 +124,7 @@ namespace 난
             }
         }
 
-        protected 너냻 ScalperCommentCache
+        protected ScalperCommentCache ScalperCommentCache
         {
             get { return scalperCommentCache; }
             private set

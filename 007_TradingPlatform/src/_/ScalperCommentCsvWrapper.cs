@@ -35,7 +35,7 @@ namespace 냣
         protected abstract bool SaveData(byte[] data, 난냾 타입, out string error);
         protected abstract bool LoadData(난냾 타입, out byte[] data, out string error);
 
-        public void 낿(너냻 command, 난냾 타입, out string message)
+        public void 낿(ScalperCommentCache command, 난냾 타입, out string message)
         {
             if (InProcess)
             {
@@ -53,11 +53,11 @@ namespace 냣
                     // exactly one line.
                     writer.WriteLine(g.qf.냣냇());
 
-                    foreach (너냁 cache in command.CacheBySymbol.Values)
+                    foreach (ScalperSymbolComments cache in command.CacheBySymbol.Values)
                     {
-                        foreach (SortedList<double, 너냱> priceList in cache.CommentsByPrice.Values)
+                        foreach (SortedList<double, ScalperComment> priceList in cache.CommentsByPrice.Values)
                         {
-                            foreach (너냱 comment in priceList.Values)
+                            foreach (ScalperComment comment in priceList.Values)
                             {
                                 string price = Convert.ToString(comment.Price, System.Globalization.CultureInfo.InvariantCulture);
                                 bool CustomStyle = comment.UseCustomStyle;
@@ -94,7 +94,7 @@ namespace 냣
             }
         }
 
-        public 너냻 낿(난냾 타입, out string message)
+        public ScalperCommentCache 낿(난냾 타입, out string message)
         {
             if (InProcess)
             {
@@ -112,7 +112,7 @@ namespace 냣
                 return null;
             }
 
-            너냻 command = new 너냻();
+            ScalperCommentCache command = new ScalperCommentCache();
 
             using (var memoryStream = new MemoryStream(bytes))
             using (var streamReader = new StreamReader(memoryStream, Encoding.UTF8))
@@ -168,17 +168,17 @@ namespace 냣
                         // applied to each matching symbol.
                         foreach (var symbol in symbols)
                         {
-                            if (!command.낿(symbol, out 너냁 코멘트캐시))
+                            if (!command.낿(symbol, out ScalperSymbolComments 코멘트캐시))
                             {
-                                코멘트캐시 = new 너냁(symbol);
+                                코멘트캐시 = new ScalperSymbolComments(symbol);
                             }
 
                             // Each price holds its own one-entry list keyed by the same price. A
                             // later row at the same price overwrites the earlier comment.
                             if (!코멘트캐시.CommentsByPrice.ContainsKey(price))
                             {
-                                코멘트캐시.CommentsByPrice[price] = new SortedList<double, 너냱>();
-                                var 코멘트 = new 너냱(price);
+                                코멘트캐시.CommentsByPrice[price] = new SortedList<double, ScalperComment>();
+                                var 코멘트 = new ScalperComment(price);
                                 코멘트캐시.CommentsByPrice[price][price] = 코멘트;
                             }
 

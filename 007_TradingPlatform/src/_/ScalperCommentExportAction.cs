@@ -20,7 +20,7 @@ namespace 냣
             }
         }
 
-        public ScalperCommentExportAction(너냻 명령인스턴스) : base(명령인스턴스) { }
+        public ScalperCommentExportAction(ScalperCommentCache 명령인스턴스) : base(명령인스턴스) { }
 
         protected override void ExecuteAction(난냾 타입)
         {

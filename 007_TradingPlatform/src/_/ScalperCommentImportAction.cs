@@ -20,7 +20,7 @@ namespace 냣
             }
         }
 
-        public ScalperCommentImportAction(너냻 명령인스턴스) : base(명령인스턴스) { }
+        public ScalperCommentImportAction(ScalperCommentCache 명령인스턴스) : base(명령인스턴스) { }
 
         protected override void ExecuteAction(난냾 타입)
         {
@@ -32,7 +32,7 @@ namespace 냣
                     // reset state and the loaded entries are not merged back.
                     ScalperCommentCache.냎();
 
-                    너냻 loaded = currentWrapper.낿(타입, out string message);
+                    ScalperCommentCache loaded = currentWrapper.낿(타입, out string message);
                     if (loaded == null)
                     {
                         if (!string.IsNullOrEmpty(message))
@@ -45,7 +45,7 @@ namespace 냣
 
                     // A loaded symbol replaces the whole existing entry for that symbol rather
                     // than merging its prices.
-                    foreach (KeyValuePair<Symbol, 너냁> pair in loaded.CacheBySymbol)
+                    foreach (KeyValuePair<Symbol, ScalperSymbolComments> pair in loaded.CacheBySymbol)
                     {
                         ScalperCommentCache.CacheBySymbol[pair.Key] = pair.Value;
                     }

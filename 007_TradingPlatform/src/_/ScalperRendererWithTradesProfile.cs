@@ -347,7 +347,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 			}
 			if (showHistogram)
 			{
-				List<너.너낻> histogramItems = new List<너.너낻>();
+				List<너.HistogramBar> histogramItems = new List<너.HistogramBar>();
 				if (showBid)
 				{
 					// These checks use continue, so a row whose start is past the right edge skips
@@ -360,7 +360,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 					// In two-sided mode bid and ask get opposite fixed directions so their bars
 					// grow away from each other; a single side uses the user's direction.
 					너.너냝 direction = ((!isSingleSide) ? 너.너냝.낒냶넅 : sideDirection);
-					너.너낻 bidItem = new 너.너낻(minValue, maxValue, bidValue, bidHistogramBrush, direction);
+					너.HistogramBar bidItem = new 너.HistogramBar(minValue, maxValue, bidValue, bidHistogramBrush, direction);
 					histogramItems.Add(bidItem);
 				}
 				if (showAsk)
@@ -374,7 +374,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 					}
 					var (maxValue2, minValue2) = GetValueRange(TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationChangesRenderers.ScalperLiquidityChangesDataType.Ask);
 					너.너냝 direction2 = ((!isSingleSide) ? 너.너냝.낒냶냑 : sideDirection);
-					너.너낻 askItem = new 너.너낻(minValue2, maxValue2, askValue, askHistogramBrush, direction2);
+					너.HistogramBar askItem = new 너.HistogramBar(minValue2, maxValue2, askValue, askHistogramBrush, direction2);
 					histogramItems.Add(askItem);
 				}
 				DrawHistogram(y, gr, histogramItems.ToArray());
@@ -466,14 +466,14 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 		return items;
 	}
 
-	private void DrawHistogram(int y, System.Drawing.Graphics gr, params 너.너낻[] data)
+	private void DrawHistogram(int y, System.Drawing.Graphics gr, params 너.HistogramBar[] data)
 	{
 		// An empty array draws nothing.
 		if (data.Length == 0)
 		{
 			return;
 		}
-		foreach (너.너낻 quantity in data)
+		foreach (너.HistogramBar quantity in data)
 		{
 			double absValue = Math.Abs(quantity.CurrentValue);
 			// The cast assumes every histogram brush is a SolidBrush; any other brush type throws

@@ -1,5 +1,5 @@
-// Chart centre: the power-trades renderer's area source is the repository's obfuscated source 냣.냣냞
-// (src/_/__.11.cs: loads the power-trades history of one item's settings, keeps its areas, draws them and their info);
+// Chart centre (h/chartA): the power-trades renderer's area source is the repository's obfuscated source 냣.PowerTradesAreaSource
+// (src/_/PowerTradesAreaSource.cs: loads the power-trades history of one item's settings, keeps its areas, draws them and their info);
 // here under the names the renderer calls it by.
 using System;
 using System.Drawing;
@@ -9,7 +9,7 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart
 {
-    internal class PowerTradesAreaDataSource : 냣.냣냞
+    internal class PowerTradesAreaDataSource : 냣.PowerTradesAreaSource
     {
         public PowerTradesAreaDataSource(Chart chart, PowerTradesRendererItemSettings settings)
             : base(chart, settings)

@@ -44,12 +44,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.Shared
         /// <summary>
         /// Writes the table in the given access mode and reports any failure through error.
         /// </summary>
-        void Write(너.너냻 table, CsvAccessMode mode, out string error);
+        void Write(너.ScalperCommentCache table, CsvAccessMode mode, out string error);
 
         /// <summary>
         /// Reads a table in the given access mode and reports any failure through error.
         /// </summary>
-        너.너냻 Read(CsvAccessMode mode, out string error);
+        너.ScalperCommentCache Read(CsvAccessMode mode, out string error);
 
         /// <summary>
         /// Reports whether enough settings are present to read or write.

@@ -695,7 +695,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
                 // The constructor's first argument is the bid/ask history and its second is the
                 // trade history. quoteHistory holds bid/ask and lastHistory holds trades, so the
                 // order here matches. Missing history types become empty lists.
-                var domHistory = new 너.너나(quoteHistory ?? new List<IHistoryItem>(), lastHistory ?? new List<IHistoryItem>(), default);
+                var domHistory = new 너.BidAskHistoryHolder(quoteHistory ?? new List<IHistoryItem>(), lastHistory ?? new List<IHistoryItem>(), default);
                 var history = domProcessor.AggregateHistory(domHistory);
 
                 if (history == null || !history.Any())

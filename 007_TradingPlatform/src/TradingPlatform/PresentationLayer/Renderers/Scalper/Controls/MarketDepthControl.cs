@@ -35,7 +35,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Market depth header renderer.
     /// </summary>
-    private 냣낳 headerRenderer;
+    private LadderHeaderRenderer headerRenderer;
     /// <summary>
     /// Position info renderer.
     /// </summary>
@@ -212,7 +212,7 @@ public class MarketDepthControl : ScalperControlBase
         positionInfoRenderer = new PositionInfoRenderer();
         positionInfoRenderer.VisabilityChanged += LayoutRenderers;
 
-        Renderers.Add(headerRenderer = new 냣낳(GeneralSettings));
+        Renderers.Add(headerRenderer = new LadderHeaderRenderer(GeneralSettings));
         headerRenderer.Click += OnHeaderChanged; // mdcontrol: the header's reorder event (Click)
 
         Renderers.Add(topRenderer = new 냤냕(GeneralSettings, model) { Visible = false });

@@ -8,7 +8,7 @@ namespace 너
    /// <summary>
    /// One note at a price, with text and an optional custom font and colours.
    /// </summary>
-   internal class 너냱 : ICustomizable
+   internal class ScalperComment : ICustomizable
    {
       private Brush textBrush;
       private Brush backBrush;
@@ -62,7 +62,7 @@ namespace 너
 
       public Boolean UseCustomStyle { get; set; }
 
-      public 너냱(Double price)
+      public ScalperComment(Double price)
       {
          Price = price;
          UseCustomStyle = false;

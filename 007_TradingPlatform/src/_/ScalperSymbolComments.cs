@@ -10,16 +10,16 @@ namespace 너
    /// Notes for one symbol, keyed first by the ladder level and then by exact price. When a coarser
    /// tick merges levels, several notes can share one level.
    /// </summary>
-   internal class 너냁 : ICustomizable, IDisposable
+   internal class ScalperSymbolComments : ICustomizable, IDisposable
    {
       public Symbol Symbol { get; private set; }
 
-      public IDictionary<Double, SortedList<Double, 너냱>> CommentsByPrice { get; private set; }
+      public IDictionary<Double, SortedList<Double, ScalperComment>> CommentsByPrice { get; private set; }
 
-      public 너냁(Symbol symbol)
+      public ScalperSymbolComments(Symbol symbol)
       {
          Symbol = symbol;
-         CommentsByPrice = new Dictionary<Double, SortedList<Double, 너냱>>();
+         CommentsByPrice = new Dictionary<Double, SortedList<Double, ScalperComment>>();
       }
 
       /// <summary>
@@ -32,14 +32,14 @@ namespace 너
          // round to one level end up in a single list under that level.
          if (model.UseCustomTickSize)
          {
-            Dictionary<Double, SortedList<Double, 너냱>> comments = new Dictionary<Double, SortedList<Double, 너냱>>();
+            Dictionary<Double, SortedList<Double, ScalperComment>> comments = new Dictionary<Double, SortedList<Double, ScalperComment>>();
 
             foreach (var comment in CommentsByPrice.Values)
                foreach (var kvp in comment)
                {
                   Double roudedPrice = model.Symbol.RoundPriceToTickSize(kvp.Key, (Double)model.CustomTickSize);
                   if (!comments.ContainsKey(roudedPrice))
-                     comments[roudedPrice] = new SortedList<Double, 너냱>();
+                     comments[roudedPrice] = new SortedList<Double, ScalperComment>();
 
                   comments[roudedPrice][kvp.Key] = kvp.Value;
                }
@@ -53,7 +53,7 @@ namespace 너
          {
             // Without a custom tick, each note goes back under its own exact price, which undoes
             // any grouping.
-            Dictionary<Double, SortedList<Double, 너냱>> comments = new Dictionary<Double, SortedList<Double, 너냱>>();
+            Dictionary<Double, SortedList<Double, ScalperComment>> comments = new Dictionary<Double, SortedList<Double, ScalperComment>>();
             foreach (var commentA in CommentsByPrice.Values)
                foreach (var kvp in commentA)
                   comments[kvp.Key] = new() { { kvp.Key, kvp.Value } };
@@ -63,7 +63,7 @@ namespace 너
          }
       }
 
-      public void 낿(Double price, 너냱 comment)
+      public void 낿(Double price, ScalperComment comment)
       {
          // A null or empty text means delete. Only the note keyed by this exact price inside the
          // level of the same price is removed, and the level is dropped once it is empty.
@@ -79,7 +79,7 @@ namespace 너
          else
          {
             if (!CommentsByPrice.ContainsKey(price))
-               CommentsByPrice[price] = new SortedList<Double, 너냱>();
+               CommentsByPrice[price] = new SortedList<Double, ScalperComment>();
 
             // Overwrites any note already stored at this exact price.
             CommentsByPrice[price][price] = comment;
@@ -90,7 +90,7 @@ namespace 너
       /// try to find the comment; if isLastObsolete & not found, use first item
       /// </summary>
       /// <param name="isLastObsolete">if true, the first comment at that price is used when there is none for the exact price</param>
-      public Boolean 낿(Double price, Boolean isLastObsolete, out 너냱 result)
+      public Boolean 낿(Double price, Boolean isLastObsolete, out ScalperComment result)
       {
          result = null;
 
@@ -169,8 +169,8 @@ namespace 너
                         Double price = (Double)itemPrice.Value;
                         if (!CommentsByPrice.ContainsKey(price))
                         {
-                           CommentsByPrice[price] = new SortedList<Double, 너냱>();
-                           var comment = new 너냱(price);
+                           CommentsByPrice[price] = new SortedList<Double, ScalperComment>();
+                           var comment = new ScalperComment(price);
 
                            CommentsByPrice[price][price] = comment;
                         }
@@ -188,7 +188,7 @@ namespace 너
       /// </summary>
       internal Int32 냎() => CommentsByPrice.Count;
 
-      internal void 낿(너냱 comment)
+      internal void 낿(ScalperComment comment)
       {
          // Removes the whole level keyed by the note's price, together with any other notes
          // grouped there.

@@ -16,7 +16,7 @@ namespace 냤
     /// Base for note columns: keeps per-symbol note storage, colour settings, hover state and draws
     /// the notes on visible rows.
     /// </summary>
-    internal abstract class 냤낛 : 냤냒
+    internal abstract class CommentRendererBase : 냤냒
     {
         public Color CommentTextColor
         {
@@ -99,16 +99,16 @@ namespace 냤
         protected bool _showCacheSettings;
         protected bool _highlightHover;
         protected bool _isInteractive;
-        protected 너.너냻 CommentCache { get => _commentCache; private set => _commentCache = value; }
-        private 너.너냻 _commentCache;
-        protected 너.너냁 _commentLines;
+        protected 너.ScalperCommentCache CommentCache { get => _commentCache; private set => _commentCache = value; }
+        private 너.ScalperCommentCache _commentCache;
+        protected 너.ScalperSymbolComments _commentLines;
 
-        public 냤낛(ScalperGeneralSettings generalSettings, Level2ModelBase level2DataModel, IModifierKeys modifierKeys) : base(generalSettings, level2DataModel, modifierKeys)
+        public CommentRendererBase(ScalperGeneralSettings generalSettings, Level2ModelBase level2DataModel, IModifierKeys modifierKeys) : base(generalSettings, level2DataModel, modifierKeys)
         {
             ContentAligment = NativeAlignment.Center;
             AllowCustomizeForeColor = false;
 
-            CommentCache = new 너.너냻();
+            CommentCache = new 너.ScalperCommentCache();
             EnabledTotal = false;
             IsSupportedUseHeaderLikeTotal = false;
             _showCacheSettings = true;
@@ -155,7 +155,7 @@ namespace 냤
                 }
 
                 // Rows without a note get no fill or text, only the optional hover outline.
-                global::너.너냱 line = null;
+                global::너.ScalperComment line = null;
                 var isExist = _commentLines != null && _commentLines.낿(price, true, out line);
                 if (isExist)
                 {
@@ -330,7 +330,7 @@ namespace 냤
             {
                 // The assignment stores the new set and also sets the local, so both point to the
                 // same instance.
-                CommentCache.CacheBySymbol[낒날넎.Symbol] = comments = new 너.너냁(낒날넎.Symbol);
+                CommentCache.CacheBySymbol[낒날넎.Symbol] = comments = new 너.ScalperSymbolComments(낒날넎.Symbol);
             }
 
             _commentLines = comments;

@@ -7,7 +7,7 @@ namespace 너
    /// Carries a value, its range, a brush and a direction. All of them are set only in the
    /// constructor.
    /// </summary>
-   internal class 너낻
+   internal class HistogramBar
    {
       public Double MinValue { get; private set; }
       public Double MaxValue { get; private set; }
@@ -15,7 +15,7 @@ namespace 너
       public Brush Brush { get; private set; }
       public 너냝 Direction { get; private set; }
 
-      public 너낻(Double minValue, Double maxValue, Double currentValue, Brush brush, 너냝 direction)
+      public HistogramBar(Double minValue, Double maxValue, Double currentValue, Brush brush, 너냝 direction)
       {
          MinValue = minValue;
          MaxValue = maxValue;

@@ -22,7 +22,7 @@ using HistoryAggregationPowerTradesParameters = TradingPlatform.BusinessLayer.Po
 
 namespace 냣;
 
-internal class 냣냞 : IThemeChanged, IDisposable
+internal class PowerTradesAreaSource : IThemeChanged, IDisposable
 {
 	private Chart chartWindow;
 
@@ -136,7 +136,7 @@ internal class 냣냞 : IThemeChanged, IDisposable
 
 	public event Action FiltersChanged;
 
-	public 냣냞(Chart chartWindow, PowerTradesRendererItemSettings settings)
+	public PowerTradesAreaSource(Chart chartWindow, PowerTradesRendererItemSettings settings)
 	{
 		this.chartWindow = chartWindow;
 		this.settings = settings;

@@ -21,7 +21,7 @@ namespace 냣
     /// mouse input into column resizing, drag reordering and double-click actions. 낒날냤 holds the
     /// columns in display order.
     /// </summary>
-    class 냣낳 : ScalperRendererBase
+    class LadderHeaderRenderer : ScalperRendererBase
     {
         public List<DOMColumns.DOMColumnBase> 낒날냤;
         private bool allowSetColumnsVisibility;
@@ -166,7 +166,7 @@ namespace 냣
             }
         }
 
-        public 냣낳(ScalperGeneralSettings generalSettings)
+        public LadderHeaderRenderer(ScalperGeneralSettings generalSettings)
         {
             GridColor = new ColorResource();
 

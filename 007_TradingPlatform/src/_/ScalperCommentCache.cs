@@ -8,12 +8,12 @@ namespace 너
    /// <summary>
    /// Keeps one note cache per symbol and carries all of them through the saved settings.
    /// </summary>
-   internal class 너냻 : ICustomizable, IDisposable
+   internal class ScalperCommentCache : ICustomizable, IDisposable
    {
-      public IDictionary<Symbol, 너냁> CacheBySymbol { get; private set; }
-      public 너냻()
+      public IDictionary<Symbol, ScalperSymbolComments> CacheBySymbol { get; private set; }
+      public ScalperCommentCache()
       {
-         CacheBySymbol = new Dictionary<Symbol, 너냁>();
+         CacheBySymbol = new Dictionary<Symbol, ScalperSymbolComments>();
       }
 
       public IList<SettingItem> Settings
@@ -71,7 +71,7 @@ namespace 너
                               // the loaded settings keep their caches.
                               if (!CacheBySymbol.TryGetValue(symbol, out var cache))
                               {
-                                 cache = new 너냁(symbol);
+                                 cache = new ScalperSymbolComments(symbol);
                               }
                               cache.Settings = itemComments;
                               CacheBySymbol[symbol] = cache;
@@ -84,7 +84,7 @@ namespace 너
          }
       }
 
-      public Boolean 낿(Symbol symbol, out 너냁 cache)
+      public Boolean 낿(Symbol symbol, out ScalperSymbolComments cache)
       {
          return CacheBySymbol.TryGetValue(symbol, out cache);
       }

@@ -8,7 +8,7 @@ namespace 너
     /// <summary>
     /// Holds trade history through the base class, with bid/ask history kept beside it.
     /// </summary>
-    class 너나(IList<IHistoryItem> bidAskHistory, IList<IHistoryItem> history, HistoryRequestParameters parameters, int size = 100) : HistoryHolder(history, parameters, size)
+    class BidAskHistoryHolder(IList<IHistoryItem> bidAskHistory, IList<IHistoryItem> history, HistoryRequestParameters parameters, int size = 100) : HistoryHolder(history, parameters, size)
     {
         readonly IList<IHistoryItem> _bidAskHistory = bidAskHistory;
 
