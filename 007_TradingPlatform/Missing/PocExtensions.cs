@@ -1,4 +1,4 @@
-// The cluster chart's POC extension lines are computed by src/_/_.7.cs's 난.PocExtensionCalculator (ClusterChartRenderer
+// The cluster chart's POC extension lines are computed by src/_/PocExtensionCalculator.cs's 난.PocExtensionCalculator (ClusterChartRenderer
 // names it ExtensionLinesManager); it names the lines' settings, the update reasons and the sorted profile by hidden names.
 global using ExtensionLinesManager = 난.PocExtensionCalculator;
 global using 난낡 = TradingPlatform.PresentationLayer.Renderers.Chart.ExtensionLineSettings;

@@ -1,5 +1,5 @@
 // Volume profile: the pieces the repository's custom level colouring (src/_/VolumeProfileColoring.cs,
-// its colouring base VolumeProfileColoringBase in src/_/PlugIn.VolumeProfile_Indicator+__.cs and the level item
+// its colouring base VolumeProfileColoringBase in src/_/VolumeProfileColoringBase.cs and the level item
 // ColoringLevelItem) names and nothing holds, written from those callers. 냣남 = ColoringLevelItem (a level with its
 // session and alert); 냣낚 = VolumeProfileColoringBase under the names VolumeProfileColoring calls; 난냇 = the colouring
 // mode the cluster chart asks (selected colour, or changed by the value); 난넁 = how a level's value is read (as a value,

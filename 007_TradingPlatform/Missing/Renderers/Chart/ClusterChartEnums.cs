@@ -7,7 +7,7 @@ public enum ClusterChartDataSourceUpdateReason
     SettingsChanged,
     ItemCreated,
     VolumeAnalysisUpdated,
-    // the names src/_/_.7.cs's POC extension calculator gives them (rebuild, new bar, bar updated)
+    // the names src/_/PocExtensionCalculator.cs's POC extension calculator gives them (rebuild, new bar, bar updated)
     낒납닍 = SettingsChanged,
     낒납냚 = ItemCreated,
     낒납냇 = VolumeAnalysisUpdated,
