@@ -1,5 +1,5 @@
 // Chart leftovers: the hidden holder of the settings screen's CSS class names that the drawing level
-// editor (src/_/OptionsGrid.IxvevioFibonacciLevelOptions.VC.cs) hides its custom style rows with (a marker).
+// editor (src/_/FibonacciViewController.cs) hides its custom style rows with (a marker).
 namespace 넎
 {
     internal static class HtmlHelper

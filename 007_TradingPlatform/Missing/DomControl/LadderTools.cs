@@ -1,7 +1,7 @@
 // Ladder trading objects (ladder20, issue 20): what src/_'s order, position and SL/TP tools (VisibleObject and its subclasses)
 // stand on and the repository lacks, written from their calls. The order columns (TradingObjectsRendererBase) keep
 // them under the names the renderer gives them.
-global using 냤냹 = TradingPlatform.PresentationLayer.Renderers.Scalper.TradingObjectsRendererBase;
+global using TradingObjectsRendererBase = TradingPlatform.PresentationLayer.Renderers.Scalper.TradingObjectsRendererBase;
 global using ScalperTakeProfitTool = 냤.ScalperTakeProfitTool;
 global using VisibleObject = 난.VisibleObject;
 global using VisibleObjectPaintingVariables = 너.VisibleObjectPaintingVariables;
@@ -41,7 +41,7 @@ namespace 넎
     /// <summary>An order or position tool: its SL/TP buttons make the stop-loss (낰) and take-profit (냯) tools.</summary>
     internal abstract class ScalperTradingObjectToolBase : SlTpToolItem, 냣.IDraggableObject
     {
-        protected ScalperTradingObjectToolBase(냤냹 owner) : base(owner)
+        protected ScalperTradingObjectToolBase(TradingObjectsRendererBase owner) : base(owner)
         {
         }
 
@@ -63,7 +63,7 @@ namespace 넎
     /// <summary>Several tools of one kind at one price (낒넑냯: the tools).</summary>
     internal abstract class ScalperToolGroupBase<T> : ToolItemGroup<T>, 냣.IDraggableObject where T : 냣.ScalperToolItem
     {
-        protected ScalperToolGroupBase(냤냹 owner) : base(owner)
+        protected ScalperToolGroupBase(TradingObjectsRendererBase owner) : base(owner)
         {
         }
 

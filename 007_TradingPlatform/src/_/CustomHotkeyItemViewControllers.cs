@@ -14,7 +14,7 @@ namespace 냤;
 /// <summary>
 /// Hotkey row whose action opens a plugin picked from a context menu grouped by plugin group.
 /// </summary>
-class OpenPluginHotkeyItemViewController : 넎낧
+class OpenPluginHotkeyItemViewController : CustomHotkeyViewController
 {
   private readonly string labelId;
   private readonly OpenPluginCustomHotkeyInformation hotkeyInfo;
@@ -152,7 +152,7 @@ class OpenPluginHotkeyItemViewController : 넎낧
 /// <summary>
 /// Hotkey row whose action picks a chart drawing tool from a context menu grouped by tool group.
 /// </summary>
-class ApplyDrawingToolHotkeyItemViewController : 넎낧
+class ApplyDrawingToolHotkeyItemViewController : CustomHotkeyViewController
 {
   private readonly ApplyDrawingToolCustomHotkeyInformation hotkeyInfo;
   private readonly string labelId;
@@ -262,7 +262,7 @@ class ApplyDrawingToolHotkeyItemViewController : 넎낧
 /// Hotkey row whose action opens a template, chosen from a dropdown of available plugins keyed by
 /// name.
 /// </summary>
-class OpenTemplateHotkeyItemViewController : 넎낧
+class OpenTemplateHotkeyItemViewController : CustomHotkeyViewController
 {
   private readonly OpenTemplateCustomHotkeyInformation hotkeyInfo;
   private readonly DropDownViewController dropDown;
@@ -366,7 +366,7 @@ class OpenTemplateHotkeyItemViewController : 넎낧
 /// <summary>
 /// Hotkey row whose action places a preset order, edited through an order entry plugin.
 /// </summary>
-class PlaceOrderHotkeyItemViewController : 넎낧
+class PlaceOrderHotkeyItemViewController : CustomHotkeyViewController
 {
   private readonly PlaceOrderCustomHotkeyInformation hotkeyInfo;
 

@@ -66,7 +66,7 @@ namespace  넎
         /// </summary>
         private NativeKey previousKey;
         private NativeModifierKeys previousModifiers;
-        private 넎냧 customHotkeysViewController;
+        private CustomHotkeysViewController customHotkeysViewController;
 
         internal bool HasCustomHotkeys => customHotkeysContainer != null;
 
@@ -90,7 +90,7 @@ namespace  넎
 
             if (HasCustomHotkeys)
             {
-                customHotkeysViewController = new 넎냧(BindedObject, customHotkeysContainer, sj);
+                customHotkeysViewController = new CustomHotkeysViewController(BindedObject, customHotkeysContainer, sj);
                 customHotkeysViewController.Initialize();
             }
         }
@@ -144,7 +144,7 @@ namespace  넎
                 customHotkeysViewController.Populate();
                 // Existing custom entries go through the same path as newly added ones, so they
                 // are also checked for duplicates and can be captured.
-                foreach (넎낧 item in customHotkeysViewController.Controllers)
+                foreach (CustomHotkeyViewController item in customHotkeysViewController.Controllers)
                     OnCustomHotkeyAdded(item);
             }
         }
@@ -387,7 +387,7 @@ namespace  넎
             activeHotkeyViewController = null;
         }
 
-        private void OnCustomHotkeyAdded(넎낧 item)
+        private void OnCustomHotkeyAdded(CustomHotkeyViewController item)
         {
             ((넎낵) item).낿(OnHotkeyActivated);
             item.낭(OnHotkeyCleared);
@@ -396,7 +396,7 @@ namespace  넎
             hotkeyViewControllers.Add((넎낵) item);
         }
 
-        private void OnCustomHotkeyRemoved(넎낧 item)
+        private void OnCustomHotkeyRemoved(CustomHotkeyViewController item)
         {
             ((넎낵) item).낒(OnHotkeyActivated);
             item.넌(OnHotkeyCleared);

@@ -9,7 +9,7 @@ namespace 냤
     /// line, level value, label, base-level text and two colours) on top of what the base
     /// controller shows.
     /// </summary>
-    internal class IxvevioFibonacciLevelViewController : 넎낓
+    internal class IxvevioFibonacciLevelViewController : FibonacciViewController
     {
         private const string CheckboxExtensionId = "checkboxExtension";
         private const string CheckboxExtensionLineId = "checkboxExtensionLine";

@@ -34,7 +34,7 @@ namespace 냤
             }
         }
 
-        public ScalperLocalOrderTool(IOrder order, 냤냹 context) : base(order, context)
+        public ScalperLocalOrderTool(IOrder order, TradingObjectsRendererBase context) : base(order, context)
         {
         }
 

@@ -118,7 +118,7 @@ namespace 너
             }
         }
 
-        public ScalperOrderGroupTool(냤냹 context) : base(context)
+        public ScalperOrderGroupTool(TradingObjectsRendererBase context) : base(context)
         {
         }
 

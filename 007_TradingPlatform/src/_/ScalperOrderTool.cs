@@ -102,7 +102,7 @@ namespace 냤
             }
         }
 
-        public ScalperOrderTool(TradingPlatform.BusinessLayer.IOrder order, 냤냹 owner)
+        public ScalperOrderTool(TradingPlatform.BusinessLayer.IOrder order, TradingObjectsRendererBase owner)
             : base(owner)
         {
             this.낒낻냝 = order;

@@ -68,7 +68,7 @@ namespace 너
             }
         }
 
-        public ScalperPositionGroupTool(냤냹 owner)
+        public ScalperPositionGroupTool(TradingObjectsRendererBase owner)
             : base(owner)
         {
         }

@@ -105,7 +105,7 @@ namespace 냤
 
         protected override bool AlreadyHasSl => this.낒낻냁?.StopLoss != null;
 
-        public ScalperPositionTool(TradingPlatform.BusinessLayer.Position position, 냤냹 owner)
+        public ScalperPositionTool(TradingPlatform.BusinessLayer.Position position, TradingObjectsRendererBase owner)
             : base(owner)
         {
             this.낒낻냁 = position;

@@ -253,7 +253,7 @@ namespace 냤
 
 		public override double OrderQty => ((base.낒낻냝 as IOrder) ?? ParentOrder)?.RemainingQuantity ?? 0.0;
 
-		public ScalperSlTpToolBase(IOrder order, ITradingObject parent, 냤냹 owner, int holderIndex = 0)
+		public ScalperSlTpToolBase(IOrder order, ITradingObject parent, TradingObjectsRendererBase owner, int holderIndex = 0)
 			: base(order, owner)
 		{
 			ParentOrderPositionBase = parent;

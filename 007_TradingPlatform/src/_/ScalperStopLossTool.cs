@@ -189,7 +189,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 		}
 	}
 
-	public ScalperStopLossTool(IOrder order, ITradingObject tradingObject, 냤냹 parent, int holderIndex = 0 ) : base(order,tradingObject,parent, holderIndex)
+	public ScalperStopLossTool(IOrder order, ITradingObject tradingObject, TradingObjectsRendererBase parent, int holderIndex = 0 ) : base(order,tradingObject,parent, holderIndex)
 	{
 
 		낒냁냁 = OnpaStrings.SLApproxPrice;

@@ -143,7 +143,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 
 	protected override bool IsTrailingStop => false;
 
-	public ScalperTakeProfitTool(IOrder parentOrder, ITradingObject parentObject, 냤냹 orderToolModel, int takeProfitIndex = 0)
+	public ScalperTakeProfitTool(IOrder parentOrder, ITradingObject parentObject, TradingObjectsRendererBase orderToolModel, int takeProfitIndex = 0)
 		: base(parentOrder, parentObject, orderToolModel, takeProfitIndex)
 	{
 		낒냁냁 = g.qf.낭낳();

@@ -36,7 +36,7 @@ namespace 냣
 		protected virtual IEnumerable<TextComponent> ToolInfoText
 			=> Array.Empty<TextComponent>();
 
-		public ScalperToolItem(냤냹 renderer)
+		public ScalperToolItem(TradingObjectsRendererBase renderer)
 			: base(renderer)
 		{
 		}

@@ -10,7 +10,7 @@ namespace 냤;
 /// constructor.
 /// </summary>
 class ScriptInfoHotkeyItemViewController<TLookup, TScriptInfo, THotkeyInformation>
-  : 넎낧
+  : CustomHotkeyViewController
   where TLookup : ScriptInfoLookupViewController<TScriptInfo>
   where TScriptInfo : ScriptInfo
   where THotkeyInformation : ScriptInfoCustomHotkeyInformation<TScriptInfo>

@@ -12,7 +12,7 @@ namespace 냤
     /// <summary>
     /// Edits a list of trading-session rows, one child controller per TimeInTradeItem.
     /// </summary>
-    internal class SettingItemTimeInTradeViewController : 넎넍
+    internal class SettingItemTimeInTradeViewController : SettingItemListViewController
     {
         private const string TimeInTradeContainerId = "timeInTradeContainer";
         private const string Column1LabelId = "column1Label";
@@ -21,13 +21,13 @@ namespace 냤
         private readonly LabelViewController firstColumnLabel;
         private readonly LabelViewController secondColumnLabel;
         private readonly LabelViewController thirdColumnLabel;
-        private readonly IList<넎낕> itemControllers;
+        private readonly IList<TimeInTradeItemViewController> itemControllers;
         private TimeInTradeContainer container;
 
         public SettingItemTimeInTradeViewController(IHtmlBindable bindedObject, SettingItem settingItem, string parentId = null) 
             : base(bindedObject, settingItem, g.qf.낟낚(), parentId)
         {
-            this.itemControllers = new List<넎낕>();
+            this.itemControllers = new List<TimeInTradeItemViewController>();
             this.firstColumnLabel = new LabelViewController(bindedObject, ElementId + g.qf.낟냆());
             this.secondColumnLabel = new LabelViewController(bindedObject, ElementId + g.qf.낟냘());
             this.thirdColumnLabel = new LabelViewController(bindedObject, ElementId + g.qf.낟냸());
@@ -102,7 +102,7 @@ namespace 냤
             UpdateValue();
         }
 
-        private void OnItemRemoved(넎낕 itemController)
+        private void OnItemRemoved(TimeInTradeItemViewController itemController)
         {
             this.itemControllers.Remove(itemController);
             ReleaseItemController(itemController);
@@ -132,7 +132,7 @@ namespace 냤
             return new TimeInTradeItem();
         }
 
-        private 넎낕 AddItemController(TimeInTradeItem item)
+        private TimeInTradeItemViewController AddItemController(TimeInTradeItem item)
         {
             // A null item makes no row, and the caller gets null back.
             if (item == null)
@@ -140,8 +140,8 @@ namespace 냤
                 return null;
             }
 
-            var itemController = new 넎낕(BindedObject, item, ElementId + g.qf.냀냲());
-            itemController.낿(new Action<넎낕>(OnItemRemoved));
+            var itemController = new TimeInTradeItemViewController(BindedObject, item, ElementId + g.qf.냀냲());
+            itemController.낿(new Action<TimeInTradeItemViewController>(OnItemRemoved));
             itemController.ValueChanged += new ViewControllerValueChangedHandler(OnItemValueChanged);
             itemController.Initialize();
             this.itemControllers.Add(itemController);
@@ -149,11 +149,11 @@ namespace 냤
             return itemController;
         }
 
-        private void ReleaseItemController(넎낕 itemController)
+        private void ReleaseItemController(TimeInTradeItemViewController itemController)
         {
             // The removal callback is detached and the row disposed together, so a released row
             // cannot call back.
-            itemController.낒(new Action<넎낕>(OnItemRemoved));
+            itemController.낒(new Action<TimeInTradeItemViewController>(OnItemRemoved));
             itemController.ValueChanged -= new ViewControllerValueChangedHandler(OnItemValueChanged);
             itemController.Dispose();
         }

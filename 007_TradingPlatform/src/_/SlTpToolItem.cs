@@ -18,7 +18,7 @@ namespace 넎
 		protected abstract 난.VisibleObject SelectionStopLossMode();
 		protected abstract 난.VisibleObject SelectionTakeProfitMode();
 
-		public SlTpToolItem(냤냹 renderer)
+		public SlTpToolItem(TradingObjectsRendererBase renderer)
 			: base(renderer)
 		{
 		}

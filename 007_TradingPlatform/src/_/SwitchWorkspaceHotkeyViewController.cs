@@ -9,7 +9,7 @@ namespace 냤
     /// Hotkey settings row that lets the user choose the workspace the hotkey switches to from a
     /// dropdown.
     /// </summary>
-    internal class SwitchWorkspaceHotkeyViewController : 넎낧
+    internal class SwitchWorkspaceHotkeyViewController : CustomHotkeyViewController
     {
         private readonly TradingPlatform.PresentationLayer.Plugins.Hotkeys.Custom.Collection.SwitchWorkspaceCustomHotkeyInformation hotkeyInformation;
         private readonly TradingPlatform.PresentationLayer.Plugins.ViewControllers.DropDownViewController workspacesDropDown;

@@ -34,7 +34,7 @@ namespace 냣
         /// <summary>A cell of both kinds has no one side: it takes the neutral colours.</summary>
         internal override Side? ToolSide => null;
 
-        public 냣넆(냤냹 context) : base(context)
+        public 냣넆(TradingObjectsRendererBase context) : base(context)
         {
         }
 

@@ -32,7 +32,7 @@ namespace 넎
 
 		public override int Count
 			=> items.Count;
-		public ToolItemGroup(냤냹 cvRenderer)
+		public ToolItemGroup(TradingObjectsRendererBase cvRenderer)
 			: base(cvRenderer)
 		{
 			items = new List<T1>();

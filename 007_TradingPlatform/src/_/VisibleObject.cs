@@ -30,7 +30,7 @@ namespace 난
 
 		protected SolidBrush 낒넎냃;
 
-		protected 냤냹 낒넎냒;
+		protected TradingObjectsRendererBase 낒넎냒;
 
 		private double currentDraggedPrice;
 
@@ -129,7 +129,7 @@ namespace 난
 
 		public virtual double ValidPrice => double.NaN;
 
-		public VisibleObject(냤냹 owner)
+		public VisibleObject(TradingObjectsRendererBase owner)
 		{
 			낒넎냒 = owner;
 			CurrentDraggedPrice = double.NaN;
@@ -190,7 +190,7 @@ namespace 난
 		/// type and any other order gets another. An order that belongs to a position but has no
 		/// parent here gives null.
 		/// </summary>
-		public static VisibleObject 낿(ITradingObject tradingObject, ITradingObject parent, 냤냹 owner)
+		public static VisibleObject 낿(ITradingObject tradingObject, ITradingObject parent, TradingObjectsRendererBase owner)
 		{
 			VisibleObject result = null;
 			if (tradingObject is Position)

@@ -22,7 +22,7 @@ namespace 냤
 
 		public override string Id => ((ITradingObject)base.낒낻냝).Id + g.qf.날냈();
 
-		public 냤냺(IOrder order, ITradingObject parent, 냤냹 owner)
+		public 냤냺(IOrder order, ITradingObject parent, TradingObjectsRendererBase owner)
 			: base(order, parent, owner)
 		{
 			OnThemeChanged();

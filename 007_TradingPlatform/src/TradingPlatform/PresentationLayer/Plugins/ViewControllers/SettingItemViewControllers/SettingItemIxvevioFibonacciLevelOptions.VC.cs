@@ -34,9 +34,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.SettingItemV
 		/// <summary>
 		/// Builds the per-level editor panel, with its id derived from this controller's ElementId.
 		/// </summary>
-		private protected override 넎낓 CreateFibonacciViewController(FibonacciLevelOptions fibonacciLevelOptions)
+		private protected override FibonacciViewController CreateFibonacciViewController(FibonacciLevelOptions fibonacciLevelOptions)
 		{
-			return new 냤냂(BindedObject, fibonacciLevelOptions, ElementId + "FibRetracementStudyView_ック");
+			return new IxvevioFibonacciLevelViewController(BindedObject, fibonacciLevelOptions, ElementId + "FibRetracementStudyView_ック");
 		}
 	}
 }

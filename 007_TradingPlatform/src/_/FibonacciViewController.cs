@@ -15,7 +15,7 @@ namespace 넎
 	/// Editor panel for one level of a multi-level drawing. Every child control id is this panel's
 	/// ElementId plus a fixed suffix, so suffixes must stay unique within the panel.
 	/// </summary>
-	internal class 넎낓 : TemplateViewController
+	internal class FibonacciViewController : TemplateViewController
 	{
 		private const string LevelName = "level";
 		private const string RemoveName = "remove";
@@ -100,9 +100,9 @@ namespace 넎
 		/// A no-op handler is attached in the constructor, so RemoveLevel can raise this event
 		/// without a null check.
 		/// </summary>
-		public event Action<넎낓> Removed;
+		public event Action<FibonacciViewController> Removed;
 
-		public 넎낓(IHtmlBindable bindable, FibonacciLevelOptions fibonacciLevelOptions, string parentId, string path = "level")
+		public FibonacciViewController(IHtmlBindable bindable, FibonacciLevelOptions fibonacciLevelOptions, string parentId, string path = "level")
 			: base(bindable, path, parentId)
 		{
 			this.LevelOptions = fibonacciLevelOptions;
