@@ -77,7 +77,7 @@ namespace 난
     }
 
     /// <summary>Marks the info window's items that head it (the date and time items).</summary>
-    internal interface 난넄
+    internal interface RangesWithHeaderItem
     {
         /// <summary>Its place among the heads (the info box's head rows are sorted by it).</summary>
         int HeaderSortIndex { get; }

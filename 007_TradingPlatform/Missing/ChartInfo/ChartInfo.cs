@@ -2,9 +2,9 @@
 // top, the line at the bottom, the floating box) names and the repository does not hold, written from their callers.
 // Joined: the components' columns `ItemColumn` are the info window's items `InfoWindowCore.InfoWindowItem` (label,
 // formatted value, visibility, id, header flag; the chart's InfoWindowRenderer hands them over), the header columns
-// `RangesWithHeaderItem` are the items' header marker `난.난넄` (date and time: sort index, label drawn or not).
+// `RangesWithHeaderItem` are the items' header marker `난.RangesWithHeaderItem` (date and time: sort index, label drawn or not).
 global using ItemColumn = InfoWindowCore.InfoWindowItem;
-global using RangesWithHeaderItem = 난.난넄;
+global using RangesWithHeaderItem = 난.RangesWithHeaderItem;
 
 namespace ChartInfo.Text
 {

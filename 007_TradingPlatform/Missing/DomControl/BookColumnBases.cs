@@ -20,7 +20,7 @@ namespace 냤
     internal abstract class 냤냈 : ScalperTradingValueRenderer
     {
         protected 냤냈(ScalperGeneralSettings settings, DOMDataModelBase model, IModifierKeys modifierKeys, IGetOrderParameters orderParameters,
-            너.너낡 orderTypeProvider, 너.너낵 columnOwner, INativeWindow nativeWindow)
+            너.IShowSpread orderTypeProvider, 너.너낵 columnOwner, INativeWindow nativeWindow)
             : base(settings, model, modifierKeys, orderParameters, orderTypeProvider, columnOwner, nativeWindow)
         {
         }

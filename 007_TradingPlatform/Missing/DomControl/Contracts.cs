@@ -116,7 +116,7 @@ namespace 너
 
     /// <summary>What a ladder's columns read from the control: the order type a click places and the spread state
     /// (the hidden name the src/_ columns and OrderHintRenderer take; IShowSpread is its alias, DomControl/Aliases.cs).</summary>
-    public interface 너낡 : 너났
+    public interface IShowSpread : 너났
     {
         /// <summary>The order type a click on a size cell places (limit, or stop with Shift / the stop setting).</summary>
         OrderType OrderType { get; }

@@ -1,5 +1,5 @@
 // The ladder's VWAP history provider (Plugins/Scalper/ScalperVwapIndicator); absent from the repository. It is the
-// repository's VWAP instance manager (PluginHelpers), as the chart's VWAP cache 난넌 is, under the names the indicator uses.
+// repository's VWAP instance manager (PluginHelpers), as the chart's VWAP cache VwapDataCache is, under the names the indicator uses.
 using System;
 using PluginHelpers;
 using TradingPlatform.BusinessLayer;

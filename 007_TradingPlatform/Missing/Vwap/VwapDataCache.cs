@@ -1,4 +1,4 @@
-// VWAP: the VWAP data cache 난.난넌 that the VWAP drawing (ChartTools.CustomVwapDataCacheTool,
+// VWAP (h/vwap, wave 4): the VWAP data cache 난.VwapDataCache that the VWAP drawing (ChartTools.CustomVwapDataCacheTool,
 // DrawingTools.VwapToolView), the forward extensions (너.VwapForwardExtensions), the alerts (너.VwapAlerts) and the
 // chart's VWAP renderer (ChartVwapRenderer, which named it VwapLoader) share; absent from the repository. It is the
 // repository's VWAP instance manager (PluginHelpers) under the names its callers use.
@@ -11,12 +11,12 @@ using TradingPlatform.BusinessLayer.Abstractions;
 namespace 난
 {
     /// <summary>Loads the VWAP history of a request and follows its new and updated items.</summary>
-    internal class 난넌 : VwapVolumeAnalysisInstanceManager
+    internal class VwapDataCache : VwapVolumeAnalysisInstanceManager
     {
         private readonly List<Action> loadedActions = new();
         private readonly List<Action<IVwapHistoryItem>> loadedItemActions = new();
 
-        public 난넌() => this.Loaded += this.OnLoaded;
+        public VwapDataCache() => this.Loaded += this.OnLoaded;
 
         private void OnLoaded()
         {

@@ -10,7 +10,7 @@ namespace ChartTools {
     {
         private TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder.VwapRendererSettings vwapSettings;
 
-        private 난.난넌 vwapDataCache;
+        private 난.VwapDataCache vwapDataCache;
         private TradingPlatform.PresentationLayer.Renderers.Chart.CustomVWAPMode mode;
         private System.DateTime leftRangeValue;
         private System.DateTime rightRangeValue;
@@ -22,7 +22,7 @@ namespace ChartTools {
 
         internal TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder.VwapRendererSettings VWAPSettings { get => vwapSettings; private set => vwapSettings = value; }
 
-        internal 난.난넌 VwapDataCache { get => vwapDataCache; private set => vwapDataCache = value; }
+        internal 난.VwapDataCache VwapDataCache { get => vwapDataCache; private set => vwapDataCache = value; }
 
         /// <inheritdoc />
         public override int MaxPointsCount => 1;
@@ -64,7 +64,7 @@ namespace ChartTools {
                 ShowVwapForwardExtension = false,
                 ShowDeviationsForwardExtensions = false
             };
-            VwapDataCache = new 난.난넌();
+            VwapDataCache = new 난.VwapDataCache();
 
             // The tool's Width and pen are tied to the VWAP line style so the base drawing and the
             // renderer use one stroke.

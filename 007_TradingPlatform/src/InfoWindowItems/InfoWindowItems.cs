@@ -37,7 +37,7 @@ namespace InfoWindowItems
         }
     }
 
-    internal class DateItem : InfoWindowCore.InfoWindowItem, 난.난넄
+    internal class DateItem : InfoWindowCore.InfoWindowItem, 난.RangesWithHeaderItem
     {
         public DateItem(TradingPlatform.PresentationLayer.Renderers.Chart.Chart chart) : base(chart)
         {
@@ -576,7 +576,7 @@ namespace InfoWindowItems
         }
     }
 
-    internal class TimeItem : InfoWindowCore.InfoWindowItem, 난.난넄
+    internal class TimeItem : InfoWindowCore.InfoWindowItem, 난.RangesWithHeaderItem
     {
         public TimeItem(TradingPlatform.PresentationLayer.Renderers.Chart.Chart chart) : base(chart)
         {
@@ -784,8 +784,8 @@ namespace InfoWindowCore
         {
             get
             {
-                // True for types that implement 난.난넄, as DateItem and TimeItem do.
-                return this is 난.난넄;
+                // True for types that implement 난.RangesWithHeaderItem, as DateItem and TimeItem do.
+                return this is 난.RangesWithHeaderItem;
             }
         }
 

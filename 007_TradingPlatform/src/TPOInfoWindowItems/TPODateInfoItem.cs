@@ -11,7 +11,7 @@ namespace TPOInfoWindowItems
     /// <summary>
     /// Popup item showing the date of a TPO profile's start, in the chart's time zone.
     /// </summary>
-    internal class TPODateInfoItem : 냣냋, 난넄
+    internal class TPODateInfoItem : 냣냋, RangesWithHeaderItem
     {
         public TPODateInfoItem(Chart chart) : base(chart)
         {

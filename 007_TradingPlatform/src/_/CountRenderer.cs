@@ -26,7 +26,7 @@ namespace 냤
             ? 낒냁낫.AsksCountTotal
             : double.NaN;
 
-        public CountRenderer(ScalperGeneralSettings generalSettings, DOMDataModelBase DOMDataModelBase, IModifierKeys modifierKeys, IGetOrderParameters getOrderParameters, 너.너낡 action, 너.너낵 actionCancel, INativeWindow mainWindow) : base(generalSettings, DOMDataModelBase, modifierKeys, getOrderParameters, action, actionCancel, mainWindow)
+        public CountRenderer(ScalperGeneralSettings generalSettings, DOMDataModelBase DOMDataModelBase, IModifierKeys modifierKeys, IGetOrderParameters getOrderParameters, 너.IShowSpread action, 너.너낵 actionCancel, INativeWindow mainWindow) : base(generalSettings, DOMDataModelBase, modifierKeys, getOrderParameters, action, actionCancel, mainWindow)
         {
             AllowFormatQuantity = false;
         }

@@ -16,14 +16,14 @@ namespace 냣
         private readonly 너.너넑 cursorProvider;
         private readonly 너.너났 priceProvider;
         private readonly IGetOrderParameters orderParameters;
-        private readonly 너.너낡 orderTypeProvider;
+        private readonly 너.IShowSpread orderTypeProvider;
         private PlaceOrderRequestParameters placeOrderParameters;
         private Font hintFont;
         private SolidBrush hintTextBrush;
         private SolidBrush hintBackBrush;
         private readonly StringFormat hintFormat;
 
-        public OrderHintRenderer(너.너넑 cursorProvider, 너.너났 priceProvider, IGetOrderParameters orderParameters, 너.너낡 orderTypeProvider) {
+        public OrderHintRenderer(너.너넑 cursorProvider, 너.너났 priceProvider, IGetOrderParameters orderParameters, 너.IShowSpread orderTypeProvider) {
             this.cursorProvider = cursorProvider;
             this.priceProvider = priceProvider;
             this.orderParameters = orderParameters;

@@ -22,7 +22,7 @@ namespace 냤
         }
 
         public SizeColumn(ScalperGeneralSettings settings, DOMDataModelBase model, 
-            IModifierKeys modifierKeys, IGetOrderParameters orderParameters, 너.너낡 orderTypeProvider,
+            IModifierKeys modifierKeys, IGetOrderParameters orderParameters, 너.IShowSpread orderTypeProvider,
             너.너낵 columnOwner, INativeWindow nativeWindow) : base(settings, model,
             modifierKeys, orderParameters, orderTypeProvider, columnOwner, nativeWindow) {
             // Set in the constructor so the column starts with MBO enabled.

@@ -11,12 +11,12 @@ namespace 너 {
     /// touching a line does not repeat it.
     /// </summary>
     class VwapAlerts {
-        private readonly 난.난넌 vwap;
+        private readonly 난.VwapDataCache vwap;
         private readonly VwapRendererSettings settings;
         private HashSet<string> triggeredAlerts;
         private readonly object syncRoot;
 
-        public VwapAlerts(난.난넌 vwap, VwapRendererSettings settings) {
+        public VwapAlerts(난.VwapDataCache vwap, VwapRendererSettings settings) {
             this.vwap = vwap;
             this.settings = settings;
 

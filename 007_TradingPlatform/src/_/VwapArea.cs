@@ -80,7 +80,7 @@ namespace 난 {
             this.UpdateVwapLine(item);
         }
 
-        public void CreateDeviations(List<냣.냣냀> deviations) {
+        public void CreateDeviations(List<냣.Deviation> deviations) {
             var list = new List<냣냕>();
             냣냕 line = null;
             난낒 down = null;
@@ -140,7 +140,7 @@ namespace 난 {
         /// Moves existing lines to the new item in place rather than building new ones. Every given
         /// deviation id must already have a line, or First throws.
         /// </summary>
-        internal void Update(IVwapHistoryItem item, List<냣.냣냀> deviations, double mpdValue) {
+        internal void Update(IVwapHistoryItem item, List<냣.Deviation> deviations, double mpdValue) {
             this.UpdateVwapLine(item);
 
             if (this.Deviations != null) {

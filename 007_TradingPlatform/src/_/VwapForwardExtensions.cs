@@ -14,7 +14,7 @@ namespace 너 {
     /// range covers its price.
     /// </summary>
     class VwapForwardExtensions : IDisposable {
-        private readonly 난.난넌 vwap;
+        private readonly 난.VwapDataCache vwap;
         private readonly VwapRendererSettings settings;
         private IList<int> rangeIndexes;
         private CancellationTokenSource cancellationTokenSource;
@@ -63,7 +63,7 @@ namespace 너 {
             }
         }
 
-        public VwapForwardExtensions(난.난넌 vwap, VwapRendererSettings settings) {
+        public VwapForwardExtensions(난.VwapDataCache vwap, VwapRendererSettings settings) {
             this.vwap = vwap;
             this.vwap.낭(this.OnNewVwapItem);
             this.vwap.낿(this.ProcessVwapItem);

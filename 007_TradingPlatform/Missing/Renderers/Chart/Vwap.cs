@@ -1,7 +1,7 @@
 // Absent from the repository: the VWAP renderer's data extender, its deviation bands and price calculator, written
 // from ChartVwapRenderer and VwapRendererSettings; a deviation band is the settings' STD band. (the
 // loader, line drawer and forward-extension drawer once written here are gone: the renderer now uses the repository's
-// VwapDataRenderer and 너.VwapForwardExtensions, and the data cache 난.난넌 in Missing/Vwap.)
+// VwapDataRenderer and 너.VwapForwardExtensions, and the data cache 난.VwapDataCache in Missing/Vwap.)
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -16,12 +16,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// <summary>Carries the loaded VWAP over the chart's bars: each bar of the main history gets the VWAP value at its time, within the active sessions.</summary>
     internal sealed class VwapDataExtender
     {
-        private readonly 난.난넌 loader;
+        private readonly 난.VwapDataCache loader;
         private readonly VwapRendererSettings settings;
         private HistoricalData lastHistory;
         private ISessionsContainer lastSessions;
 
-        public VwapDataExtender(난.난넌 loader, VwapRendererSettings settings)
+        public VwapDataExtender(난.VwapDataCache loader, VwapRendererSettings settings)
         {
             this.loader = loader;
             this.settings = settings;
@@ -67,16 +67,16 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     }
 }
 
-// the band is the type the forward extensions name 냣.냣냀 (the settings' name Deviation is joined to it
+// h/vwap (wave 4): the band is the type the forward extensions name 냣.Deviation (the settings' name Deviation is joined to it
 // in Missing/Vwap/VwapJoins.cs).
 namespace 냣
 {
     using TradingPlatform.PresentationLayer.Renderers.Chart.VolumeAnalysisRenderers.VWAPRenreder;
 
     /// <summary>A deviation band of the VWAP: the settings' STD band, with the offset it gives at an item.</summary>
-    internal sealed class 냣냀 : STD
+    internal sealed class Deviation : STD
     {
-        public 냣냀(int id, double value) : base(id, value)
+        public Deviation(int id, double value) : base(id, value)
         {
         }
 

@@ -41,7 +41,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Represents the loader responsible for loading VWAP (Volume Weighted Average Price) data.
         /// </summary>
-        private readonly 난.난넌 vwapLoader;
+        private readonly 난.VwapDataCache vwapLoader;
 
         /// <summary>
         /// Provides settings for rendering VWAP.
@@ -165,7 +165,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             this.settings.OnRequiredSettingsChanged += this.Settings_OnRequiredSettingsChanged;
             this.settings.OnForwardExtensionSettingsChanged += this.Settings_OnForwardExtensionSettingsChanged;
 
-            this.vwapLoader = new 난.난넌();
+            this.vwapLoader = new 난.VwapDataCache();
             this.vwapLoader.AddOnLoadSuccessCallback(this.OnLoaderSuccessfulLoadDataCallback);
             this.vwapLoader.AddOnItemUpdatedCallback(this.vwapForwardExtensionDrawer_AddOnLoadSuccessCallback);
             this.vwapLoader.AddOnLoadSuccessCallback(this.vwapExtender_AddOnLoadSuccessCallback);

@@ -6,7 +6,7 @@ using InfoWindowCore;
 
 namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 {
-    internal class DomSurface_TimeTitle_InfoWindowItem : InfoWindowItem, 난.난넄
+    internal class DomSurface_TimeTitle_InfoWindowItem : InfoWindowItem, 난.RangesWithHeaderItem
     {
         public DomSurface_TimeTitle_InfoWindowItem(Chart chart) : base(chart)
         {
