@@ -2,5 +2,5 @@
 // names it ExtensionLinesManager); it names the lines' settings, the update reasons and the sorted profile by hidden names.
 global using ExtensionLinesManager = 난.PocExtensionCalculator;
 global using 난낡 = TradingPlatform.PresentationLayer.Renderers.Chart.ExtensionLineSettings;
-global using 난납 = TradingPlatform.PresentationLayer.Renderers.Chart.ClusterChartDataSourceUpdateReason;
+global using ClusterChartDataSourceUpdateReason = TradingPlatform.PresentationLayer.Renderers.Chart.ClusterChartDataSourceUpdateReason;
 global using 난낲 = TradingPlatform.PresentationLayer.Renderers.Chart.TPO.VolumeAnalysisSortedItem;

@@ -13,8 +13,8 @@ global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
 global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;
 // The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings.
 global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;
-// The book columns' side, order-type provider and owner are the src/_ columns' hidden 너낦, IShowSpread (cols20).
-global using Quantity = 너.너낦;
+// The book columns' side, order-type provider and owner are the src/_ columns' hidden Quantity, IShowSpread (cols20).
+global using Quantity = 너.Quantity;
 global using IShowSpread = 너.IShowSpread;
 // The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, CountRenderer and CumulativeCountRenderer (cols20).
 global using SizeRenderer = 냤.SizeColumn;

@@ -17,15 +17,12 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 namespace 너
 {
     /// <summary>Which side's rows a book column shows (the src/_ columns' hidden names; Quantity is its alias).</summary>
-    public enum 너낦
+    public enum Quantity
     {
         /// <summary>Both sides.</summary>
-        낒냶냐,
-        낒냶냝,
-        낒냶냜,
-        Best = 낒냶냐,
-        Bid = 낒냶냝,
-        Ask = 낒냶냜
+        Best,
+        Bid,
+        Ask,
     }
 }
 

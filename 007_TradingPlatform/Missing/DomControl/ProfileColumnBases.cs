@@ -181,9 +181,8 @@ namespace 너
     {
         All,
         Highlight,
-        낒냶냿,
-        Bracket = 낒냶냿,
-        /// <summary>No brushes configured (the ScalperPriceLadder columns' DOMItemBrushesType).</summary>
+        Bracket,
+        /// <summary>No brushes configured (the ScalperPriceLadder columns' DOMItemBrushesType, audit007).</summary>
         None
     }
 

@@ -225,11 +225,6 @@ namespace 너
         Update,
         Full,
         Global,
-        낒냶냓 = None,
-        낒냶냌 = Local,
-        낒냶냷 = Update,
-        낒냶냊 = Full,
-        낒냶냛 = Global,
     }
 
     /// <summary>The ranges a volume-analysis column offers, and the current trading session's.</summary>

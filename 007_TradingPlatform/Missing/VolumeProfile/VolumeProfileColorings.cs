@@ -1,12 +1,12 @@
 // Volume profile: the pieces the repository's custom level colouring (src/_/VolumeProfileColoring.cs,
 // its colouring base VolumeProfileColoringBase in src/_/VolumeProfileColoringBase.cs and the level item
 // ColoringLevelItem) names and nothing holds, written from those callers. 냣남 = ColoringLevelItem (a level with its
-// session and alert); 냣낚 = VolumeProfileColoringBase under the names VolumeProfileColoring calls; 난냇 = the colouring
+// session and alert); 냣낚 = VolumeProfileColoringBase under the names VolumeProfileColoring calls; CustomLevelColoringMode = the colouring
 // mode the cluster chart asks (selected colour, or changed by the value); 난넁 = how a level's value is read (as a value,
 // or in percent of the range's maximum); 넎냁/냤냭 = the numeric and percent colourings (a value takes the checked level
 // with the highest threshold it reaches).
 global using 냣남 = 냣.ColoringLevelItem;
-global using 난냇 = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode;
+global using CustomLevelColoringMode = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode;
 
 using System;
 using System.Collections.Generic;

@@ -11,9 +11,6 @@ namespace 난
         VwapForwardExtension,
         DeviationForwardExtension,
         MpdForwardExtension,
-        낒냬냑 = VwapForwardExtension,
-        낒냬나 = DeviationForwardExtension,
-        낒냬넍 = MpdForwardExtension,
     }
 
     /// <summary>The price of a VWAP band.</summary>

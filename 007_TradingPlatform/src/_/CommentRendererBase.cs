@@ -193,7 +193,7 @@ namespace 냤
                     gr.DrawString(line.Comment, font, foreBrush, textRect, 낒낻냷);
 
                     // The bracket is drawn after the text so it stays on top.
-                    if (counselLine.Type == global::너.CellStyleType.낒냶냿 && counselLine.BracketPen != null)
+                    if (counselLine.Type == global::너.CellStyleType.Bracket && counselLine.BracketPen != null)
                     {
                         낿(gr, cellRect, counselLine.BracketPen);
                     }

@@ -18,11 +18,11 @@ namespace 냤
         /// gives NaN.
         /// </summary>
         public override double TotalValue =>
-            DataType == global::너.너낦.낒냶냐
+            DataType == global::너.Quantity.Best
             ? 낒냁낫.AsksCountTotal + 낒냁낫.BidsCountTotal
-            : DataType == global::너.너낦.낒냶냝
+            : DataType == global::너.Quantity.Bid
             ? 낒냁낫.BidsCountTotal
-            : DataType == global::너.너낦.낒냶냜
+            : DataType == global::너.Quantity.Ask
             ? 낒냁낫.AsksCountTotal
             : double.NaN;
 
@@ -40,11 +40,11 @@ namespace 냤
         {
             base.Localize();
 
-            if (DataType == global::너.너낦.낒냶냐)
+            if (DataType == global::너.Quantity.Best)
             {
                 DefaultHeaderText = loc.@_(g.qf.낺낵(), null, g.qf.낺났());
             }
-            else if (DataType == global::너.너낦.낒냶냝)
+            else if (DataType == global::너.Quantity.Bid)
             {
                 DefaultHeaderText = loc.@_(g.qf.낺낡(), null, g.qf.낺났());
             }

@@ -22,11 +22,11 @@ namespace 냤
         {
             base.Localize();
 
-            if (DataType == global::너.너낦.낒냶냐)
+            if (DataType == global::너.Quantity.Best)
             {
                 DefaultHeaderText = loc.@_(g.qf.낺낢(), null, g.qf.낺낶());
             }
-            else if (DataType == global::너.너낦.낒냶냝)
+            else if (DataType == global::너.Quantity.Bid)
             {
                 DefaultHeaderText = loc.@_(g.qf.낺낾(), null, g.qf.낺낶());
             }

@@ -43,19 +43,19 @@ namespace 난
         /// Callers always get a flattened view of linesByField rebuilt after every update kind,
         /// including an unrecognised one.
         /// </summary>
-        public void Update(HistoricalData historicalData, 난납 updateType)
+        public void Update(HistoricalData historicalData, ClusterChartDataSourceUpdateReason updateType)
         {
             lock (syncRoot)
             {
-                if (updateType is 난납.낒납닍)
+                if (updateType is ClusterChartDataSourceUpdateReason.SettingsChanged)
                 {
                     Rebuild(historicalData);
                 }
-                else if (updateType is 난납.낒납냚)
+                else if (updateType is ClusterChartDataSourceUpdateReason.ItemCreated)
                 {
                     OnNewBar(historicalData);
                 }
-                else if (updateType is 난납.낒납냇)
+                else if (updateType is ClusterChartDataSourceUpdateReason.VolumeAnalysisUpdated)
                 {
                     OnBarUpdated(historicalData);
                 }

@@ -287,7 +287,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 				Y = (int)rect.Y
 			};
 			너.CellStyle itemStyle = 낒(dataItem);
-			isBracketed = itemStyle.Type == 너.CellStyleType.낒냶냿;
+			isBracketed = itemStyle.Type == 너.CellStyleType.Bracket;
 			if (itemStyle.CellBrush != null)
 			{
 				gr.FillRectangle(itemStyle.CellBrush, cellRect);

@@ -76,7 +76,7 @@ namespace 냤
                     return;
 
                 range = value;
-                RequestReload(너.ReloadType.낒냶냊);
+                RequestReload(너.ReloadType.Full);
             }
         }
 
@@ -97,12 +97,12 @@ namespace 냤
             get => this.reloadRequest;
             // Setting the value that LoadProfiles ignores leaves isPartialUpdate alone, so a
             // delayed update fired after the pending load still knows whether the last real
-            // request was 낒냶냷 or 낒냶냌.
+            // request was Update or Local.
             set
             {
                 this.reloadRequest = value;
-                if (value != 너.ReloadType.낒냶냓)
-                    this.isPartialUpdate = value == 너.ReloadType.낒냶냷 || value == 너.ReloadType.낒냶냌;
+                if (value != 너.ReloadType.None)
+                    this.isPartialUpdate = value == 너.ReloadType.Update || value == 너.ReloadType.Local;
             }
         }
 
@@ -121,7 +121,7 @@ namespace 냤
                     return;
 
                 this.innerSessionContainer = value;
-                this.RequestReload(너.ReloadType.낒냶냛);
+                this.RequestReload(너.ReloadType.Global);
             }
         }
 
@@ -174,7 +174,7 @@ namespace 냤
             IsSupportedValueVisualisationSettings = false;
             ContentAligment = NativeAlignment.Center;
             this.range = new DateTimeRange(Period.DAY1, DateTimeRangeType.Forward);
-            ReloadRequest = 너.ReloadType.낒냶냓;
+            ReloadRequest = 너.ReloadType.None;
             ShowOnlyCurrentSession = default;
             profilesCount = 1;
 
@@ -353,7 +353,7 @@ namespace 냤
                         this.profilesCount = updatedCountValue;
                         // A change in count assigns the request directly instead of going through
                         // RequestReload, so it replaces any pending request whatever its order.
-                        ReloadRequest = 너.ReloadType.낒냶냛;
+                        ReloadRequest = 너.ReloadType.Global;
                     }
                 }
 
@@ -505,7 +505,7 @@ namespace 냤
             if (Visible && Range != null && Core.Instance.TimeUtils.DateTimeUtcNow >= Range.From && Math.Abs((Range.From - oldFrom).TotalMinutes) > 1)
             {
                 Range.Update();
-                this.RequestReload(너.ReloadType.낒냶냊);
+                this.RequestReload(너.ReloadType.Full);
                 rangeChanged = true;
             }
             else if (ShowOnlyCurrentSession)
@@ -527,39 +527,39 @@ namespace 냤
             if (!rangeChanged && Visible && this.delayedUpdatePending && ((Core.Instance.TimeUtils.DateTimeUtcNow.Ticks - this.delayedUpdateRequestTime.Ticks) >= this.delayedUpdateInterval.Ticks))
             {
                 this.delayedUpdatePending = false;
-                // The kind of the last real request picks the delayed load: 낒냶냌 after a partial
-                // request, otherwise 낒냶냷.
-                var reloadRequest = this.isPartialUpdate ? 너.ReloadType.낒냶냌 : 너.ReloadType.낒냶냷;
+                // The kind of the last real request picks the delayed load: Local after a partial
+                // request, otherwise Update.
+                var reloadRequest = this.isPartialUpdate ? 너.ReloadType.Local : 너.ReloadType.Update;
                 this.LoadProfiles(reloadRequest);
             }
 
             // The pending request is reset only after LoadProfiles returns. A request raised
             // during the load is therefore overwritten.
-            if (Visible && this.ReloadRequest != 너.ReloadType.낒냶냓)
+            if (Visible && this.ReloadRequest != 너.ReloadType.None)
             {
                 this.LoadProfiles(this.ReloadRequest);
-                this.ReloadRequest = 너.ReloadType.낒냶냓;
+                this.ReloadRequest = 너.ReloadType.None;
             }
         }
 
         public void ReloadAll()
         {
-            this.RequestReload(너.ReloadType.낒냶냛);
+            this.RequestReload(너.ReloadType.Global);
         }
 
         public void Update()
         {
-            this.RequestReload(너.ReloadType.낒냶냷);
+            this.RequestReload(너.ReloadType.Update);
         }
 
         public void Reload()
         {
-            this.RequestReload(너.ReloadType.낒냶냊);
+            this.RequestReload(너.ReloadType.Full);
         }
 
-        private void LoadProfiles(너.ReloadType request = 너.ReloadType.낒냶냊)
+        private void LoadProfiles(너.ReloadType request = 너.ReloadType.Full)
         {
-            if (request == 너.ReloadType.낒냶냓)
+            if (request == 너.ReloadType.None)
                 return;
 
             // Old calculations are dropped before the range is refreshed, so every request, even
@@ -603,14 +603,14 @@ namespace 냤
                 return;
 
             var sessionsContainer = this.InnerSessionContainer ?? DataModel.SessionsContainer;
-            // 낒냶냷 calculates only from now onward and records that start. 낒냶냌 later resumes from
+            // Update calculates only from now onward and records that start. Local later resumes from
             // it, but only if it lies after the range start.
-            if (request == 너.ReloadType.낒냶냷)
+            if (request == 너.ReloadType.Update)
             {
                 currStart = Core.Instance.TimeUtils.DateTimeUtcNow;
                 this.lastUpdateStart = currStart;
             }
-            else if (request == 너.ReloadType.낒냶냌)
+            else if (request == 너.ReloadType.Local)
             {
                 if (this.lastUpdateStart != default && this.lastUpdateStart > currStart)
                 {
@@ -637,7 +637,7 @@ namespace 냤
                     FilteredVolume = DataModel.VolumeAnalysisFilterVolume,
                     CustomStep = 1,
                     DeltaCalculationType = VolumeProfileUtils.ConvertToDeltaCalculationType(DataModel.DeltaCalculationType, 낒날넎.Symbol),
-                    ForceReload = request == 너.ReloadType.낒냶냛,
+                    ForceReload = request == 너.ReloadType.Global,
                     CustomTickSize = DataModel.CustomTickSize,
                     SessionsContainer = sessionsContainer,
                     CalculatePriceLevels = true
@@ -651,7 +651,7 @@ namespace 냤
             this.intervals.Sort((p, n) => p.Interval.From.Ticks.CompareTo(n.Interval.From.Ticks));
         }
 
-        public void RequestReload(너.ReloadType request = 너.ReloadType.낒냶냊)
+        public void RequestReload(너.ReloadType request = 너.ReloadType.Full)
         {
             // A request replaces the pending one only when it compares greater, so the order of
             // the 너.ReloadType members decides which reload wins when several are asked for in one tick.

@@ -34,17 +34,17 @@ namespace 냤
                 // The combined total uses symbol quantities only when both sides are known; if
                 // either is NaN both come from the book totals rather than mixing sources.
                 switch (DataType) {
-                    case 너.너낦.낒냶냐:
+                    case 너.Quantity.Best:
                         if (!double.IsNaN(this.낒날넎.Symbol.TotalBuyQuantity) && !double.IsNaN(this.낒날넎.Symbol.TotalSellQuantity)) {
                             return this.낒날넎.Symbol.TotalBuyQuantity + this.낒날넎.Symbol.TotalSellQuantity;
                         }
                         return this.낒냁낫.BidsTotal + this.낒냁낫.AsksTotal;
-                    case global::너.너낦.낒냶냝:
+                    case global::너.Quantity.Bid:
                         if (!double.IsNaN(this.낒날넎.Symbol.TotalBuyQuantity)) {
                             return this.낒날넎.Symbol.TotalBuyQuantity;
                         }
                         return this.낒냁낫.BidsTotal;
-                    case global::너.너낦.낒냶냜:
+                    case global::너.Quantity.Ask:
                         if (!double.IsNaN(this.낒날넎.Symbol.TotalSellQuantity)) {
                             return this.낒날넎.Symbol.TotalSellQuantity;
                         }
@@ -64,10 +64,10 @@ namespace 냤
 
         public override void Localize() {
             base.Localize();
-            if (DataType == default(global::너.너낦)) {
+            if (DataType == default(global::너.Quantity)) {
                 DefaultHeaderText = loc._(g.qf.낺넇(), null, g.qf.낺냾());
             }
-            else if (DataType == global::너.너낦.낒냶냝) {
+            else if (DataType == global::너.Quantity.Bid) {
                 DefaultHeaderText = loc._(g.qf.낣낗(), null, g.qf.낺냾());
             }
             else {

@@ -26,14 +26,14 @@ namespace 냣
 		protected readonly List<냣낚> colorings;
 
 		private VolumeAnalysisField dataSource;
-		private 난냇 coloringModeType;
+		private CustomLevelColoringMode coloringModeType;
 		private 난넁 levelType;
 
 		public VolumeAnalysisField DataSource { get => dataSource; set => dataSource = value; }
 		/// <summary>
-		/// When gradient mode is not allowed, the getter always returns 낒낤넃 whatever was stored.
+		/// When gradient mode is not allowed, the getter always returns SelectedColor whatever was stored.
 		/// </summary>
-		public 난냇 ColoringModeType { get => AllowGradientMode ? coloringModeType : 난냇.낒낤넃; set => coloringModeType = value; }
+		public CustomLevelColoringMode ColoringModeType { get => AllowGradientMode ? coloringModeType : CustomLevelColoringMode.SelectedColor; set => coloringModeType = value; }
 		public 난넁 LevelType
 		{
 			get => levelType;
@@ -74,7 +74,7 @@ namespace 냣
 			// The LevelType setter goes through the property, so the default also reaches both
 			// colorings.
 			LevelType = 난넁.낒낤냔;
-			ColoringModeType = 난냇.낒낤낖;
+			ColoringModeType = CustomLevelColoringMode.SelectedColorChangeByLevelValue;
 		}
 		#endregion
 
@@ -94,8 +94,8 @@ namespace 냣
 			{
 				List<SelectItem> modes = new List<SelectItem>
 				{
-					new SelectItem(loc.@_(g.qf.난낕(), null, g.qf.난낢()), (int)난냇.낒낤넃),
-					new SelectItem(loc.@_(g.qf.넌냦(), null, g.qf.난낢()), (int)난냇.낒낤낖)
+					new SelectItem(loc.@_(g.qf.난낕(), null, g.qf.난낢()), (int)CustomLevelColoringMode.SelectedColor),
+					new SelectItem(loc.@_(g.qf.넌냦(), null, g.qf.난낢()), (int)CustomLevelColoringMode.SelectedColorChangeByLevelValue)
 				};
 
 				items.Add(new SettingItemSelectorLocalized(g.qf.난낶(), new SelectItem(g.qf.냐(), (int)ColoringModeType), modes, 0)
@@ -156,7 +156,7 @@ namespace 냣
 
 			if (dict.TryGetValue(g.qf.난낶(), out item) && item?.Value is SelectItem selectItem)
 			{
-				ColoringModeType = (난냇)selectItem.Value;
+				ColoringModeType = (CustomLevelColoringMode)selectItem.Value;
 			}
 
 			// The flag is true if any coloring reports orphaned settings. Every coloring is still

@@ -91,7 +91,7 @@ namespace 난 {
                 var lineUp = new 냣냕(i.Id) {
                     Price = 난낣.낿(this.vwapItem, i.낿(this.vwapItem)),
                     StartTimeTicks = this.vwapItem.TicksLeft,
-                    Type = 난낭.낒냬나,
+                    Type = 난낭.DeviationForwardExtension,
                     FirstInterval = line,
                     LastInterval = down,
                     IsLimited = line != null
@@ -100,7 +100,7 @@ namespace 난 {
                 var nlineDown = new 난낒() {
                     Price = 난낣.낿(this.vwapItem, -i.낿(this.vwapItem)),
                     StartTimeTicks = this.vwapItem.TicksLeft,
-                    Type = 난낭.낒냬나
+                    Type = 난낭.DeviationForwardExtension
                 };
 
                 lineUp.LinkedInterval = nlineDown;
@@ -122,13 +122,13 @@ namespace 난 {
                 upList.Add(new 난낒() {
                     Price = 난낣.낿(this.vwapItem, deviationValue, i + 1),
                     StartTimeTicks = this.vwapItem.TicksLeft,
-                    Type = 난낭.낒냬넍
+                    Type = 난낭.MpdForwardExtension
                 });
 
                 downList.Add(new 난낒() {
                     Price = 난낣.낿(this.vwapItem, -deviationValue, i + 1),
                     StartTimeTicks = this.vwapItem.TicksLeft,
-                    Type = 난낭.낒냬넍
+                    Type = 난낭.MpdForwardExtension
                 });
             }
 
@@ -177,7 +177,7 @@ namespace 난 {
 
             if (this.VwapLine == null) {
                 this.VwapLine = new 난낒() {
-                    Type = 난낭.낒냬냑
+                    Type = 난낭.VwapForwardExtension
                 };
             }
 

@@ -7,10 +7,6 @@ public enum ClusterChartDataSourceUpdateReason
     SettingsChanged,
     ItemCreated,
     VolumeAnalysisUpdated,
-    // the names src/_/PocExtensionCalculator.cs's POC extension calculator gives them (rebuild, new bar, bar updated)
-    낒납닍 = SettingsChanged,
-    낒납냚 = ItemCreated,
-    낒납냇 = VolumeAnalysisUpdated,
 }
 
 /// <summary>How the cluster chart compares volumes to find an imbalance: each level with the level diagonally below it, or with the same level.</summary>

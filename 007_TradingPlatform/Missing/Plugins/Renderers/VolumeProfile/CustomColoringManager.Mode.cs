@@ -1,7 +1,6 @@
 // Chart centre: the custom level colouring's mode the cluster chart asks (absent from the repository; its
 // obfuscated generation src/_/VolumeProfileColoring.cs keeps the same two modes, the value-driven one by default): a
-// level's selected colour as it is, or lightened by the value against the extreme. The colouring's obfuscated names
-// (난냇.낒낤넃/낒낤낖) are the same two modes.
+// level's selected colour as it is, or lightened by the value against the extreme.
 namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
 {
     internal static class VolumeProfileAnalysisCustomLevelColoringMode
@@ -10,8 +9,6 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
         {
             SelectedColor,
             SelectedColorChangeByLevelValue,
-            낒낤넃 = SelectedColor,
-            낒낤낖 = SelectedColorChangeByLevelValue,
         }
     }
 }
