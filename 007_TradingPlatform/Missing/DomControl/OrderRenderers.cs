@@ -66,8 +66,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.OrderRen
 
         private IOrder[] Orders => Shown switch
         {
-            냣.ScalperToolItem { Count: > 1 } group => Enumerable.Range(0, group.Count).Select(group.GetItem).OfType<냤.ScalperOrderTool>().Select(o => o.낒낻냝).Where(o => o != null).ToArray(),
-            냤.ScalperOrderTool { 낒낻냝: not null } order => new[] { order.낒낻냝 },
+            냣.ScalperToolItem { Count: > 1 } group => Enumerable.Range(0, group.Count).Select(group.GetItem).OfType<냤.ScalperOrderTool>().Select(o => o.Order).Where(o => o != null).ToArray(),
+            냤.ScalperOrderTool { Order: not null } order => new[] { order.Order },
             _ => Array.Empty<IOrder>()
         };
 

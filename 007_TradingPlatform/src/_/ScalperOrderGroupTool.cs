@@ -25,7 +25,7 @@ namespace 너
         public override bool AllowClose => !낒넑냯.Any(a => !a.AllowClose);
 
         /// <summary>
-        /// Drag is checked only on the children from 낭(), that is, those whose own 낒넎냔 collection
+        /// Drag is checked only on the children from 낭(), that is, those whose own ChildObjects collection
         /// is empty.
         /// </summary>
         public override bool AllowDrag => 낭().All(a => a.AllowDrag);
@@ -38,14 +38,14 @@ namespace 너
                 {
                     new TextComponent
                     {
-                        Text = 낒넎냒.낒냩남.Qty,
+                        Text = ownerRenderer.낒냩남.Qty,
                         PositionIndex = 0,
                         ShowPriority = 2
                     },
 
                     new TextComponent
                     {
-                        Text = 낒넎냒.Symbol.FormatQuantity(낒넑냯?.Sum(a=>a.OrderQty) ?? double.NaN, Application.Instance.NeedDisplayQuantityInLots(낒넎냒.Symbol.SymbolType), false),
+                        Text = ownerRenderer.Symbol.FormatQuantity(낒넑냯?.Sum(a=>a.OrderQty) ?? double.NaN, Application.Instance.NeedDisplayQuantityInLots(ownerRenderer.Symbol.SymbolType), false),
                         PositionIndex = 1,
                         ShowPriority = 4,
                         Separator = true
@@ -63,7 +63,7 @@ namespace 너
                     var orderTool = tool;
 
                     // Only limit orders have a queue position. Tools of type 냤.ScalperSlTpToolBase are skipped.
-                    if (tool is 냤.ScalperSlTpToolBase || orderTool.낒낻냝.OrderType.Behavior != OrderTypeBehavior.Limit)
+                    if (tool is 냤.ScalperSlTpToolBase || orderTool.Order.OrderType.Behavior != OrderTypeBehavior.Limit)
                         continue;
 
                     var queueVolume = orderTool.너();
@@ -78,17 +78,17 @@ namespace 너
                 {
                     // Shows the smallest queue volume, meaning the order nearest the front of the
                     // queue.
-                    var verticalLevel = 낒넎냒.PositionInQueueDisplayingType == TradingPlatform.PresentationLayer.Renderers.Scalper.Model.PositionInQueueDisplayingType.Indicator ? 1 : 0;
+                    var verticalLevel = ownerRenderer.PositionInQueueDisplayingType == TradingPlatform.PresentationLayer.Renderers.Scalper.Model.PositionInQueueDisplayingType.Indicator ? 1 : 0;
                     components.Add(new TextComponent
                     {
-                        Text = 낒넎냒.낒냩남.Queue ?? g.qf.냐(),
+                        Text = ownerRenderer.낒냩남.Queue ?? g.qf.냐(),
                         PositionIndex = 2,
                         ShowPriority = 1,
                         VerticalLevel = verticalLevel,
                     });
                     components.Add(new TextComponent
                     {
-                        Text = 낒넎냒.Symbol.FormatQuantity(minQueueVolume, Application.Instance.NeedDisplayQuantityInLots(낒넎냒.Symbol.SymbolType), false) ?? g.qf.냐(),
+                        Text = ownerRenderer.Symbol.FormatQuantity(minQueueVolume, Application.Instance.NeedDisplayQuantityInLots(ownerRenderer.Symbol.SymbolType), false) ?? g.qf.냐(),
                         PositionIndex = 2,
                         ShowPriority = 3,
                         VerticalLevel = verticalLevel,
@@ -135,8 +135,8 @@ namespace 너
             {
                 // Children without an order cancel themselves at once; the rest are cancelled
                 // together after one confirmation.
-                if (tool.낒낻냝 is not null)
-                    orders.Add(tool.낒낻냝);
+                if (tool.Order is not null)
+                    orders.Add(tool.Order);
                 else
                     tool.낿();
             }
@@ -152,7 +152,7 @@ namespace 너
             }
         }
 
-        public IEnumerable<VisibleObject> 낭() => 낒넑냯.Where(a => !a.낒넎냔.Any()).ToArray();
+        public IEnumerable<VisibleObject> 낭() => 낒넑냯.Where(a => !a.ChildObjects.Any()).ToArray();
 
         private void ConfirmCancel(List<IOrder> orders)
         {
@@ -164,7 +164,7 @@ namespace 너
                 {
                     if (a == MessageBoxResult.Yes)
                     {
-                        var ordersToCancel = 낒넎냒.낿(orders);
+                        var ordersToCancel = ownerRenderer.낿(orders);
                         // Cancellation runs on a background task so the confirmation callback does
                         // not block the UI.
                         Task.Factory.StartNew(() => Core.Instance.AdvancedTradingOperations.CancelOrders(ordersToCancel.OfType<Order>().ToArray(), g.qf.냯냄()));

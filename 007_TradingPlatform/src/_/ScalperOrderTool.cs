@@ -19,13 +19,13 @@ namespace 냤
     /// </summary>
     internal class ScalperOrderTool : 넎.ScalperTradingObjectToolBase
     {
-        public TradingPlatform.BusinessLayer.IOrder 낒낻냝;
+        public TradingPlatform.BusinessLayer.IOrder Order;
         protected TradingPlatform.BusinessLayer.OrderRequestParameters 낒낻냜;
         private readonly bool isMoveAllowedByRules;
 
-        public override string Id => this.낒낻냝.Id;
+        public override string Id => this.Order.Id;
 
-        public virtual double OrderQty => this.낒낻냝.RemainingQuantity;
+        public virtual double OrderQty => this.Order.RemainingQuantity;
 
         public override double ValidPrice
         {
@@ -34,22 +34,22 @@ namespace 냤
                 // Stop, stop-limit and trailing-stop orders sit on the chart at their trigger
                 // price; every other behaviour uses the limit price.
                 double result;
-                switch (this.낒낻냝.OrderType.Behavior)
+                switch (this.Order.OrderType.Behavior)
                 {
                     case OrderTypeBehavior.Stop:
                     case OrderTypeBehavior.StopLimit:
                     case OrderTypeBehavior.TrailingStop:
-                        result = this.낒낻냝.TriggerPrice;
+                        result = this.Order.TriggerPrice;
                         break;
                     default:
-                        result = this.낒낻냝.Price;
+                        result = this.Order.Price;
                         break;
                 }
                 return result;
             }
         }
 
-        internal override TradingPlatform.BusinessLayer.Side? ToolSide => this.낒낻냝.Side;
+        internal override TradingPlatform.BusinessLayer.Side? ToolSide => this.Order.Side;
 
         protected override IEnumerable<TextComponent> ToolInfoText
         {
@@ -59,39 +59,39 @@ namespace 냤
                 {
                     new TextComponent
                     {
-                        Text = this.낒넎냒.낒냩남.ResolveFlag(this.낒낻냝.OrderTypeId),
+                        Text = this.ownerRenderer.낒냩남.ResolveFlag(this.Order.OrderTypeId),
                         PositionIndex = 0u,
                         ShowPriority = 2u
                     }
                 };
                 // This null check comes after the order type text has already dereferenced the
                 // order, so it cannot stop a null order from failing on the line above.
-                if (this.낒낻냝 == null)
+                if (this.Order == null)
                 {
                     return result;
                 }
                 result.Add(new TextComponent
                 {
-                    Text = this.낒낻냝.Symbol.FormatQuantity(this.OrderQty, TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)),
+                    Text = this.Order.Symbol.FormatQuantity(this.OrderQty, TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.Order.Symbol.SymbolType)),
                     PositionIndex = 1u,
                     ShowPriority = 4u,
                     Separator = true
                 });
                 // Queue place is shown only for limit orders and only while a queue calculator is
                 // attached; both the label and the quantity share one vertical level.
-                if (this.낒넎냒.PositionInQueueCalculator != null && this.낒낻냝.OrderType.Behavior == OrderTypeBehavior.Limit)
+                if (this.ownerRenderer.PositionInQueueCalculator != null && this.Order.OrderType.Behavior == OrderTypeBehavior.Limit)
                 {
-                    int verticalLevel = this.낒넎냒.PositionInQueueDisplayingType == TradingPlatform.PresentationLayer.Renderers.Scalper.Model.PositionInQueueDisplayingType.Indicator ? 1 : 0;
+                    int verticalLevel = this.ownerRenderer.PositionInQueueDisplayingType == TradingPlatform.PresentationLayer.Renderers.Scalper.Model.PositionInQueueDisplayingType.Indicator ? 1 : 0;
                     result.Add(new TextComponent
                     {
-                        Text = this.낒넎냒.낒냩남.Queue ?? g.qf.냐(),
+                        Text = this.ownerRenderer.낒냩남.Queue ?? g.qf.냐(),
                         PositionIndex = 2u,
                         ShowPriority = 1u,
                         VerticalLevel = verticalLevel
                     });
                     result.Add(new TextComponent
                     {
-                        Text = this.낒낻냝.Symbol.FormatQuantity(this.낒넎냒.PositionInQueueCalculator.GetVolumeAhead(this.낒낻냝 as TradingPlatform.BusinessLayer.Order), TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)) ?? g.qf.냐(),
+                        Text = this.Order.Symbol.FormatQuantity(this.ownerRenderer.PositionInQueueCalculator.GetVolumeAhead(this.Order as TradingPlatform.BusinessLayer.Order), TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.Order.Symbol.SymbolType)) ?? g.qf.냐(),
                         PositionIndex = 3u,
                         ShowPriority = 3u,
                         VerticalLevel = verticalLevel,
@@ -105,12 +105,12 @@ namespace 냤
         public ScalperOrderTool(TradingPlatform.BusinessLayer.IOrder order, TradingObjectsRendererBase owner)
             : base(owner)
         {
-            this.낒낻냝 = order;
+            this.Order = order;
             this.OnThemeChanged();
             // Move permission from the rules manager is checked once, here, for account, symbol
             // and order type together. Both rule checks must return Allowed; a rule change after
             // construction is not picked up.
-            this.isMoveAllowedByRules = this.낒낻냝 != null && TradingPlatform.BusinessLayer.Core.Instance.RulesManager.IsAllowed(g.qf.낤넌(), this.낒낻냝.Account, this.낒낻냝.Symbol, this.낒낻냝.OrderType).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed && TradingPlatform.BusinessLayer.Core.Instance.RulesManager.IsAllowed(g.qf.낤낰(), this.낒낻냝.Account, this.낒낻냝.Symbol, this.낒낻냝.OrderType).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
+            this.isMoveAllowedByRules = this.Order != null && TradingPlatform.BusinessLayer.Core.Instance.RulesManager.IsAllowed(g.qf.낤넌(), this.Order.Account, this.Order.Symbol, this.Order.OrderType).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed && TradingPlatform.BusinessLayer.Core.Instance.RulesManager.IsAllowed(g.qf.낤낰(), this.Order.Account, this.Order.Symbol, this.Order.OrderType).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
         }
 
         public override bool AllowDrag
@@ -123,7 +123,7 @@ namespace 냤
                 {
                     return false;
                 }
-                if (!this.낒넎냒.IsMouseTraidingOn)
+                if (!this.ownerRenderer.IsMouseTraidingOn)
                 {
                     return false;
                 }
@@ -133,7 +133,7 @@ namespace 냤
                 }
                 return TradingPlatform.BusinessLayer.TradingOperations.IsAllowed(TradingPlatform.BusinessLayer.TradingOperation.After_MoveOrder, new TradingPlatform.BusinessLayer.TradingOperationParameters
                 {
-                    Order = this.낒낻냝
+                    Order = this.Order
                 }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
             }
         }
@@ -142,13 +142,13 @@ namespace 냤
         {
             get
             {
-                if (!this.낒넎냒.IsMouseTraidingOn)
+                if (!this.ownerRenderer.IsMouseTraidingOn)
                 {
                     return false;
                 }
                 return TradingPlatform.BusinessLayer.TradingOperations.IsAllowed(TradingPlatform.BusinessLayer.TradingOperation.After_CancelOrder, new TradingPlatform.BusinessLayer.TradingOperationParameters
                 {
-                    Order = this.낒낻냝
+                    Order = this.Order
                 }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
             }
         }
@@ -165,17 +165,17 @@ namespace 냤
                 {
                     return false;
                 }
-                if (!this.낒넎냒.IsMouseTraidingOn)
+                if (!this.ownerRenderer.IsMouseTraidingOn)
                 {
                     return false;
                 }
-                if (!this.낒넎냒.AllowNewSLTP)
+                if (!this.ownerRenderer.AllowNewSLTP)
                 {
                     return false;
                 }
                 return TradingPlatform.BusinessLayer.TradingOperations.IsOrderTpAllowed(new TradingPlatform.BusinessLayer.TradingOperationParameters
                 {
-                    Order = this.낒낻냝
+                    Order = this.Order
                 }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
             }
         }
@@ -188,24 +188,24 @@ namespace 냤
                 {
                     return false;
                 }
-                if (!this.낒넎냒.IsMouseTraidingOn)
+                if (!this.ownerRenderer.IsMouseTraidingOn)
                 {
                     return false;
                 }
-                if (!this.낒넎냒.AllowNewSLTP)
+                if (!this.ownerRenderer.AllowNewSLTP)
                 {
                     return false;
                 }
                 return TradingPlatform.BusinessLayer.TradingOperations.IsOrderSlAllowed(new TradingPlatform.BusinessLayer.TradingOperationParameters
                 {
-                    Order = this.낒낻냝
+                    Order = this.Order
                 }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
             }
         }
 
-        protected override bool AlreadyHasTp => this.낒낻냝.TakeProfit != null;
+        protected override bool AlreadyHasTp => this.Order.TakeProfit != null;
 
-        protected override bool AlreadyHasSl => this.낒낻냝.StopLoss != null;
+        protected override bool AlreadyHasSl => this.Order.StopLoss != null;
 
         public override 난.VisibleObject 낿(난.VisibleObject other)
         {
@@ -217,7 +217,7 @@ namespace 냤
                 {
                     return other;
                 }
-                var orderGroup = new global::너.ScalperOrderGroupTool(this.낒넎냒);
+                var orderGroup = new global::너.ScalperOrderGroupTool(this.ownerRenderer);
                 ((난.VisibleObject)orderGroup).낿(other);
                 ((난.VisibleObject)orderGroup).낿(this);
                 orderGroup.OnThemeChanged();
@@ -225,7 +225,7 @@ namespace 냤
             }
             if (other is ScalperPositionTool)
             {
-                var mixedGroup = new 냣.냣넆(this.낒넎냒);
+                var mixedGroup = new 냣.냣넆(this.ownerRenderer);
                 mixedGroup.낿(other);
                 mixedGroup.낿(this);
                 return mixedGroup;
@@ -247,8 +247,8 @@ namespace 냤
             // children snap back to their current prices and nothing is sent.
             if (double.IsNaN(draggedPrice))
             {
-                this.낒넎냒.낿(this.ValidPrice, this);
-                foreach (난.VisibleObject child in this.낒넎냔)
+                this.ownerRenderer.낿(this.ValidPrice, this);
+                foreach (난.VisibleObject child in this.ChildObjects)
                 {
                     child.CurrentDraggedPrice = double.NaN;
                     ((냣.IDraggableObject)child).낒();
@@ -258,10 +258,10 @@ namespace 냤
             // From here until the confirm action clears it, PendingModify keeps further drags and
             // SL/TP edits disabled.
             this.PendingModify = true;
-            this.낒넎냒.낿(draggedPrice, this);
-            foreach (난.VisibleObject child in this.낒넎냔)
+            this.ownerRenderer.낿(draggedPrice, this);
+            foreach (난.VisibleObject child in this.ChildObjects)
             {
-                (this.낒넎냒.낒냩난 ?? this.낒넎냒).낿(child.CurrentDraggedPrice, child);
+                (this.ownerRenderer.낒냩난 ?? this.ownerRenderer).낿(child.CurrentDraggedPrice, child);
             }
             Action confirmAction = () =>
             {
@@ -273,15 +273,15 @@ namespace 냤
                 }
                 // After a cancelled confirmation or a finished modify, the tool is put back at its
                 // valid price. That is the order's price once the modify has gone through.
-                if (double.IsNaN(draggedPrice) || this.낒넎냒.낒(draggedPrice, this))
+                if (double.IsNaN(draggedPrice) || this.ownerRenderer.낒(draggedPrice, this))
                 {
-                    this.낒넎냒.낿(this.ValidPrice, this);
+                    this.ownerRenderer.낿(this.ValidPrice, this);
                     this.PendingModify = false;
                 }
                 this.CurrentDraggedPrice = double.NaN;
-                foreach (난.VisibleObject child in this.낒넎냔)
+                foreach (난.VisibleObject child in this.ChildObjects)
                 {
-                    (this.낒넎냒.낒냩난 ?? this.낒넎냒).낒(child.CurrentDraggedPrice, child);
+                    (this.ownerRenderer.낒냩난 ?? this.ownerRenderer).낒(child.CurrentDraggedPrice, child);
                     child.CurrentDraggedPrice = double.NaN;
                     child.ParentDraggedPrice = double.NaN;
                     ((냣.IDraggableObject)child).낒();
@@ -307,24 +307,24 @@ namespace 냤
                 confirmAction();
             };
             var previousPrice = 0.0;
-            symbol = this.낒낻냝.Symbol;
-            modifyOrderParams = new TradingPlatform.BusinessLayer.ModifyOrderRequestParameters(this.낒낻냝)
+            symbol = this.Order.Symbol;
+            modifyOrderParams = new TradingPlatform.BusinessLayer.ModifyOrderRequestParameters(this.Order)
             {
-                SendingSource = this.낒넎냒.SourceTitle
+                SendingSource = this.ownerRenderer.SourceTitle
             };
-            switch (this.낒낻냝.OrderType.Behavior)
+            switch (this.Order.OrderType.Behavior)
             {
                 case TradingPlatform.BusinessLayer.OrderTypeBehavior.Stop:
                     modifyOrderParams.TriggerPrice = draggedPrice;
-                    previousPrice = this.낒낻냝.TriggerPrice;
+                    previousPrice = this.Order.TriggerPrice;
                     break;
                 case TradingPlatform.BusinessLayer.OrderTypeBehavior.TrailingStop:
                     modifyOrderParams.TriggerPrice = draggedPrice;
                     // The trail offset is counted in ticks from the current ask for buys and up to
                     // the current bid for sells, because the trigger is moved to the dragged
                     // price.
-                    modifyOrderParams.TrailOffset = (this.낒낻냝.Side == TradingPlatform.BusinessLayer.Side.Buy) ? (symbol.CalculateTicks(symbol.Ask, draggedPrice)) : (symbol.CalculateTicks(draggedPrice, symbol.Bid));
-                    previousPrice = this.낒낻냝.TriggerPrice;
+                    modifyOrderParams.TrailOffset = (this.Order.Side == TradingPlatform.BusinessLayer.Side.Buy) ? (symbol.CalculateTicks(symbol.Ask, draggedPrice)) : (symbol.CalculateTicks(draggedPrice, symbol.Bid));
+                    previousPrice = this.Order.TriggerPrice;
                     break;
                 case TradingPlatform.BusinessLayer.OrderTypeBehavior.StopLimit:
                     {
@@ -333,12 +333,12 @@ namespace 냤
                         var range = modifyOrderParams.Price - modifyOrderParams.TriggerPrice;
                         modifyOrderParams.TriggerPrice = draggedPrice;
                         modifyOrderParams.Price = draggedPrice + range;
-                        previousPrice = this.낒낻냝.TriggerPrice;
+                        previousPrice = this.Order.TriggerPrice;
                         break;
                     }
                 default:
                     modifyOrderParams.Price = draggedPrice;
-                    previousPrice = this.낒낻냝.Price;
+                    previousPrice = this.Order.Price;
                     break;
             }
 
@@ -346,17 +346,17 @@ namespace 냤
             // moved, so their distance from the entry stays the same. Example: order moved 100→102
             // (20 ticks of 0.1), TP 110 becomes 112. Offset-based SL/TP are left as they are,
             // since they follow the order already.
-            if (this.낒낻냝.TakeProfit != null && this.낒낻냝.TakeProfit.PriceMeasurement == TradingPlatform.BusinessLayer.PriceMeasurement.Absolute)
+            if (this.Order.TakeProfit != null && this.Order.TakeProfit.PriceMeasurement == TradingPlatform.BusinessLayer.PriceMeasurement.Absolute)
             {
                 var newPriceDistanceInTicks = symbol.CalculateTicks(previousPrice, draggedPrice);
-                var newTakeProfitPrice = symbol.CalculatePrice(this.낒낻냝.TakeProfit.Price, newPriceDistanceInTicks);
+                var newTakeProfitPrice = symbol.CalculatePrice(this.Order.TakeProfit.Price, newPriceDistanceInTicks);
                 modifyOrderParams.TakeProfit = TradingPlatform.BusinessLayer.SlTpHolder.CreateTP(newTakeProfitPrice, TradingPlatform.BusinessLayer.PriceMeasurement.Absolute);
             }
 
-            if (this.낒낻냝.StopLoss != null && this.낒낻냝.StopLoss.PriceMeasurement == TradingPlatform.BusinessLayer.PriceMeasurement.Absolute)
+            if (this.Order.StopLoss != null && this.Order.StopLoss.PriceMeasurement == TradingPlatform.BusinessLayer.PriceMeasurement.Absolute)
             {
                 var newPriceDistanceInTicks = symbol.CalculateTicks(previousPrice, draggedPrice);
-                var newStopLossPrice = symbol.CalculatePrice(this.낒낻냝.StopLoss.Price, newPriceDistanceInTicks);
+                var newStopLossPrice = symbol.CalculatePrice(this.Order.StopLoss.Price, newPriceDistanceInTicks);
                 modifyOrderParams.StopLoss = TradingPlatform.BusinessLayer.SlTpHolder.CreateSL(newStopLossPrice, TradingPlatform.BusinessLayer.PriceMeasurement.Absolute);
             }
 
@@ -383,12 +383,12 @@ namespace 냤
             // Set before the dialog is shown so the tool cannot be dragged while a cancel is
             // pending. A No answer clears it.
             this.PendingModify = true;
-            var cancelMessage = this.낒낻냝.OrderType.GetCancelConfirmMessage(new TradingPlatform.BusinessLayer.CancelOrderRequestParameters
+            var cancelMessage = this.Order.OrderType.GetCancelConfirmMessage(new TradingPlatform.BusinessLayer.CancelOrderRequestParameters
             {
-                Order = this.낒낻냝 as TradingPlatform.BusinessLayer.Order
+                Order = this.Order as TradingPlatform.BusinessLayer.Order
             }, new FormatSettings
             {
-                DisplayQuantityInLots = TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.낒낻냝.Symbol.SymbolType)
+                DisplayQuantityInLots = TradingPlatform.PresentationLayer.Plugins.Application.Instance.NeedDisplayQuantityInLots(this.Order.Symbol.SymbolType)
             });
             var notificator = TradingPlatform.PresentationLayer.Plugins.Application.Instance.Notifications;
             string confirmMessage = cancelMessage;
@@ -402,8 +402,8 @@ namespace 냤
             var command = new ApplicationCommandOpenPlugin
             {
                 Name = g.qf.낤냡(),
-                Parameters = new PluginParameters(g.qf.낽(), this.낒낻냝),
-                Marker = g.qf.낤낙() + this.낒낻냝.Id
+                Parameters = new PluginParameters(g.qf.낽(), this.Order),
+                Marker = g.qf.낤낙() + this.Order.Id
             };
             TradingPlatform.PresentationLayer.Plugins.Application.Instance.SendCommand(command);
         }
@@ -413,54 +413,54 @@ namespace 냤
             // With no linked owner, the SL tool attaches straight to this order. With one, a fake
             // tool on this owner mirrors a real tool on the linked owner, which is the one that
             // refers back to this order.
-            if (this.낒넎냒.낒냩난 == null)
+            if (this.ownerRenderer.낒냩난 == null)
             {
-                return new ScalperStopLossTool(null, this.낒낻냝, this.낒넎냒)
+                return new ScalperStopLossTool(null, this.Order, this.ownerRenderer)
                 {
-                    낒넎넃 =
+                    LinkedObjects =
                     {
                         this
                     }
                 };
             }
-            var linkedTool = new ScalperStopLossTool(null, this.낒낻냝, this.낒넎냒.낒냩난);
-            var fakeTool = new ScalperStopLossTool(null, this.낒낻냝, this.낒넎냒)
+            var linkedTool = new ScalperStopLossTool(null, this.Order, this.ownerRenderer.낒냩난);
+            var fakeTool = new ScalperStopLossTool(null, this.Order, this.ownerRenderer)
             {
                 Fake = true
             };
-            fakeTool.낒넎넃.Add(linkedTool);
-            fakeTool.낒넎냔.Add(linkedTool);
-            linkedTool.낒넎넃.Add(this);
+            fakeTool.LinkedObjects.Add(linkedTool);
+            fakeTool.ChildObjects.Add(linkedTool);
+            linkedTool.LinkedObjects.Add(this);
             return fakeTool;
         }
 
         protected override 난.VisibleObject 냯()
         {
-            if (this.낒넎냒.낒냩난 == null)
+            if (this.ownerRenderer.낒냩난 == null)
             {
-                return new ScalperTakeProfitTool(null, this.낒낻냝, this.낒넎냒)
+                return new ScalperTakeProfitTool(null, this.Order, this.ownerRenderer)
                 {
-                    낒넎넃 =
+                    LinkedObjects =
                     {
                         this
                     }
                 };
             }
-            var linkedTool = new ScalperTakeProfitTool(null, this.낒낻냝, this.낒넎냒.낒냩난);
-            var fakeTool = new ScalperTakeProfitTool(null, this.낒낻냝, this.낒넎냒)
+            var linkedTool = new ScalperTakeProfitTool(null, this.Order, this.ownerRenderer.낒냩난);
+            var fakeTool = new ScalperTakeProfitTool(null, this.Order, this.ownerRenderer)
             {
                 Fake = true
             };
-            fakeTool.낒넎넃.Add(linkedTool);
-            fakeTool.낒넎냔.Add(linkedTool);
-            linkedTool.낒넎넃.Add(this);
+            fakeTool.LinkedObjects.Add(linkedTool);
+            fakeTool.ChildObjects.Add(linkedTool);
+            linkedTool.LinkedObjects.Add(this);
             return fakeTool;
         }
 
         /// <summary>
         /// NaN when there is no owner or no queue calculator.
         /// </summary>
-        public double 너() => !(this.낒넎냒 is { PositionInQueueCalculator: not null }) ? (double.NaN) : (this.낒넎냒.PositionInQueueCalculator.GetVolumeAhead(this.낒낻냝 as TradingPlatform.BusinessLayer.Order));
+        public double 너() => !(this.ownerRenderer is { PositionInQueueCalculator: not null }) ? (double.NaN) : (this.ownerRenderer.PositionInQueueCalculator.GetVolumeAhead(this.Order as TradingPlatform.BusinessLayer.Order));
 
         private void OnCancelConfirmation(TradingPlatform.PresentationLayer.Plugins.MessageBoxResult result)
         {
@@ -487,7 +487,7 @@ namespace 냤
             var core = TradingPlatform.BusinessLayer.Core.Instance;
             var param = new TradingPlatform.BusinessLayer.CancelOrderRequestParameters
             {
-                Order = this.낒낻냝 as TradingPlatform.BusinessLayer.Order
+                Order = this.Order as TradingPlatform.BusinessLayer.Order
             };
             param.SendingSource = g.qf.냋넄();
             return core.CancelOrder(param);

@@ -101,10 +101,10 @@ namespace 너
             {
                 return;
             }
-            var positions = this.낒넑냯.Select(tool => tool.낒낻냁).ToList();
+            var positions = this.낒넑냯.Select(tool => tool.Position).ToList();
             // Positions are closed one at a time in the owner's sort order, each for its full
             // quantity. Results are not checked, so one failure does not stop the rest.
-            positions.Sort(this.낒넎냒.냕());
+            positions.Sort(this.ownerRenderer.냕());
             Task.Run(delegate
             {
                 foreach (TradingPlatform.BusinessLayer.Position position in positions)

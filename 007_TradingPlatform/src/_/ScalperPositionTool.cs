@@ -12,19 +12,19 @@ namespace 냤
     /// </summary>
     internal class ScalperPositionTool : 넎.ScalperTradingObjectToolBase
     {
-        public TradingPlatform.BusinessLayer.Position 낒낻냁;
-        public override string Id => this.낒낻냁.Id;
+        public TradingPlatform.BusinessLayer.Position Position;
+        public override string Id => this.Position.Id;
 
-        public override double ValidPrice => this.낒낻냁.OpenPrice;
+        public override double ValidPrice => this.Position.OpenPrice;
 
-        internal override TradingPlatform.BusinessLayer.Side? ToolSide => this.낒낻냁.Side;
+        internal override TradingPlatform.BusinessLayer.Side? ToolSide => this.Position.Side;
 
         protected override IEnumerable<TextComponent> ToolInfoText
         {
             get
             {
                 var result = new List<TextComponent>();
-                if (this.낒낻냁 == null)
+                if (this.Position == null)
                 {
                     return result;
                 }
@@ -41,19 +41,19 @@ namespace 냤
             }
         }
 
-        public TradingPlatform.BusinessLayer.PnLItem SettlementProfit => (this.낒낻냁.NetPnL == null) ? (this.낒낻냁.GrossPnL) : (this.낒낻냁.NetPnL);
+        public TradingPlatform.BusinessLayer.PnLItem SettlementProfit => (this.Position.NetPnL == null) ? (this.Position.GrossPnL) : (this.Position.NetPnL);
 
         public override bool AllowClose
         {
             get
             {
-                if (!this.낒넎냒.IsMouseTraidingOn)
+                if (!this.ownerRenderer.IsMouseTraidingOn)
                 {
                     return false;
                 }
                 return TradingPlatform.BusinessLayer.TradingOperations.IsAllowed(TradingPlatform.BusinessLayer.TradingOperation.After_ClosePosition, new TradingPlatform.BusinessLayer.TradingOperationParameters
                 {
-                    Position = this.낒낻냁
+                    Position = this.Position
                 }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
             }
         }
@@ -62,19 +62,19 @@ namespace 냤
         {
             get
             {
-                if (!this.낒넎냒.IsMouseTraidingOn)
+                if (!this.ownerRenderer.IsMouseTraidingOn)
                 {
                     return false;
                 }
                 // SL/TP cannot be attached when either the symbol or the account uses broker
                 // netting.
-                if (this.낒낻냁.Symbol.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker || this.낒낻냁.Account.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker)
+                if (this.Position.Symbol.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker || this.Position.Account.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker)
                 {
                     return false;
                 }
                 return TradingPlatform.BusinessLayer.TradingOperations.IsOrderTpAllowed(new TradingPlatform.BusinessLayer.TradingOperationParameters
                 {
-                    Position = this.낒낻냁
+                    Position = this.Position
                 }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
             }
         }
@@ -83,17 +83,17 @@ namespace 냤
         {
             get
             {
-                if (!this.낒넎냒.IsMouseTraidingOn)
+                if (!this.ownerRenderer.IsMouseTraidingOn)
                 {
                     return false;
                 }
-                if (this.낒낻냁.Symbol.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker || this.낒낻냁.Account.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker)
+                if (this.Position.Symbol.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker || this.Position.Account.NettingType == TradingPlatform.BusinessLayer.NettingType.Broker)
                 {
                     return false;
                 }
                 return TradingPlatform.BusinessLayer.TradingOperations.IsOrderSlAllowed(new TradingPlatform.BusinessLayer.TradingOperationParameters
                 {
-                    Position = this.낒낻냁
+                    Position = this.Position
                 }).Status == TradingPlatform.BusinessLayer.TradingOperationStatus.Allowed;
             }
         }
@@ -101,14 +101,14 @@ namespace 냤
         /// <summary>
         /// Null-safe here, unlike Id and ToolSide, which need a position.
         /// </summary>
-        protected override bool AlreadyHasTp => this.낒낻냁?.TakeProfit != null;
+        protected override bool AlreadyHasTp => this.Position?.TakeProfit != null;
 
-        protected override bool AlreadyHasSl => this.낒낻냁?.StopLoss != null;
+        protected override bool AlreadyHasSl => this.Position?.StopLoss != null;
 
         public ScalperPositionTool(TradingPlatform.BusinessLayer.Position position, TradingObjectsRendererBase owner)
             : base(owner)
         {
-            this.낒낻냁 = position;
+            this.Position = position;
             this.OnThemeChanged();
         }
 
@@ -116,7 +116,7 @@ namespace 냤
         {
             if (other is ScalperOrderTool)
             {
-                var mixedGroup = new 냣.냣넆(this.낒넎냒);
+                var mixedGroup = new 냣.냣넆(this.ownerRenderer);
                 mixedGroup.낿(other);
                 mixedGroup.낿(this);
                 return mixedGroup;
@@ -125,11 +125,11 @@ namespace 냤
             {
                 // Two tools for the same position collapse to the other one instead of making a
                 // group.
-                if (this.낒낻냁.Id == otherPosition.낒낻냁.Id)
+                if (this.Position.Id == otherPosition.Position.Id)
                 {
                     return other;
                 }
-                var positionGroup = new 너.ScalperPositionGroupTool(this.낒넎냒);
+                var positionGroup = new 너.ScalperPositionGroupTool(this.ownerRenderer);
                 ((난.VisibleObject)positionGroup).낿(other);
                 ((난.VisibleObject)positionGroup).낿(this);
                 return positionGroup;
@@ -148,8 +148,8 @@ namespace 냤
             var command = new ApplicationCommandOpenPlugin
             {
                 Name = g.qf.낤냣(),
-                Parameters = new PluginParameters(g.qf.낽(), this.낒낻냁),
-                Marker = g.qf.냋냮() + this.낒낻냁.Id
+                Parameters = new PluginParameters(g.qf.낽(), this.Position),
+                Marker = g.qf.냋냮() + this.Position.Id
             };
             TradingPlatform.PresentationLayer.Plugins.Application.Instance.SendCommand(command);
         }
@@ -158,27 +158,27 @@ namespace 냤
         {
             // Unlike orders, this always uses the linked owner, which is assumed to be non-null.
             // The fake tool here mirrors the linked tool.
-            var linkedTool = new ScalperStopLossTool(null, this.낒낻냁, this.낒넎냒.낒냩난);
-            var fakeTool = new ScalperStopLossTool(null, this.낒낻냁, this.낒넎냒)
+            var linkedTool = new ScalperStopLossTool(null, this.Position, this.ownerRenderer.낒냩난);
+            var fakeTool = new ScalperStopLossTool(null, this.Position, this.ownerRenderer)
             {
                 Fake = true
             };
-            fakeTool.낒넎넃.Add(linkedTool);
-            fakeTool.낒넎냔.Add(linkedTool);
-            linkedTool.낒넎넃.Add(this);
+            fakeTool.LinkedObjects.Add(linkedTool);
+            fakeTool.ChildObjects.Add(linkedTool);
+            linkedTool.LinkedObjects.Add(this);
             return fakeTool;
         }
 
         protected override 난.VisibleObject 냯()
         {
-            var linkedTool = new ScalperTakeProfitTool(null, this.낒낻냁, this.낒넎냒.낒냩난);
-            var fakeTool = new ScalperTakeProfitTool(null, this.낒낻냁, this.낒넎냒)
+            var linkedTool = new ScalperTakeProfitTool(null, this.Position, this.ownerRenderer.낒냩난);
+            var fakeTool = new ScalperTakeProfitTool(null, this.Position, this.ownerRenderer)
             {
                 Fake = true
             };
-            fakeTool.낒넎넃.Add(linkedTool);
-            fakeTool.낒넎냔.Add(linkedTool);
-            linkedTool.낒넎넃.Add(this);
+            fakeTool.LinkedObjects.Add(linkedTool);
+            fakeTool.ChildObjects.Add(linkedTool);
+            linkedTool.LinkedObjects.Add(this);
             return fakeTool;
         }
     }

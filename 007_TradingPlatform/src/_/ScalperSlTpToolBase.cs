@@ -58,7 +58,7 @@ namespace 냤
 		{
 			get
 			{
-				if (!낒넎냒.IsMouseTraidingOn)
+				if (!ownerRenderer.IsMouseTraidingOn)
 				{
 					return false;
 				}
@@ -67,7 +67,7 @@ namespace 냤
 					return false;
 				}
 				AllowedResult allowedResult;
-				if (base.낒낻냝 == null)
+				if (base.Order == null)
 				{
 					if (ParentOrder == null)
 					{
@@ -85,7 +85,7 @@ namespace 냤
 				{
 					TradingOperationParameters parameters = new TradingOperationParameters
 					{
-						Order = base.낒낻냝
+						Order = base.Order
 					};
 					allowedResult = TradingOperations.IsAllowed(TradingOperation.ModifyOrder, parameters);
 				}
@@ -102,7 +102,7 @@ namespace 냤
 		{
 			get
 			{
-				if (!낒넎냒.IsMouseTraidingOn)
+				if (!ownerRenderer.IsMouseTraidingOn)
 				{
 					return false;
 				}
@@ -111,7 +111,7 @@ namespace 냤
 					return true;
 				}
 				AllowedResult allowedResult = null;
-				IOrder order = (base.낒낻냝 as IOrder) ?? ParentOrder;
+				IOrder order = (base.Order as IOrder) ?? ParentOrder;
 				if (order != null)
 				{
 					if (order.StopLossItems.Length > 1 || order.TakeProfitItems.Length > 1)
@@ -136,7 +136,7 @@ namespace 냤
 		{
 			get
 			{
-				string text = ((ITradingObject)base.낒낻냝)?.Id;
+				string text = ((ITradingObject)base.Order)?.Id;
 				if (text == null)
 				{
 					string id = ParentOrderPositionBase.Id;
@@ -155,9 +155,9 @@ namespace 냤
 		{
 			get
 			{
-				if (base.낒낻냝 != null)
+				if (base.Order != null)
 				{
-					return ((ITradingObject)base.낒낻냝).Side;
+					return ((ITradingObject)base.Order).Side;
 				}
 				if (ParentOrder != null)
 				{
@@ -251,7 +251,7 @@ namespace 냤
 			}
 		}
 
-		public override double OrderQty => ((base.낒낻냝 as IOrder) ?? ParentOrder)?.RemainingQuantity ?? 0.0;
+		public override double OrderQty => ((base.Order as IOrder) ?? ParentOrder)?.RemainingQuantity ?? 0.0;
 
 		public ScalperSlTpToolBase(IOrder order, ITradingObject parent, TradingObjectsRendererBase owner, int holderIndex = 0)
 			: base(order, owner)
@@ -351,9 +351,9 @@ namespace 냤
 			// theme set gives Color.Empty.
 			Color baseColor = ToolSide switch
 			{
-				Side.Buy => 낒넎냒.낒냩냄?.Color3 ?? Color.Empty, 
-				Side.Sell => 낒넎냒.낒냩냋?.Color3 ?? Color.Empty, 
-				_ => 낒넎냒.낒냩낟?.Color3 ?? Color.Empty, 
+				Side.Buy => ownerRenderer.낒냩냄?.Color3 ?? Color.Empty, 
+				Side.Sell => ownerRenderer.낒냩냋?.Color3 ?? Color.Empty, 
+				_ => ownerRenderer.낒냩낟?.Color3 ?? Color.Empty, 
 			};
 			// Alpha rises 25, 50, 150, 255 for the faint fill, hover fill, idle glyph and hover
 			// glyph.
@@ -373,13 +373,13 @@ namespace 냤
 			switch (ToolSide)
 			{
 			case Side.Buy:
-				baseColor2 = 낒넎냒.낒냩냄?.Color4 ?? Color.Empty;
+				baseColor2 = ownerRenderer.낒냩냄?.Color4 ?? Color.Empty;
 				break;
 			case Side.Sell:
-				baseColor2 = 낒넎냒.낒냩냋?.Color4 ?? Color.Empty;
+				baseColor2 = ownerRenderer.낒냩냋?.Color4 ?? Color.Empty;
 				break;
 			default:
-				baseColor2 = 낒넎냒.낒냩낟?.Color4 ?? Color.Empty;
+				baseColor2 = ownerRenderer.낒냩낟?.Color4 ?? Color.Empty;
 				break;
 			}
 			낒넎냃 = new SolidBrush(baseColor2);

@@ -32,9 +32,9 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 		get
 		{
 			// A live stop order takes priority over the stop that belongs to the parent order.
-			if (낒낻냝 is not null )
+			if (Order is not null )
 			{
-				return 낒낻냝.TriggerPrice;
+				return Order.TriggerPrice;
 			}
 			if( ParentOrder != null && ParentOrder.StopLoss is not null )
 			{
@@ -70,7 +70,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 	{
 		get
 		{
-			IOrder r = 낒낻냝 ?? ParentOrder;
+			IOrder r = Order ?? ParentOrder;
 			// A per-item quantity is used only when the order holds more than one stop item.
 			// Otherwise the marker shows the whole remaining quantity.
 			if (r is not null && r.StopLossItems.Length > 1 )
@@ -108,7 +108,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 		get
 		{
 			List<TextComponent> r = new List<TextComponent>();
-			r.Add(new TextComponent() { Text = 낒넎냒.낒냩남.SL, PositionIndex = 0, ShowPriority = 2 });
+			r.Add(new TextComponent() { Text = ownerRenderer.낒냩남.SL, PositionIndex = 0, ShowPriority = 2 });
 			if( ParentOrderPositionBase is null )
 			{
 				r.Add(new TextComponent() { Text = OnpaStrings.ErrNoInfo, PositionIndex = 1, ShowPriority = 0 });
@@ -160,7 +160,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 				offset = 0.0;
 			}
 			r.Add(new TextComponent() { Text = offset.ToString(넓.냶()), PositionIndex = 1, ShowPriority = 1 });
-			r.Add(new TextComponent() { Text = TradingPlatform.PresentationLayer.Renderers.Helpers.Level1ValueFormatter.OffsetMode == OffsetModeView.Points ? 낒넎냒.낒냩남.Points : 낒넎냒.낒냩남.Ticks, PositionIndex = 2, ShowPriority = 0 });
+			r.Add(new TextComponent() { Text = TradingPlatform.PresentationLayer.Renderers.Helpers.Level1ValueFormatter.OffsetMode == OffsetModeView.Points ? ownerRenderer.낒냩남.Points : ownerRenderer.낒냩남.Ticks, PositionIndex = 2, ShowPriority = 0 });
 			return r;
 		}
 	}
@@ -169,9 +169,9 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 	{
 		get
 		{
-			if (낒낻냝 is not null )
+			if (Order is not null )
 			{
-				return 낒낻냝.OrderType.Behavior == OrderTypeBehavior.TrailingStop;
+				return Order.OrderType.Behavior == OrderTypeBehavior.TrailingStop;
 			}
 			return ParentOrder is not null && ParentOrder.StopLoss is not null && ParentOrder.StopLoss.IsTrailing;
 		}
@@ -210,11 +210,11 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 			PendingModify = true;
 			if ( !double.IsNaN(p))
 			{
-				낒넎냒.낿(p, this);
+				ownerRenderer.낿(p, this);
 			}
 			if (ParentOrder is not null )
 			{
-				ModifyOrderRequestParameters p0 = new ModifyOrderRequestParameters(ParentOrder) { SendingSource = 낒넎냒.SourceTitle };
+				ModifyOrderRequestParameters p0 = new ModifyOrderRequestParameters(ParentOrder) { SendingSource = ownerRenderer.SourceTitle };
 				if (ParentOrder.StopLoss is null)
 				{
 					// A new stop on an order only removes the dragged mark when it is rejected. An
@@ -223,7 +223,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 					{
 						if (!double.IsNaN(p))
 						{
-							낒넎냒.낒(p, this);
+							ownerRenderer.낒(p, this);
 						}
 					};
 					// An invalid price never reaches the confirmation dialog. The restore action
@@ -252,9 +252,9 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 				{
 					낒냁냩 = () =>
 					{
-						if (double.IsNaN(p) || 낒넎냒.낒(p, this))
+						if (double.IsNaN(p) || ownerRenderer.낒(p, this))
 						{
-							낒넎냒.낿(ValidPrice, this);
+							ownerRenderer.낿(ValidPrice, this);
 							PendingModify = false;
 						}
 					};
@@ -277,13 +277,13 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 				낒낻냜 = p0;
 				Application.Instance.Notifications.ShowConfirmation(냭(), 낿, OnpaStrings.ConfirmSLMoving);
 			}
-			else if( 낒낻냝 is not null )
+			else if( Order is not null )
 			{
 				낒냁냩 = () =>
 				{
-					if (double.IsNaN(p) || 낒넎냒.낒(p, this))
+					if (double.IsNaN(p) || ownerRenderer.낒(p, this))
 					{
-						낒넎냒.낿(ValidPrice, this);
+						ownerRenderer.낿(ValidPrice, this);
 						PendingModify = false;
 					}
 				};
@@ -292,15 +292,15 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 					낒냁냩();
 					return;
 				}
-				ModifyOrderRequestParameters p0 = new ModifyOrderRequestParameters(낒낻냝) { SendingSource = 낒넎냒.SourceTitle };
+				ModifyOrderRequestParameters p0 = new ModifyOrderRequestParameters(Order) { SendingSource = ownerRenderer.SourceTitle };
 				if (IsTrailingStop)
 				{
 					// A trailing order moves by changing its trail offset, taken from the parent
 					// price or the position's current price. A plain stop moves by changing its
 					// trigger price.
 					double op = ParentOrder?.Price ?? ParentPosition.CurrentPrice;
-					decimal offs = (decimal)global::너.너냼.낒( 낒낻냝.Symbol, op, (decimal)( CurrentDraggedPrice - op), true);
-					p0.TrailOffset = 낒낻냝.Symbol.RoundPriceToTickSize((double)offs);
+					decimal offs = (decimal)global::너.너냼.낒( Order.Symbol, op, (decimal)( CurrentDraggedPrice - op), true);
+					p0.TrailOffset = Order.Symbol.RoundPriceToTickSize((double)offs);
 				}
 				else
 				{
@@ -315,7 +315,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 				{
 					if (!double.IsNaN(p))
 					{
-						낒넎냒.낒(p, this);
+						ownerRenderer.낒(p, this);
 					}
 				};
 				if (!this.낿(p))
@@ -334,7 +334,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 					Side = ParentPosition.Side == Side.Buy ? Side.Sell : Side.Buy,
 					OrderTypeId = 넓.낒냣(),
 					TriggerPrice = p,
-					SendingSource = 낒넎냒.SourceTitle
+					SendingSource = ownerRenderer.SourceTitle
 				};
 				낒낻냜 = p0;
 				Application.Instance.Notifications.ShowConfirmation(냭(), 낿, 넓.낒너());
@@ -371,7 +371,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 			Application.Instance.Notifications.ShowConfirmation(p.OrderType?.GetConfirmMessage(p, new FormatSettings() { DisplayQuantityInLots = Application.Instance.NeedDisplayQuantityInLots(p.Symbol.SymbolType) }), pc, OnpaStrings.ConfirmSLMoving);
 			return;
 		}
-		if( 낒낻냝 is not null )
+		if( Order is not null )
 		{
 			base.낿();
 		}
@@ -379,7 +379,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 
 	public override 난.VisibleObject 낿(Point location, int value)
 	{
-		if (!낒넎냒.IsMouseTraidingOn)
+		if (!ownerRenderer.IsMouseTraidingOn)
 		{
 			return null;
 		}
@@ -434,20 +434,20 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 		}
 		else
 		{
-			p = new ModifyOrderRequestParameters(낒낻냝);
+			p = new ModifyOrderRequestParameters(Order);
 			{
 				if (!IsTrailingStop)
 				{
 					// To switch trailing on for a standalone stop, the stop's distance from the
 					// current bid or ask is used as the trail offset, and the order type is
 					// changed.
-					double r = ParentPosition.Side == Side.Buy ? ParentPosition.Symbol.CalculateTicks(낒낻냝.TriggerPrice, ParentPosition.Symbol.Bid) : ParentPosition.Symbol.CalculateTicks(ParentPosition.Symbol.Ask, 낒낻냝.TriggerPrice);
+					double r = ParentPosition.Side == Side.Buy ? ParentPosition.Symbol.CalculateTicks(Order.TriggerPrice, ParentPosition.Symbol.Bid) : ParentPosition.Symbol.CalculateTicks(ParentPosition.Symbol.Ask, Order.TriggerPrice);
 					p.TrailOffset = r;
 					p.OrderTypeId = 넓.낗냑();
 				}
 				else
 				{
-					p.TriggerPrice = 낒낻냝.TriggerPrice;
+					p.TriggerPrice = Order.TriggerPrice;
 					p.OrderTypeId = 넓.낒냣();
 				}
 			}
@@ -467,11 +467,11 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 		// reference can still round onto it and be rejected.
 		price = ParentOrderPositionBase.Symbol.RoundPriceToTickSize(price);
 		double p = 0;
-		if (낒낻냝 is not null)
+		if (Order is not null)
 		{
 			// For a standalone stop order, the side is the order's own closing side. So a sell
 			// stop is checked against the bid and a buy stop against the ask.
-			p = 낒낻냝.Side != Side.Buy ? 낒낻냝.Symbol.Bid : 낒낻냝.Symbol.Ask;
+			p = Order.Side != Side.Buy ? Order.Symbol.Bid : Order.Symbol.Ask;
 		}
 		else if (ParentPosition is not null)
 		{

@@ -15,9 +15,9 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 	{
 		get
 		{
-			if (낒낻냝 != null)
+			if (Order != null)
 			{
-				return 낒낻냝.Price;
+				return Order.Price;
 			}
 			if (ParentOrder != null)
 			{
@@ -48,7 +48,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 	{
 		get
 		{
-			IOrder iOrder = 낒낻냝 ?? ParentOrder;
+			IOrder iOrder = Order ?? ParentOrder;
 			// Per-item quantity applies only when there are several take-profit items; a single
 			// take-profit covers the whole remaining quantity.
 			if (iOrder != null && iOrder.TakeProfitItems.Length > 1 && SLTPHolderIndex < iOrder.TakeProfitItems.Length)
@@ -71,7 +71,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 			{
 				new TextComponent
 				{
-					Text = 낒넎냒.낒냩남.TP,
+					Text = ownerRenderer.낒냩남.TP,
 					PositionIndex = 0u,
 					ShowPriority = 2u
 				}
@@ -131,7 +131,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 			});
 			list.Add(new TextComponent
 			{
-				Text = ((TradingPlatform.PresentationLayer.Renderers.Helpers.Level1ValueFormatter.OffsetMode != OffsetModeView.Points) ? 낒넎냒.낒냩남.Ticks : 낒넎냒.낒냩남.Points),
+				Text = ((TradingPlatform.PresentationLayer.Renderers.Helpers.Level1ValueFormatter.OffsetMode != OffsetModeView.Points) ? ownerRenderer.낒냩남.Ticks : ownerRenderer.낒냩남.Points),
 				PositionIndex = 2u,
 				ShowPriority = 0u
 			});
@@ -163,13 +163,13 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 			PendingModify = true;
 			if (!double.IsNaN(priceValue))
 			{
-				낒넎냒.낿(priceValue, this);
+				ownerRenderer.낿(priceValue, this);
 			}
 			if (ParentOrder != null)
 			{
 				ModifyOrderRequestParameters modifyParameters = new ModifyOrderRequestParameters(ParentOrder)
 				{
-					SendingSource = 낒넎냒.SourceTitle
+					SendingSource = ownerRenderer.SourceTitle
 				};
 				if (ParentOrder.TakeProfit == null)
 				{
@@ -179,7 +179,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 					{
 						if (!double.IsNaN(priceValue))
 						{
-							낒넎냒.낒(priceValue, this);
+							ownerRenderer.낒(priceValue, this);
 						}
 					};
 					// When the dragged price is invalid, the rollback delegate runs at once and no
@@ -210,9 +210,9 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 						// The tool is returned to its stored price only when no drag happened or
 						// the dragged level could be cleared; PendingModify is released only in
 						// that case.
-						if (double.IsNaN(priceValue) || 낒넎냒.낒(priceValue, this))
+						if (double.IsNaN(priceValue) || ownerRenderer.낒(priceValue, this))
 						{
-							낒넎냒.낿(ValidPrice, this);
+							ownerRenderer.낿(ValidPrice, this);
 							PendingModify = false;
 						}
 					};
@@ -236,13 +236,13 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 				Application.Instance.Notifications.ShowConfirmation(냭(), 낿, g.qf.낤냎());
 				return;
 			}
-			if (낒낻냝 != null)
+			if (Order != null)
 			{
 				낒냁냩 = delegate
 				{
-					if (double.IsNaN(priceValue) || 낒넎냒.낒(priceValue, this))
+					if (double.IsNaN(priceValue) || ownerRenderer.낒(priceValue, this))
 					{
-						낒넎냒.낿(ValidPrice, this);
+						ownerRenderer.낿(ValidPrice, this);
 						PendingModify = false;
 					}
 				};
@@ -251,10 +251,10 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 					낒냁냩();
 					return;
 				}
-				ModifyOrderRequestParameters modifyOrderRequestParameters = new ModifyOrderRequestParameters(낒낻냝)
+				ModifyOrderRequestParameters modifyOrderRequestParameters = new ModifyOrderRequestParameters(Order)
 				{
 					Price = priceValue,
-					SendingSource = 낒넎냒.SourceTitle
+					SendingSource = ownerRenderer.SourceTitle
 				};
 				낒낻냜 = modifyOrderRequestParameters;
 				Application.Instance.Notifications.ShowConfirmation(냭(), 낿, g.qf.낤냎());
@@ -269,7 +269,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 				{
 					if (!double.IsNaN(priceValue))
 					{
-						낒넎냒.낒(priceValue, this);
+						ownerRenderer.낒(priceValue, this);
 					}
 				};
 				if (!낿(priceValue))
@@ -289,7 +289,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 						Side = ((ParentPosition.Side == Side.Buy) ? Side.Sell : Side.Buy),
 						OrderTypeId = g.qf.낒난(),
 						Price = priceValue,
-						SendingSource = 낒넎냒.SourceTitle
+						SendingSource = ownerRenderer.SourceTitle
 					};
 					낒낻냜 = placeOrderRequestParameters;
 					Application.Instance.Notifications.ShowConfirmation(냭(), 낿, g.qf.낒너());
@@ -343,7 +343,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 				}
 			}, g.qf.낤냎());
 		}
-		else if (낒낻냝 != null)
+		else if (Order != null)
 		{
 			base.낿();
 		}
@@ -359,9 +359,9 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 		double currentprice;
 		// For a dedicated take-profit order, a buy is checked against the ask and a sell against
 		// the bid; for a position, the side it would close against is used instead.
-		if (낒낻냝 != null)
+		if (Order != null)
 		{
-			currentprice = ((낒낻냝.Side == Side.Buy) ? 낒낻냝.Symbol.Ask : 낒낻냝.Symbol.Bid);
+			currentprice = ((Order.Side == Side.Buy) ? Order.Symbol.Ask : Order.Symbol.Bid);
 		}
 		else if (ParentPosition != null)
 		{

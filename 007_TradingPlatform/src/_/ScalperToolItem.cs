@@ -183,19 +183,19 @@ namespace 냣
 		{
 			base.OnThemeChanged();
 
-			backgroundBrush = new SolidBrush(낒넎냒.BackColor);
+			backgroundBrush = new SolidBrush(ownerRenderer.BackColor);
 
 			var sideColor = ToolSide switch
 			{
-				TradingPlatform.BusinessLayer.Side.Buy => 낒넎냒.낒냩냄?.Color2 ?? System.Drawing.Color.Empty,
-				TradingPlatform.BusinessLayer.Side.Sell => 낒넎냒.낒냩냋?.Color2 ?? System.Drawing.Color.Empty,
-				_ => 낒넎냒.낒냩낟?.Color2 ?? System.Drawing.Color.Empty
+				TradingPlatform.BusinessLayer.Side.Buy => ownerRenderer.낒냩냄?.Color2 ?? System.Drawing.Color.Empty,
+				TradingPlatform.BusinessLayer.Side.Sell => ownerRenderer.낒냩냋?.Color2 ?? System.Drawing.Color.Empty,
+				_ => ownerRenderer.낒냩낟?.Color2 ?? System.Drawing.Color.Empty
 			};
 			var closeSideColor = ToolSide switch
 			{
-				TradingPlatform.BusinessLayer.Side.Buy => 낒넎냒.낒냩냄?.Color1 ?? System.Drawing.Color.Empty,
-				TradingPlatform.BusinessLayer.Side.Sell => 낒넎냒.낒냩냋?.Color1 ?? System.Drawing.Color.Empty,
-				_ => 낒넎냒.낒냩낟?.Color1 ?? System.Drawing.Color.Empty
+				TradingPlatform.BusinessLayer.Side.Buy => ownerRenderer.낒냩냄?.Color1 ?? System.Drawing.Color.Empty,
+				TradingPlatform.BusinessLayer.Side.Sell => ownerRenderer.낒냩냋?.Color1 ?? System.Drawing.Color.Empty,
+				_ => ownerRenderer.낒냩낟?.Color1 ?? System.Drawing.Color.Empty
 			};
 
 			낒넎낫 = new SolidBrush(sideColor);

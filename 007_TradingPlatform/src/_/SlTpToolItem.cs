@@ -51,7 +51,7 @@ namespace 넎
 
 							g.FillRectangle(backgroundBrush, takeProfitRect);
 							g.DrawRectangle(hoverBorderPen, takeProfitRect);
-							g.DrawString(낒넎냒.낒냩남.TP, 낒넎냳, 낒넎냃, takeProfitRect, centeredFormat);
+							g.DrawString(ownerRenderer.낒냩남.TP, 낒넎냳, 낒넎냃, takeProfitRect, centeredFormat);
 						}
 						if (AllowSL && !AlreadyHasSl)
 						{
@@ -59,7 +59,7 @@ namespace 넎
 
 							g.FillRectangle(backgroundBrush, stopLossRect);
 							g.DrawRectangle(hoverBorderPen, stopLossRect);
-							g.DrawString(낒넎냒.낒냩남.SL, 낒넎냳, 낒넎냃, stopLossRect, centeredFormat);
+							g.DrawString(ownerRenderer.낒냩남.SL, 낒넎냳, 낒넎냃, stopLossRect, centeredFormat);
 						}
 					}
 				}
@@ -127,7 +127,7 @@ namespace 넎
 				return true;
 			}
 
-			if (!낒넎냒.AllowNewSLTP)
+			if (!ownerRenderer.AllowNewSLTP)
 				return false;
 
 			var buttonRect = GetTakeProfitRect(bounds);

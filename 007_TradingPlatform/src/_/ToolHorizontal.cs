@@ -74,7 +74,7 @@ namespace 냣
                 // If merging returned null, the left side is replaced by a new group tool before
                 // the tool is added again.
                 if (leftTool == null)
-                    leftTool = new 너.ScalperOrderGroupTool(낒넎냒);
+                    leftTool = new 너.ScalperOrderGroupTool(ownerRenderer);
 
                 leftTool.낿(tool);
             }

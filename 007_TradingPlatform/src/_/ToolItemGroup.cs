@@ -78,7 +78,7 @@ namespace 넎
 		{
 			if (tool is not T1 item)
 			{
-				var combined = new 냣.냣넆(낒넎냒);
+				var combined = new 냣.냣넆(ownerRenderer);
 				combined.낿(tool);
 				foreach (var item2 in items)
 				{

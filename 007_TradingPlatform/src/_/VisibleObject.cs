@@ -30,7 +30,7 @@ namespace 난
 
 		protected SolidBrush 낒넎냃;
 
-		protected TradingObjectsRendererBase 낒넎냒;
+		protected TradingObjectsRendererBase ownerRenderer;
 
 		private double currentDraggedPrice;
 
@@ -38,9 +38,9 @@ namespace 난
 
 		private bool fake;
 
-		public readonly ICollection<VisibleObject> 낒넎넃;
+		public readonly ICollection<VisibleObject> LinkedObjects;
 
-		public readonly ICollection<VisibleObject> 낒넎냔;
+		public readonly ICollection<VisibleObject> ChildObjects;
 
 		protected Point 낒넎냦;
 
@@ -67,7 +67,7 @@ namespace 난
 				if (isHover != value)
 				{
 					isHover = value;
-					foreach (VisibleObject item in 낒넎넃)
+					foreach (VisibleObject item in LinkedObjects)
 					{
 						item.IsHover = isHover;
 					}
@@ -131,11 +131,11 @@ namespace 난
 
 		public VisibleObject(TradingObjectsRendererBase owner)
 		{
-			낒넎냒 = owner;
+			ownerRenderer = owner;
 			CurrentDraggedPrice = double.NaN;
 			ParentDraggedPrice = double.NaN;
-			낒넎넃 = new HashSet<VisibleObject>();
-			낒넎냔 = new HashSet<VisibleObject>();
+			LinkedObjects = new HashSet<VisibleObject>();
+			ChildObjects = new HashSet<VisibleObject>();
 		}
 
 		protected virtual void 낿(Rectangle bounds)
@@ -162,9 +162,9 @@ namespace 난
 			// calling this.
 			Color baseColor = ToolSide switch
 			{
-				Side.Buy => 낒넎냒.낒냩냄?.Color1 ?? Color.Empty, 
-				Side.Sell => 낒넎냒.낒냩냋?.Color1 ?? Color.Empty, 
-				_ => 낒넎냒.낒냩낟?.Color1 ?? Color.Empty, 
+				Side.Buy => ownerRenderer.낒냩냄?.Color1 ?? Color.Empty, 
+				Side.Sell => ownerRenderer.낒냩냋?.Color1 ?? Color.Empty, 
+				_ => ownerRenderer.낒냩낟?.Color1 ?? Color.Empty, 
 			};
 			낒넎냃 = new SolidBrush(baseColor);
 		}
@@ -258,18 +258,18 @@ namespace 난
 		/// </summary>
 		public virtual void Dispose()
 		{
-			if (낒넎넃 != null)
+			if (LinkedObjects != null)
 			{
-				foreach (VisibleObject item in 낒넎넃)
+				foreach (VisibleObject item in LinkedObjects)
 				{
-					item.낒넎넃.Remove(this);
+					item.LinkedObjects.Remove(this);
 				}
 			}
-			if (낒넎냔 != null)
+			if (ChildObjects != null)
 			{
-				foreach (VisibleObject item2 in 낒넎냔)
+				foreach (VisibleObject item2 in ChildObjects)
 				{
-					item2.낒넎냔.Remove(this);
+					item2.ChildObjects.Remove(this);
 				}
 			}
 		}

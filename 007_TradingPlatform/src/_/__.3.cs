@@ -20,7 +20,7 @@ namespace 냤
 
 		protected override bool IsTrailingStop => false;
 
-		public override string Id => ((ITradingObject)base.낒낻냝).Id + g.qf.날냈();
+		public override string Id => ((ITradingObject)base.Order).Id + g.qf.날냈();
 
 		public 냤냺(IOrder order, ITradingObject parent, TradingObjectsRendererBase owner)
 			: base(order, parent, owner)

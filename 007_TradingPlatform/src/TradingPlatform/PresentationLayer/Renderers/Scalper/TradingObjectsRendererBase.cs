@@ -257,9 +257,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 Remove(oldPrice, curVisibleObject);
                 curVisibleObject.CurrentDraggedPrice = double.NaN;
                 ((IDraggableObject)curVisibleObject).낒();
-                visibleObject.낒넎넃.Add(curVisibleObject);
-                visibleObject.낒넎냔.Add(curVisibleObject);
-                curVisibleObject.낒넎넃.Add(visibleObject);
+                visibleObject.LinkedObjects.Add(curVisibleObject);
+                visibleObject.ChildObjects.Add(curVisibleObject);
+                curVisibleObject.LinkedObjects.Add(visibleObject);
             }
             else
             {
@@ -268,9 +268,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 // can reach each other.
                 VisibleObject newVisibleObject = !isStopLoss ? new TakeProfitVisibleObject(null, order, this, level) : new StopLossVisibleObject(null, order, this, level);
                 Add(price, newVisibleObject);
-                visibleObject.낒넎넃.Add(newVisibleObject);
-                visibleObject.낒넎냔.Add(newVisibleObject);
-                newVisibleObject.낒넎넃.Add(visibleObject);
+                visibleObject.LinkedObjects.Add(newVisibleObject);
+                visibleObject.ChildObjects.Add(newVisibleObject);
+                newVisibleObject.LinkedObjects.Add(visibleObject);
             }
         }
 
@@ -280,8 +280,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 && _pricesById.TryGetValue(curVisibleObject.Id, out var oldPrice))
             {
                 Remove(oldPrice, curVisibleObject);
-                visibleObject.낒넎넃.Remove(curVisibleObject);
-                visibleObject.낒넎냔.Remove(curVisibleObject);
+                visibleObject.LinkedObjects.Remove(curVisibleObject);
+                visibleObject.ChildObjects.Remove(curVisibleObject);
                 return true;
             }
             return false;
@@ -662,7 +662,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                         Remove(price, visibleObject);
                     
                         // Поочередно удаляем из ConcurrentDictionary кэшированный объект
-                        foreach (var child in visibleObject.낒넎냔)
+                        foreach (var child in visibleObject.ChildObjects)
                         {
                             if (_pricesById.TryGetValue(child.Id, out double childPrice))
                             {
@@ -763,7 +763,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             Remove(price, visibleObject);
 
             // Удаляем все дочерние объекты.
-            foreach (var child in visibleObject.낒넎냔)
+            foreach (var child in visibleObject.ChildObjects)
             {
                 if (_pricesById.TryGetValue(child.Id, out var priceChild))
                 {
@@ -1006,7 +1006,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     {
                         if (_draggedObject.Fake)
                         {
-                            foreach (VisibleObject level in _draggedObject.낒넎냔)
+                            foreach (VisibleObject level in _draggedObject.ChildObjects)
                             {
                                 ((IDraggableObject)level).낒();
                             }
@@ -1139,7 +1139,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             // this step.
             if (!_draggedObject.Fake)
             {
-                foreach (VisibleObject level in _draggedObject.낒넎냔)
+                foreach (VisibleObject level in _draggedObject.ChildObjects)
                 {
                     level.CurrentDraggedPrice = double.NaN;
                     level.ParentDraggedPrice = double.NaN;
@@ -1215,8 +1215,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 _draggedObject.CurrentDraggedPrice = _mouseDownPrice;
                 // Children are copied into the dragged maps of both renderers at their current
                 // prices, so each one moves with the parent.
-                OwnerRenderer?.AddDraggedObjects(_draggedObject.낒넎냔, _draggedObject.CurrentDraggedPrice);
-                AddDraggedObjects(_draggedObject.낒넎냔, _draggedObject.CurrentDraggedPrice);
+                OwnerRenderer?.AddDraggedObjects(_draggedObject.ChildObjects, _draggedObject.CurrentDraggedPrice);
+                AddDraggedObjects(_draggedObject.ChildObjects, _draggedObject.CurrentDraggedPrice);
             }
         }
 
@@ -1229,7 +1229,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             {
                 // The recursion runs first, so the grandchildren are moved into the dragged map
                 // before their parent child.
-                AddDraggedObjects(visibleObject.낒넎냔, price);
+                AddDraggedObjects(visibleObject.ChildObjects, price);
 
                 // A child that has a known price keeps it as its dragged start point. Otherwise it
                 // is placed at the parent's price.
