@@ -277,7 +277,7 @@ namespace 냤
 				num -= ArrowRect.Width;
 			}
 			textBounds = new Rectangle(left, rectangle.Y, Math.Max(0, num), rectangle.Height);
-			((냣.IDraggableObject)this).낒(낒넎냦);
+			((냣.IDraggableObject)this).낒(mousePoint);
 		}
 
 		protected override void DrawArrow(Graphics graphics)
@@ -293,38 +293,38 @@ namespace 냤
 				Brush br;
 				if (!hoveredArrowRect.IsEmpty)
 				{
-					frBrush = 낒넎냃;
-					br = 낒넎넊;
+					frBrush = sideBrush;
+					br = hoverBrush;
 				}
 				else if (IsHover)
 				{
 					frBrush = 낒냁냿;
-					br = 낒넎넊;
+					br = hoverBrush;
 				}
 				else
 				{
 					frBrush = 낒냁냗;
-					br = 낒넎낫;
+					br = normalBrush;
 				}
 				Rectangle rect = new Rectangle(ArrowRect.X + 1, ArrowRect.Y + 2, ArrowRect.Width - 2, ArrowRect.Height - 3);
 				graphics.FillRectangle(frBrush, rect);
 				// The glyph is drawn in black first and then in the tint on top, so it stays
 				// readable over the filled box.
-				graphics.DrawString(g.qf.낟낔(), 낒넎넋, Brushes.Black, ArrowRect, centeredFormat);
-				graphics.DrawString(g.qf.낟낔(), 낒넎넋, br, ArrowRect, centeredFormat);
+				graphics.DrawString(g.qf.낟낔(), iconFont, Brushes.Black, ArrowRect, centeredFormat);
+				graphics.DrawString(g.qf.낟낔(), iconFont, br, ArrowRect, centeredFormat);
 			}
 			else
 			{
 				Brush brush;
 				if (!hoveredArrowRect.IsEmpty)
 				{
-					brush = 낒넎냃;
+					brush = sideBrush;
 				}
 				else
 				{
 					brush = (IsHover ? 낒냁냿 : 낒냁냗);
 				}
-				graphics.DrawString(g.qf.낟낔(), 낒넎넋, brush, ArrowRect, centeredFormat);
+				graphics.DrawString(g.qf.낟낔(), iconFont, brush, ArrowRect, centeredFormat);
 			}
 		}
 
@@ -357,8 +357,8 @@ namespace 냤
 			};
 			// Alpha rises 25, 50, 150, 255 for the faint fill, hover fill, idle glyph and hover
 			// glyph.
-			낒넎낫 = new SolidBrush(Color.FromArgb(25, baseColor));
-			낒넎넊 = new SolidBrush(Color.FromArgb(50, baseColor));
+			normalBrush = new SolidBrush(Color.FromArgb(25, baseColor));
+			hoverBrush = new SolidBrush(Color.FromArgb(50, baseColor));
 			낒냁냗 = new SolidBrush(Color.FromArgb(150, baseColor));
 			낒냁냿 = new SolidBrush(baseColor);
 			borderPen = new Pen(Color.FromArgb(150, baseColor))
@@ -382,7 +382,7 @@ namespace 냤
 				baseColor2 = ownerRenderer.낒냩낟?.Color4 ?? Color.Empty;
 				break;
 			}
-			낒넎냃 = new SolidBrush(baseColor2);
+			sideBrush = new SolidBrush(baseColor2);
 		}
 
 		/// <summary>

@@ -56,7 +56,7 @@ namespace 냣
 			var adjustedX = tr.Left + 1;
 			textBounds = new Rectangle(adjustedX, tr.Y, Math.Max(0, floatyBitsWidth), tr.Height);
 
-			UpdateHoveredArrow(낒넎냦);
+			UpdateHoveredArrow(mousePoint);
 		}
 
 		public override void 낿(Graphics gGraph, Rectangle bounds, 너.VisibleObjectPaintingVariables lineDrawing)
@@ -71,12 +71,12 @@ namespace 냣
 			// arrow gets the hover fill instead of the whole body.
 			if (IsHover && hoveredArrowRect.IsEmpty)
 			{
-				brush = 낒넎넊;
+				brush = hoverBrush;
 				pen = PendingModify ? pendingHoverBorderPen : hoverBorderPen;
 			}
 			else
 			{
-				brush = 낒넎낫;
+				brush = normalBrush;
 				pen = PendingModify ? pendingBorderPen : borderPen;
 			}
 
@@ -87,7 +87,7 @@ namespace 냣
 			gGraph.DrawRectangle(pen, bodyBounds);
 			if (!hoveredArrowRect.IsEmpty)
 			{
-				gGraph.FillRectangle(낒넎넊, hoveredArrowRect);
+				gGraph.FillRectangle(hoverBrush, hoveredArrowRect);
 			}
 
 			var infoTexts = ToolInfoText;
@@ -101,10 +101,10 @@ namespace 냣
 				if (levels > 1)
 				{
 					var smallFont = new Font(
-						낒넎냳.FontFamily,
-						낒넎냳.Size - 1.0f,
-						낒넎냳.Style,
-						낒넎냳.Unit
+						TextFont.FontFamily,
+						TextFont.Size - 1.0f,
+						TextFont.Style,
+						TextFont.Unit
 					);
 
 					textRect.Height = bounds.Height / 2;
@@ -116,7 +116,7 @@ namespace 냣
 				}
 				else
 				{
-					DrawText(gGraph, infoTexts, textRect, 낒넎냳);
+					DrawText(gGraph, infoTexts, textRect, TextFont);
 				}
 			}
 
@@ -138,7 +138,7 @@ namespace 냣
 			if (visible.Count() == 1)
 			{
 				var row = visible.First();
-				g.DrawString(row.Text, font, 낒넎냃, bounds, 낒넎냍);
+				g.DrawString(row.Text, font, sideBrush, bounds, stringFormat);
 				return;
 			}
 
@@ -153,7 +153,7 @@ namespace 냣
 				var bit = new Rectangle(floatyBits, bounds.Y, width, bounds.Height);
 				floatyBits += bit.Width;
 
-				g.DrawString(row.Text, font, row.TextBrush ?? 낒넎냃, bit.Left, (int)(bit.Top + bit.Height / 2.0) + 1, 낒넎냍);
+				g.DrawString(row.Text, font, row.TextBrush ?? sideBrush, bit.Left, (int)(bit.Top + bit.Height / 2.0) + 1, stringFormat);
 				if (row.Separator)
 				{
 					floatyBits += 5;
@@ -167,7 +167,7 @@ namespace 냣
 			{
 				var arrowsStroked = IsHover ? hoverArrowBrush : arrowBrush;
 
-				gGraph.DrawString(g.qf.냣냢(), 낒넎넋, arrowsStroked, ArrowRect.Left - 5, ArrowRect.Y + (ArrowRect.Height - 낒넎넋.Height) / 2 + 1);
+				gGraph.DrawString(g.qf.냣냢(), iconFont, arrowsStroked, ArrowRect.Left - 5, ArrowRect.Y + (ArrowRect.Height - iconFont.Height) / 2 + 1);
 			}
 		}
 
@@ -198,7 +198,7 @@ namespace 냣
 				_ => ownerRenderer.낒냩낟?.Color1 ?? System.Drawing.Color.Empty
 			};
 
-			낒넎낫 = new SolidBrush(sideColor);
+			normalBrush = new SolidBrush(sideColor);
 
 			System.Drawing.Color hoverColor;
 			System.Drawing.Color borderColor;
@@ -217,7 +217,7 @@ namespace 냣
 				borderColor = Color.FromArgb(Math.Max(0, sideColor.A - 50), sideColor);
 			}
 
-			낒넎넊 = new SolidBrush(hoverColor);
+			hoverBrush = new SolidBrush(hoverColor);
 
 			borderPen = new Pen(borderColor)
 			{

@@ -51,7 +51,7 @@ namespace 넎
 
 							g.FillRectangle(backgroundBrush, takeProfitRect);
 							g.DrawRectangle(hoverBorderPen, takeProfitRect);
-							g.DrawString(ownerRenderer.낒냩남.TP, 낒넎냳, 낒넎냃, takeProfitRect, centeredFormat);
+							g.DrawString(ownerRenderer.낒냩남.TP, TextFont, sideBrush, takeProfitRect, centeredFormat);
 						}
 						if (AllowSL && !AlreadyHasSl)
 						{
@@ -59,7 +59,7 @@ namespace 넎
 
 							g.FillRectangle(backgroundBrush, stopLossRect);
 							g.DrawRectangle(hoverBorderPen, stopLossRect);
-							g.DrawString(ownerRenderer.낒냩남.SL, 낒넎냳, 낒넎냃, stopLossRect, centeredFormat);
+							g.DrawString(ownerRenderer.낒냩남.SL, TextFont, sideBrush, stopLossRect, centeredFormat);
 						}
 					}
 				}

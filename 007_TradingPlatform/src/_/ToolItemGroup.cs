@@ -46,7 +46,7 @@ namespace 넎
 			foreach (var toolData in items)
 			{
 				var rect = new Rectangle(bounds.Left, iTop, bounds.Width, rowHeight);
-				toolData.낒넎냳 = y;
+				toolData.TextFont = y;
 				toolData.낿(p, rect, e);
 
 				iTop += rowHeight;
@@ -67,7 +67,7 @@ namespace 넎
 			var adjustedX = tr.Left + 1;
 			textBounds = new Rectangle(adjustedX, tr.Y, Math.Max(0, floatyBitsWidth), tr.Height);
 
-			UpdateHoveredArrow(낒넎냦);
+			UpdateHoveredArrow(mousePoint);
 		}
 
 		/// <summary>

@@ -14,21 +14,21 @@ namespace 난
 	/// </summary>
 	internal abstract class VisibleObject : IThemeChanged, IDisposable
 	{
-		protected const string 낒넎냠 = "ConfirmOrderPlacement";
+		protected const string ConfirmOrderPlacement = "ConfirmOrderPlacement";
 
-		protected const string 낒넎낔 = "ConfirmOrderPositionModification";
+		protected const string ConfirmOrderPositionModification = "ConfirmOrderPositionModification";
 
-		protected const string 낒넎냩 = "ConfirmOrderCancellation";
+		protected const string ConfirmOrderCancellation = "ConfirmOrderCancellation";
 
 		private bool isHover;
 
 		private bool pendingModify;
 
-		protected SolidBrush 낒넎낫;
+		protected SolidBrush normalBrush;
 
-		protected SolidBrush 낒넎넊;
+		protected SolidBrush hoverBrush;
 
-		protected SolidBrush 낒넎냃;
+		protected SolidBrush sideBrush;
 
 		protected TradingObjectsRendererBase ownerRenderer;
 
@@ -42,13 +42,13 @@ namespace 난
 
 		public readonly ICollection<VisibleObject> ChildObjects;
 
-		protected Point 낒넎냦;
+		protected Point mousePoint;
 
-		public Font 낒넎냳;
+		public Font TextFont;
 
-		protected Font 낒넎넋;
+		protected Font iconFont;
 
-		protected StringFormat 낒넎냍;
+		protected StringFormat stringFormat;
 
 		internal abstract Side? ToolSide { get; }
 
@@ -149,9 +149,9 @@ namespace 난
 
 		public virtual void OnThemeChanged()
 		{
-			낒넎냳 = new Font(g.qf.낒넏(), 10f, GraphicsUnit.Pixel);
-			낒넎넋 = new Font(TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.IconsFont10.FontFamily, 16f, FontStyle.Regular, GraphicsUnit.Pixel);
-			낒넎냍 = new StringFormat
+			TextFont = new Font(g.qf.낒넏(), 10f, GraphicsUnit.Pixel);
+			iconFont = new Font(TradingPlatform.PresentationLayer.Plugins.Resources.Fonts.IconsFont10.FontFamily, 16f, FontStyle.Regular, GraphicsUnit.Pixel);
+			stringFormat = new StringFormat
 			{
 				Alignment = StringAlignment.Near,
 				LineAlignment = StringAlignment.Center,
@@ -166,7 +166,7 @@ namespace 난
 				Side.Sell => ownerRenderer.낒냩냋?.Color1 ?? Color.Empty, 
 				_ => ownerRenderer.낒냩낟?.Color1 ?? Color.Empty, 
 			};
-			낒넎냃 = new SolidBrush(baseColor);
+			sideBrush = new SolidBrush(baseColor);
 		}
 
 		public virtual VisibleObject 낿(VisibleObject tool)
@@ -230,7 +230,7 @@ namespace 난
 
 		public virtual bool 낿(Point point)
 		{
-			낒넎냦 = point;
+			mousePoint = point;
 			return false;
 		}
 

@@ -499,7 +499,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                     // on top of its neighbours.
                     if (visibleObject != _hoveredObject)
                     {
-                        visibleObject.낒넎냳 = font;
+                        visibleObject.TextFont = font;
                         visibleObject.낿(gr, rectangle, paintingVariables);
                     }
                     else
@@ -510,14 +510,14 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
 
                 if (_draggedObjectsByPrice.TryGetValue(kp, out visibleObject))
                 {
-                    visibleObject.낒넎냳 = font;
+                    visibleObject.TextFont = font;
                     visibleObject.낿(gr, rectangle, paintingVariables);
                 }
 
                 // отображаем позицию под курсором всегда, вне зависимости от того над каким объектом находится курсор
                 if (_draggedObject != null && !double.IsNaN(_draggedObject.CurrentDraggedPrice) && _draggedObject.CurrentDraggedPrice == kp)
                 {
-                    _draggedObject.낒넎냳 = font;
+                    _draggedObject.TextFont = font;
                     _draggedObject.낿(gr, rectangle, paintingVariables);
                 }
             }
@@ -525,7 +525,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             // This object is drawn at the end to ensure it is drawn last.
             if (_hoveredObject != null && !visualObjectRectangle.IsEmpty)
             {
-                _hoveredObject.낒넎냳 = font;
+                _hoveredObject.TextFont = font;
                 _hoveredObject.낿(gr, visualObjectRectangle, paintingVariables);
             }
 
