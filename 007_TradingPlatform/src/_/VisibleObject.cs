@@ -190,7 +190,7 @@ namespace 난
 		/// type and any other order gets another. An order that belongs to a position but has no
 		/// parent here gives null.
 		/// </summary>
-		public static VisibleObject 낿(ITradingObject tradingObject, ITradingObject parent, TradingObjectsRendererBase owner)
+		public static VisibleObject Create(ITradingObject tradingObject, ITradingObject parent, TradingObjectsRendererBase owner)
 		{
 			VisibleObject result = null;
 			if (tradingObject is Position)

@@ -635,7 +635,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                 // Проверяем наличие объекта в ConcurrentDictionary
                 if (!_visibleObjectsById.TryGetValue(order.Id, out var visibleObject))
                 {
-                    visibleObject = VisibleObject.낿(order, parent, this);
+                    visibleObject = VisibleObject.Create(order, parent, this);
                     if (visibleObject == null) return null;
                 }
                 else
@@ -670,7 +670,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                             }
                         }
                     
-                        visibleObject = VisibleObject.낿(order, parent, this);
+                        visibleObject = VisibleObject.Create(order, parent, this);
                     }
                 }
 
