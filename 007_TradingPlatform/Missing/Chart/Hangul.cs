@@ -13,37 +13,37 @@ using TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow;
 namespace 너
 {
     /// <summary>A clickable zone of the quick order entry panel: its area, hover flag and click action.</summary>
-    internal sealed class 너냾
+    internal sealed class QuickOrderEntryZone
     {
         /// <summary>The zone's area on the chart.</summary>
-        public Rectangle 낒냎냷;
+        public Rectangle Bounds;
 
         /// <summary>Whether the mouse is over it.</summary>
-        public bool 낒냎냌;
+        public bool IsHovered;
 
         /// <summary>What a click on it does.</summary>
-        public Action 낒냎냊;
+        public Action ClickAction;
     }
 
     /// <summary>Whether the quick order entry panel is being dragged.</summary>
-    internal enum 너낖
+    internal enum QuickOrderEntryDragState
     {
-        낒냎냛,
-        낒냎낧,
+        None,
+        Dragging,
     }
 
     /// <summary>Whether a scale (price or time) is being dragged.</summary>
-    internal enum 너냉
+    internal enum ScaleDragState
     {
-        낒낰낗,
-        낒낰냕,
+        None,
+        Dragging,
     }
 
     /// <summary>Whether the chart's scroller thumb is being dragged.</summary>
-    internal enum 너넃
+    internal enum ScrollerDragState
     {
-        낒냎냲,
-        낒냎넂,
+        None,
+        Dragging,
     }
 
     /// <summary>Extra data a bar's screen item carries (none of the callers reads it yet).</summary>

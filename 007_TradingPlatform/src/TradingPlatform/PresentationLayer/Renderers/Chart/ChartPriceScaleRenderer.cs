@@ -72,7 +72,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// <summary>
         /// Flag that scale is dragging
         /// </summary>
-        private 너.너냉 dragState;
+        private 너.ScaleDragState dragState;
 
         /// <summary>
         /// Initial mouse cursor position. That will be used to calculate move distance during drag
@@ -697,7 +697,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             mousePosition = e.Location;
             // Every left press clears any previous drag state before deciding whether a new drag
             // starts.
-            dragState = 너.너냉.낒낰낗;
+            dragState = 너.ScaleDragState.None;
 
             // A click on the switcher toggles the behaviour and starts no drag. On an overlay
             // pane, the new behaviour is applied to every overlay window so that they stay
@@ -723,7 +723,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 screenChangedFMinFloatY = Window.FminFloatY;
                 screenChangedFMaxFloatY = Window.FmaxFloatY;
-                dragState = 너.너냉.낒낰냕;
+                dragState = 너.ScaleDragState.Dragging;
 
                 // Mouse capture keeps the move events coming while the drag is in progress.
                 e.NeedMouseCapture = true;
@@ -762,7 +762,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 initMouse = false;
             }
 
-            if (dragState == 너.너냉.낒낰냕)
+            if (dragState == 너.ScaleDragState.Dragging)
             {
                 if (e.Location.X > Rectangle.Left && e.Location.X < Rectangle.Right && e.Location.Y > Rectangle.Top && e.Location.Y < Rectangle.Bottom)
                 {
@@ -836,7 +836,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // Releasing the button always ends the drag, whichever renderer received the release.
             initMouse = false;
-            dragState = 너.너냉.낒낰낗;
+            dragState = 너.ScaleDragState.None;
 
             return false;
         }
@@ -847,7 +847,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // A drag still in progress when the pointer comes back sets the origin again on the
             // next move.
-            if (dragState == 너.너냉.낒낰냕)
+            if (dragState == 너.ScaleDragState.Dragging)
                 initMouse = true;
         }
 
@@ -1019,7 +1019,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             if (Window.Collapsed)
                 return base.GetCursor(a);
 
-            if (dragState == 너.너냉.낒낰냕)
+            if (dragState == 너.ScaleDragState.Dragging)
             {
                 if (a.Location.X > Rectangle.Left && a.Location.X < Rectangle.Right && a.Location.Y > Rectangle.Top && a.Location.Y < Rectangle.Bottom)
                 {

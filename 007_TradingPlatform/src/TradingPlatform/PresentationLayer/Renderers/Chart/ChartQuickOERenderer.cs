@@ -38,27 +38,27 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     /// Drag state is reset on every mouse down and only set to dragging when the press lands on the
     /// header.
     /// </summary>
-    private 너낖 _dragState;
+    private QuickOrderEntryDragState _dragState;
     private Point _dragOffset;
     private Symbol _currentSymbol;
     private Account _currentAccount;
     private bool _isSwitchSidesEnabled;
-    private 너냾 _hoveredZone;
+    private QuickOrderEntryZone _hoveredZone;
     private const int Spacing = 5;
     private TradingStatus _tradingStatus;
     private OrderType _selectedOrderType;
     private TimeInForce _timeInForce;
-    private 너냾 _sellCaptionZone = new 너냾();
-    private 너냾 _buyCaptionZone = new 너냾();
-    private 너냾 _spreadZone = new 너냾();
-    private 너냾 _headerZone = new 너냾();
-    private 너냾 _panelZone = new 너냾();
-    private 너냾 _buyZone = new 너냾();
-    private 너냾 _sellZone = new 너냾();
-    private 너냾 _quantityZone = new 너냾();
-    private 너냾 _orderTypeZone = new 너냾();
-    private 너냾 _priceZone = new 너냾();
-    private 너냾 _timeInForceZone = new 너냾();
+    private QuickOrderEntryZone _sellCaptionZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _buyCaptionZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _spreadZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _headerZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _panelZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _buyZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _sellZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _quantityZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _orderTypeZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _priceZone = new QuickOrderEntryZone();
+    private QuickOrderEntryZone _timeInForceZone = new QuickOrderEntryZone();
     /// <summary>
     /// Point.Empty means the mouse has not moved over the chart yet, and AllowTrackCursor treats
     /// that as outside the panel.
@@ -78,7 +78,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     private double _quantity = 1.0;
     private double _price = 1.0;
 
-    private 너냾 HoveredZone
+    private QuickOrderEntryZone HoveredZone
     {
         get
         {
@@ -95,12 +95,12 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
             // zone carries it at a time.
             if (_hoveredZone != null)
             {
-                _hoveredZone.낒냎냌 = false;
+                _hoveredZone.IsHovered = false;
             }
             _hoveredZone = value;
             if (_hoveredZone != null)
             {
-                _hoveredZone.낒냎냌 = true;
+                _hoveredZone.IsHovered = true;
             }
         }
     }
@@ -170,11 +170,11 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     {
         get
         {
-            Rectangle a = _panelZone.낒냎냷;
+            Rectangle a = _panelZone.Bounds;
             // Added only when the quantity box is below the panel bottom; this holds because Draw
             // always lays the row out beneath the panel.
-            a.Height += _quantityZone.낒냎냷.Bottom - a.Bottom + 5;
-            a.Width += _timeInForceZone.낒냎냷.Right - a.Right + 5;
+            a.Height += _quantityZone.Bounds.Bottom - a.Bottom + 5;
+            a.Width += _timeInForceZone.Bounds.Right - a.Right + 5;
             return a;
         }
     }
@@ -234,12 +234,12 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     {
         _orderParametersProvider = сhartPanelContext;
         _chart = chart;
-        _buyZone.낒냎냊 = OnBuyClick;
-        _sellZone.낒냎냊 = OnSellClick;
-        _quantityZone.낒냎냊 = OnQuantityClick;
-        _orderTypeZone.낒냎냊 = OnOrderTypeClick;
-        _priceZone.낒냎냊 = OnPriceClick;
-        _timeInForceZone.낒냎냊 = OnTimeInForceClick;
+        _buyZone.ClickAction = OnBuyClick;
+        _sellZone.ClickAction = OnSellClick;
+        _quantityZone.ClickAction = OnQuantityClick;
+        _orderTypeZone.ClickAction = OnOrderTypeClick;
+        _priceZone.ClickAction = OnPriceClick;
+        _timeInForceZone.ClickAction = OnTimeInForceClick;
     }
 
     /// <summary>
@@ -300,64 +300,64 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
             int num4 = Math.Max((int)gr.MeasureString(text, regular9F).Width + 10, 40);
             string text2 = ((_timeInForce == TimeInForce.Unknown) ? string.Empty : _timeInForce.ToString());
             int width2 = Math.Max((int)gr.MeasureString(text2, regular9F).Width + 10, 30);
-            _panelZone.낒냎냷.X = point.X;
-            _panelZone.낒냎냷.Y = point.Y;
-            _panelZone.낒냎냷.Width = num2;
-            _panelZone.낒냎냷.Height = 51;
-            _headerZone.낒냎냷 = new Rectangle(point.X, point.Y, num2, 18);
+            _panelZone.Bounds.X = point.X;
+            _panelZone.Bounds.Y = point.Y;
+            _panelZone.Bounds.Width = num2;
+            _panelZone.Bounds.Height = 51;
+            _headerZone.Bounds = new Rectangle(point.X, point.Y, num2, 18);
             // Switching sides only swaps which of sell and buy takes the left slot; sizes stay the
             // same.
             if (IsSwitchSidesEnabled)
             {
-                _sellZone.낒냎냷 = new Rectangle(point.X + 5, point.Y + 16, num, 30);
-                _buyZone.낒냎냷 = new Rectangle(_sellZone.낒냎냷.Right + 5, point.Y + 16, num, 30);
-                _sellCaptionZone.낒냎냷 = new Rectangle(point.X + 5, point.Y + 3, num, 12);
-                _buyCaptionZone.낒냎냷 = new Rectangle(_sellCaptionZone.낒냎냷.Right + 5, point.Y + 3, num, 12);
+                _sellZone.Bounds = new Rectangle(point.X + 5, point.Y + 16, num, 30);
+                _buyZone.Bounds = new Rectangle(_sellZone.Bounds.Right + 5, point.Y + 16, num, 30);
+                _sellCaptionZone.Bounds = new Rectangle(point.X + 5, point.Y + 3, num, 12);
+                _buyCaptionZone.Bounds = new Rectangle(_sellCaptionZone.Bounds.Right + 5, point.Y + 3, num, 12);
             }
             else
             {
-                _buyZone.낒냎냷 = new Rectangle(point.X + 5, point.Y + 16, num, 30);
-                _sellZone.낒냎냷 = new Rectangle(_buyZone.낒냎냷.Right + 5, point.Y + 16, num, 30);
-                _buyCaptionZone.낒냎냷 = new Rectangle(point.X + 5, point.Y + 3, num, 12);
-                _sellCaptionZone.낒냎냷 = new Rectangle(_buyCaptionZone.낒냎냷.Right + 5, point.Y + 3, num, 12);
+                _buyZone.Bounds = new Rectangle(point.X + 5, point.Y + 16, num, 30);
+                _sellZone.Bounds = new Rectangle(_buyZone.Bounds.Right + 5, point.Y + 16, num, 30);
+                _buyCaptionZone.Bounds = new Rectangle(point.X + 5, point.Y + 3, num, 12);
+                _sellCaptionZone.Bounds = new Rectangle(_buyCaptionZone.Bounds.Right + 5, point.Y + 3, num, 12);
             }
-            _spreadZone.낒냎냷 = new Rectangle(point.X, point.Y + 3, num2, 12);
-            _quantityZone.낒냎냷 = new Rectangle(point.X + 5, _panelZone.낒냎냷.Bottom + 5, num3, 16);
-            _orderTypeZone.낒냎냷 = new Rectangle(_quantityZone.낒냎냷.Right + 5, _panelZone.낒냎냷.Bottom + 5, width, 16);
-            _priceZone.낒냎냷 = new Rectangle(_orderTypeZone.낒냎냷.Right + 5, _panelZone.낒냎냷.Bottom + 5, num4, 16);
-            _timeInForceZone.낒냎냷 = new Rectangle(_priceZone.낒냎냷.Right + 5, _panelZone.낒냎냷.Bottom + 5, width2, 16);
-            난낸.낿(gr, _panelZone.낒냎냷, 8, null, _backgroundBrush, Application.Instance.Themes.SelectedTheme.PrimaryTextColor, null);
-            난낸.낿(gr, _sellZone.낒냎냷, 7, null, _sellZone.낒냎냌 ? _sellBrush : _secondaryBackBrush, _sellZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.SellColor : Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
-            난낸.낿(gr, _buyZone.낒냎냷, 7, null, _buyZone.낒냎냌 ? _buyBrush : _secondaryBackBrush, _buyZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.BuyColor : Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
+            _spreadZone.Bounds = new Rectangle(point.X, point.Y + 3, num2, 12);
+            _quantityZone.Bounds = new Rectangle(point.X + 5, _panelZone.Bounds.Bottom + 5, num3, 16);
+            _orderTypeZone.Bounds = new Rectangle(_quantityZone.Bounds.Right + 5, _panelZone.Bounds.Bottom + 5, width, 16);
+            _priceZone.Bounds = new Rectangle(_orderTypeZone.Bounds.Right + 5, _panelZone.Bounds.Bottom + 5, num4, 16);
+            _timeInForceZone.Bounds = new Rectangle(_priceZone.Bounds.Right + 5, _panelZone.Bounds.Bottom + 5, width2, 16);
+            난낸.낿(gr, _panelZone.Bounds, 8, null, _backgroundBrush, Application.Instance.Themes.SelectedTheme.PrimaryTextColor, null);
+            난낸.낿(gr, _sellZone.Bounds, 7, null, _sellZone.IsHovered ? _sellBrush : _secondaryBackBrush, _sellZone.IsHovered ? Application.Instance.Themes.SelectedTheme.SellColor : Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
+            난낸.낿(gr, _buyZone.Bounds, 7, null, _buyZone.IsHovered ? _buyBrush : _secondaryBackBrush, _buyZone.IsHovered ? Application.Instance.Themes.SelectedTheme.BuyColor : Application.Instance.Themes.SelectedTheme.PrimaryTextColor);
             // Without trading permission only the panel and the bid/ask buttons are drawn; the
             // editor row is hidden. FindZone also stops returning zones, so clicks do nothing.
             if (AllowTrading)
             {
-                난낸.낿(gr, _quantityZone.낒냎냷, 5, @string, _quantityZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _quantityZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, regular9F);
+                난낸.낿(gr, _quantityZone.Bounds, 5, @string, _quantityZone.IsHovered ? _hoverBrush : _secondaryBackBrush, _quantityZone.IsHovered ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, regular9F);
                 if (SelectedOrderType != null)
                 {
-                    난낸.낿(gr, _orderTypeZone.낒냎냷, 5, string2, _orderTypeZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _orderTypeZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
+                    난낸.낿(gr, _orderTypeZone.Bounds, 5, string2, _orderTypeZone.IsHovered ? _hoverBrush : _secondaryBackBrush, _orderTypeZone.IsHovered ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
                     if (SelectedOrderType.Behavior == OrderTypeBehavior.Limit || SelectedOrderType.Behavior == OrderTypeBehavior.Stop)
                     {
-                        난낸.낿(gr, _priceZone.낒냎냷, 5, text, _priceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _priceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
-                        난낸.낿(gr, _timeInForceZone.낒냎냷, 5, text2, _timeInForceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
+                        난낸.낿(gr, _priceZone.Bounds, 5, text, _priceZone.IsHovered ? _hoverBrush : _secondaryBackBrush, _priceZone.IsHovered ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
+                        난낸.낿(gr, _timeInForceZone.Bounds, 5, text2, _timeInForceZone.IsHovered ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.IsHovered ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
                     }
                     else if (SelectedOrderType.Behavior == OrderTypeBehavior.Market)
                     {
                         // Market orders have no price box, so the time-in-force box moves into the
                         // price slot. The hit test in FindZone then uses this shifted rectangle.
-                        _timeInForceZone.낒냎냷.X = _priceZone.낒냎냷.X;
-                        난낸.낿(gr, _timeInForceZone.낒냎냷, 5, text2, _timeInForceZone.낒냎냌 ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.낒냎냌 ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
+                        _timeInForceZone.Bounds.X = _priceZone.Bounds.X;
+                        난낸.낿(gr, _timeInForceZone.Bounds, 5, text2, _timeInForceZone.IsHovered ? _hoverBrush : _secondaryBackBrush, _timeInForceZone.IsHovered ? Application.Instance.Themes.SelectedTheme.ActiveTextColor : Application.Instance.Themes.SelectedTheme.SecondaryTextColor, new Pen(Application.Instance.Themes.SelectedTheme.SecondaryBorderColor), false, Utils.StringFormatCenterCenter, Resources.Fonts.Regular9F);
                     }
                 }
             }
             // Alignment flips with the side order so each caption hugs the outer edge of its
             // button.
-            gr.DrawString(_sellCaption, font, _sellBrush, _sellCaptionZone.낒냎냷, IsSwitchSidesEnabled ? Utils.StringFormatNearCenter : Utils.StringFormatFarCenter);
-            gr.DrawString(_buyCaption, font, _buyBrush, _buyCaptionZone.낒냎냷, IsSwitchSidesEnabled ? Utils.StringFormatFarCenter : Utils.StringFormatNearCenter);
-            gr.DrawString(s3, font, _textBrush, _spreadZone.낒냎냷, Utils.StringFormatCenterCenter);
-            gr.DrawString(s, Resources.Fonts.Regular15F, _sellZone.낒냎냌 ? _sellHoverTextBrush : _textBrush, _sellZone.낒냎냷, Utils.StringFormatCenterCenter);
-            gr.DrawString(s2, Resources.Fonts.Regular15F, _buyZone.낒냎냌 ? _buyHoverTextBrush : _textBrush, _buyZone.낒냎냷, Utils.StringFormatCenterCenter);
+            gr.DrawString(_sellCaption, font, _sellBrush, _sellCaptionZone.Bounds, IsSwitchSidesEnabled ? Utils.StringFormatNearCenter : Utils.StringFormatFarCenter);
+            gr.DrawString(_buyCaption, font, _buyBrush, _buyCaptionZone.Bounds, IsSwitchSidesEnabled ? Utils.StringFormatFarCenter : Utils.StringFormatNearCenter);
+            gr.DrawString(s3, font, _textBrush, _spreadZone.Bounds, Utils.StringFormatCenterCenter);
+            gr.DrawString(s, Resources.Fonts.Regular15F, _sellZone.IsHovered ? _sellHoverTextBrush : _textBrush, _sellZone.Bounds, Utils.StringFormatCenterCenter);
+            gr.DrawString(s2, Resources.Fonts.Regular15F, _buyZone.IsHovered ? _buyHoverTextBrush : _textBrush, _buyZone.Bounds, Utils.StringFormatCenterCenter);
         }
         catch
         {
@@ -370,17 +370,17 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     /// </summary>
     public override bool ProcessMouseDown(ChartMouseNativeEventArgs e)
     {
-        _dragState = 너낖.낒냎냛;
+        _dragState = QuickOrderEntryDragState.None;
         if (e.Button != NativeMouseButtons.Left || !Visible)
         {
             return base.ProcessMouseDown(e);
         }
-        if (_headerZone.낒냎냷.Contains(((NativeMouseEventArgs)e).Location))
+        if (_headerZone.Bounds.Contains(((NativeMouseEventArgs)e).Location))
         {
             // Offset of the grab point inside the header, so the panel does not jump to the cursor
             // when the drag starts.
-            _dragOffset = new Point(((NativeMouseEventArgs)e).Location.X - _headerZone.낒냎냷.Left, ((NativeMouseEventArgs)e).Location.Y - _headerZone.낒냎냷.Top);
-            _dragState = 너낖.낒냎낧;
+            _dragOffset = new Point(((NativeMouseEventArgs)e).Location.X - _headerZone.Bounds.Left, ((NativeMouseEventArgs)e).Location.Y - _headerZone.Bounds.Top);
+            _dragState = QuickOrderEntryDragState.Dragging;
             e.NeedMouseCapture = true;
             return true;
         }
@@ -399,13 +399,13 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
             return false;
         }
         // While dragging, hover is not updated and only the position moves.
-        if (_dragState == 너낖.낒냎낧)
+        if (_dragState == QuickOrderEntryDragState.Dragging)
         {
             MovePanel(((NativeMouseEventArgs)e).Location);
             e.NeedRedraw = true;
             return true;
         }
-        너냾 zone = FindZone(((NativeMouseEventArgs)e).Location);
+        QuickOrderEntryZone zone = FindZone(((NativeMouseEventArgs)e).Location);
         // A redraw is requested only when the hovered zone actually changes.
         if ((object)zone != (object)_hoveredZone)
         {
@@ -424,7 +424,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     /// </summary>
     internal override NativeCursors GetCursor(ChartMouseNativeEventArgs a)
     {
-        if (_headerZone.낒냎냷.Contains(((NativeMouseEventArgs)a).Location))
+        if (_headerZone.Bounds.Contains(((NativeMouseEventArgs)a).Location))
         {
             return NativeCursors.SizeAll;
         }
@@ -441,7 +441,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
         {
             return base.ProcessMouseUp(e);
         }
-        _dragState = 너낖.낒냎냛;
+        _dragState = QuickOrderEntryDragState.None;
         return base.ProcessMouseUp(e);
     }
 
@@ -452,9 +452,9 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
             return base.ProcessMouseClick(e);
         }
         // No zone action runs while the drag state is still set to dragging.
-        if (_dragState != 너낖.낒냎낧 && HoveredZone != null)
+        if (_dragState != QuickOrderEntryDragState.Dragging && HoveredZone != null)
         {
-            HoveredZone.낒냎냊?.Invoke();
+            HoveredZone.ClickAction?.Invoke();
         }
         return base.ProcessMouseClick(e);
     }
@@ -478,17 +478,17 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
         {
             num = _clientBounds.Left;
         }
-        else if (num + _panelZone.낒냎냷.Width > _clientBounds.Right)
+        else if (num + _panelZone.Bounds.Width > _clientBounds.Right)
         {
-            num = _clientBounds.Right - _panelZone.낒냎냷.Width;
+            num = _clientBounds.Right - _panelZone.Bounds.Width;
         }
         if (num2 < _clientBounds.Top)
         {
             num2 = _clientBounds.Top;
         }
-        else if (num2 + _panelZone.낒냎냷.Height > _clientBounds.Bottom)
+        else if (num2 + _panelZone.Bounds.Height > _clientBounds.Bottom)
         {
-            num2 = _clientBounds.Bottom - _panelZone.낒냎냷.Height;
+            num2 = _clientBounds.Bottom - _panelZone.Bounds.Height;
         }
         _panelX = num;
         _panelY = num2;
@@ -499,29 +499,29 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     /// hoverable only when there is more than one choice, so a single option cannot open a menu.
     /// Every zone requires trading to be allowed.
     /// </summary>
-    private 너냾 FindZone(Point location)
+    private QuickOrderEntryZone FindZone(Point location)
     {
-        if (AllowTrading && _quantityZone.낒냎냷.Contains(location))
+        if (AllowTrading && _quantityZone.Bounds.Contains(location))
         {
             return _quantityZone;
         }
-        if (AllowTrading && _orderTypes.Count > 1 && _orderTypeZone.낒냎냷.Contains(location))
+        if (AllowTrading && _orderTypes.Count > 1 && _orderTypeZone.Bounds.Contains(location))
         {
             return _orderTypeZone;
         }
-        if (AllowTrading && _timeInForces.Count > 1 && _timeInForceZone.낒냎냷.Contains(location))
+        if (AllowTrading && _timeInForces.Count > 1 && _timeInForceZone.Bounds.Contains(location))
         {
             return _timeInForceZone;
         }
-        if (AllowTrading && _priceZone.낒냎냷.Contains(location))
+        if (AllowTrading && _priceZone.Bounds.Contains(location))
         {
             return _priceZone;
         }
-        if (AllowTrading && _buyZone.낒냎냷.Contains(location))
+        if (AllowTrading && _buyZone.Bounds.Contains(location))
         {
             return _buyZone;
         }
-        if (AllowTrading && _sellZone.낒냎냷.Contains(location))
+        if (AllowTrading && _sellZone.Bounds.Contains(location))
         {
             return _sellZone;
         }
@@ -577,7 +577,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     {
         // The panel menu replaces the chart menu only when the click is inside the panel itself,
         // not the editor row.
-        if (Visible && _panelZone.낒냎냷.Contains(e.Location))
+        if (Visible && _panelZone.Bounds.Contains(e.Location))
         {
             NativeMenuItem nativeMenuItem = new ShowQuickOrderEntryChartCommand(_chart).ToNativeMenuItem(_chart.CommandProcessor, NativeMenuClickType.Close);
             nativeMenuItem.Text = loc._(g.qf.낤냃(), null, g.qf.냤낻());
@@ -831,7 +831,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
 
     private void ShowQuantityEditor()
     {
-        Point location = _panelZone.낒냎냷.Location;
+        Point location = _panelZone.Bounds.Location;
         if ((object)_chart != null)
         {
             location = _chart.PointToScreen(location.X, location.Y);
@@ -893,7 +893,7 @@ public class ChartQuickOERenderer : ChartBaseRenderer, ICurrentSymbol, ICurrentA
     {
         if (!(SelectedOrderType?.Behavior != OrderTypeBehavior.Limit && SelectedOrderType?.Behavior != OrderTypeBehavior.Stop))
         {
-            Point location = _priceZone.낒냎냷.Location;
+            Point location = _priceZone.Bounds.Location;
             if ((object)_chart != null)
             {
                 location = _chart.PointToScreen(location.X, location.Y);

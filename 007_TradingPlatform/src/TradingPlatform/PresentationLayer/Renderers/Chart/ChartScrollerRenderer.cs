@@ -33,11 +33,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         private DrawScrollBar.ScrollState scrollState;
 
-        private 너.너넃 dragState;
+        private 너.ScrollerDragState dragState;
 
         private int dragOffset;
 
-        public bool isHoverOrMoving => dragState == 너.너넃.낒냎넂 || scrollState == DrawScrollBar.ScrollState.Hover;
+        public bool isHoverOrMoving => dragState == 너.ScrollerDragState.Dragging || scrollState == DrawScrollBar.ScrollState.Hover;
 
         private SolidBrush backBrush;
 
@@ -146,7 +146,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return false;
             }
             bool result = false;
-            if (this.dragState == 너.너넃.낒냎넂)
+            if (this.dragState == 너.ScrollerDragState.Dragging)
             {
                 // dragOffset is measured from the thumb's right edge, because i1 maps to the right
                 // end of the thumb in CalcScrollPosition.
@@ -157,7 +157,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 }
             }
             DrawScrollBar.ScrollState state = DrawScrollBar.ScrollState.Default;
-            if (this.insideRect.Contains(e.X, e.Y) || this.dragState == 너.너넃.낒냎넂)
+            if (this.insideRect.Contains(e.X, e.Y) || this.dragState == 너.ScrollerDragState.Dragging)
             {
                 state = DrawScrollBar.ScrollState.Hover;
                 result = true;
@@ -183,7 +183,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             bool result = this.insideRect.Contains(e.X, e.Y);
             bool onThumb = this.IsOnThumb(e.Location);
             // The press is checked against the thumb rectangle computed in the last Draw.
-            this.dragState = onThumb ? 너.너넃.낒냎넂 : 너.너넃.낒냎냲;
+            this.dragState = onThumb ? 너.ScrollerDragState.Dragging : 너.ScrollerDragState.None;
             this.dragOffset = e.Location.X - this.thumbRect.Right;
             // Clicking the track away from the thumb jumps the view so the thumb's right edge
             // lands at the click.
@@ -194,10 +194,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 {
                     e.NeedRedraw = true;
                 }
-                this.dragState = 너.너넃.낒냎냲;
+                this.dragState = 너.ScrollerDragState.None;
                 result = true;
             }
-            if (this.dragState == 너.너넃.낒냎넂)
+            if (this.dragState == 너.ScrollerDragState.Dragging)
             {
                 // Mouse capture is requested only when the thumb is being dragged, so the drag
                 // continues outside the scrollbar.
@@ -215,7 +215,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public override bool ProcessMouseUp(ChartMouseNativeEventArgs e)
         {
             base.ProcessMouseUp(e);
-            this.dragState =  너.너넃.낒냎냲;
+            this.dragState =  너.ScrollerDragState.None;
             return false;
         }
 
@@ -223,7 +223,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             base.ProcessMouseLeave(e);
             this.scrollState = DrawScrollBar.ScrollState.Default;
-            this.dragState =  너.너넃.낒냎냲;
+            this.dragState =  너.ScrollerDragState.None;
         }
 
         public override bool ProcessMouseWheel(NativeMouseEventArgs e)

@@ -56,7 +56,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         public int TIMESCALE_HEIGHT = 20;
         private Point mouseDownLocation;
         protected readonly Chart chart;
-        private 너.너냉 mouseState;
+        private 너.ScaleDragState mouseState;
 
         public ChartTimeScaleRenderer(Chart chart, ChartTimeScaleRendererSettings settings)
             : base(settings)
@@ -524,10 +524,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 return false;
             }
-            this.mouseState = 너.너냉.낒낰낗;
+            this.mouseState = 너.ScaleDragState.None;
             if (this.Rectangle.Contains(e.Location))
             {
-                this.mouseState = 너.너냉.낒낰냕;
+                this.mouseState = 너.ScaleDragState.Dragging;
                 this.mouseDownLocation = e.Location;
                 e.NeedMouseCapture = true;
                 return true;
@@ -541,7 +541,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             {
                 return false;
             }
-            if (this.mouseState == 너.너냉.낒낰냕)
+            if (this.mouseState == 너.ScaleDragState.Dragging)
             {
                 int x = this.mouseDownLocation.X;
                 int num = e.Location.X - x;
@@ -569,7 +569,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // The drag state always ends here. The method returns false so that other handlers
             // still see the mouse-up.
-            this.mouseState = 너.너냉.낒낰낗;
+            this.mouseState = 너.ScaleDragState.None;
             base.ProcessMouseUp(e);
             return false;
         }
