@@ -117,11 +117,11 @@ namespace 냣
     /// A button a chart tool draws on the chart (start/stop, settings, toggles): its text, active state and area; the
     /// tool passes it the chart's mouse events and it calls its click handlers on a click inside it.
     /// </summary>
-    internal class 냣냂
+    internal class ChartToolButton
     {
         private const int Padding = 6;
         private const int ButtonHeight = 20;
-        private readonly List<Action<냣냂>> clickHandlers = new();
+        private readonly List<Action<ChartToolButton>> clickHandlers = new();
         private bool hovered;
         private bool pressed;
         private SolidBrush backBrush;
@@ -129,7 +129,7 @@ namespace 냣
         private SolidBrush hoverBrush;
         private SolidBrush textBrush;
 
-        public 냣냂() => this.낿();
+        public ChartToolButton() => this.낿();
 
         public string Text { get; set; } = string.Empty;
 
@@ -145,7 +145,7 @@ namespace 냣
         public Font Font { get; set; } = SystemFonts.DefaultFont;
 
         /// <summary>Adds a click handler.</summary>
-        public void 낿(Action<냣냂> onClick) => this.clickHandlers.Add(onClick);
+        public void 낿(Action<ChartToolButton> onClick) => this.clickHandlers.Add(onClick);
 
         /// <summary>Draws it with its left-top corner at (x, y), as wide as its text.</summary>
         public void 낿(Graphics gr, int x, int y)
@@ -204,16 +204,16 @@ namespace 냣
         }
     }
 
-    /// <summary>A button whose click opens a menu of the items its factory makes (<see cref="낒낦냓"/>).</summary>
-    internal sealed class 냣냅 : 냣냂
+    /// <summary>A button whose click opens a menu of the items its factory makes (<see cref="MenuItemsFactory"/>).</summary>
+    internal sealed class ChartToolMenuButton : ChartToolButton
     {
         /// <summary>Makes the menu's items when it opens.</summary>
-        public Func<List<NativeMenuItem>> 낒낦냓;
+        public Func<List<NativeMenuItem>> MenuItemsFactory;
 
         protected override void OnClick(ChartMouseNativeEventArgs e)
         {
             base.OnClick(e);
-            var items = this.낒낦냓?.Invoke();
+            var items = this.MenuItemsFactory?.Invoke();
             if (items == null || items.Count == 0)
                 return;
             var menu = new NativeContextMenu { Items = items, Position = this.ScreenPointBelow(e) };
@@ -225,13 +225,13 @@ namespace 냣
         }
     }
 
-    /// <summary>A button whose click opens an editor of the one setting its factory makes (<see cref="낒낦냌"/>); the edited value goes to its value handlers.</summary>
-    internal sealed class 냣낞 : 냣냂
+    /// <summary>A button whose click opens an editor of the one setting its factory makes (<see cref="SettingFactory"/>); the edited value goes to its value handlers.</summary>
+    internal sealed class ChartToolSettingButton : ChartToolButton
     {
         private readonly List<Action<object>> valueHandlers = new();
 
         /// <summary>Makes the setting to edit when it opens.</summary>
-        public Func<SettingItem> 낒낦냌;
+        public Func<SettingItem> SettingFactory;
 
         /// <summary>Adds a handler of the edited value.</summary>
         public void 낿(Action<object> onValue) => this.valueHandlers.Add(onValue);
@@ -239,7 +239,7 @@ namespace 냣
         protected override void OnClick(ChartMouseNativeEventArgs e)
         {
             base.OnClick(e);
-            var setting = this.낒낦냌?.Invoke();
+            var setting = this.SettingFactory?.Invoke();
             if (setting == null)
                 return;
             Application.Instance.SendCommand(new ApplicationCommandOpenPlugin
@@ -254,9 +254,9 @@ namespace 냣
         private sealed class OneSetting : ICustomizable
         {
             private readonly SettingItem setting;
-            private readonly 냣낞 owner;
+            private readonly ChartToolSettingButton owner;
 
-            public OneSetting(SettingItem setting, 냣낞 owner)
+            public OneSetting(SettingItem setting, ChartToolSettingButton owner)
             {
                 this.setting = setting;
                 this.owner = owner;

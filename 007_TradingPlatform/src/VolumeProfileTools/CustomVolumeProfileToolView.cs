@@ -26,11 +26,11 @@ namespace VolumeProfileTools
         private bool reloadRequested;
         private RectangleF profileRectangle;
         private RectangleF toolRectangle;
-        private readonly 냣.냣냅 fieldSelector;
-        private readonly 냣.냣낞 stepSelector;
-        private readonly 냣.냣냂 valueAreaToggle;
-        private readonly 냣.냣냂 pocExtensionToggle;
-        private readonly 냣.냣냂 vaExtensionToggle;
+        private readonly 냣.ChartToolMenuButton fieldSelector;
+        private readonly 냣.ChartToolSettingButton stepSelector;
+        private readonly 냣.ChartToolButton valueAreaToggle;
+        private readonly 냣.ChartToolButton pocExtensionToggle;
+        private readonly 냣.ChartToolButton vaExtensionToggle;
         private Chart currentChart;
         private readonly 냣.냣낤 statusLabel;
         private readonly 냣.냣낤 totalLabel;
@@ -56,20 +56,20 @@ namespace VolumeProfileTools
             profileRectangle = new RectangleF();
             toolRectangle = new RectangleF();
 
-            fieldSelector = new 냣.냣냅 { 낒낦냓 = CreateFieldMenuItems };
+            fieldSelector = new 냣.ChartToolMenuButton { MenuItemsFactory = CreateFieldMenuItems };
 
-            valueAreaToggle = new 냣.냣냂 { IsActive = profileTool.MainContentSettings.ShowValueArea };
+            valueAreaToggle = new 냣.ChartToolButton { IsActive = profileTool.MainContentSettings.ShowValueArea };
             valueAreaToggle.낿(OnValueAreaToggled);
 
-            pocExtensionToggle = new 냣.냣냂();
+            pocExtensionToggle = new 냣.ChartToolButton();
             pocExtensionToggle.낿(OnPocExtensionToggled);
 
-            vaExtensionToggle = new 냣.냣냂();
+            vaExtensionToggle = new 냣.ChartToolButton();
             vaExtensionToggle.낿(OnVaExtensionToggled);
 
-            stepSelector = new 냣.냣낞
+            stepSelector = new 냣.ChartToolSettingButton
             {
-                낒낦냌 = CreateStepSettingItem
+                SettingFactory = CreateStepSettingItem
             };
             stepSelector.낿(new Action<object>(OnStepChanged));
 
@@ -746,17 +746,17 @@ namespace VolumeProfileTools
             }
         }
 
-        private void OnPocExtensionToggled(냣.냣냂 a)
+        private void OnPocExtensionToggled(냣.ChartToolButton a)
         {
             // The toggles only switch between the values 0 and 1, so other extension modes are set
             // elsewhere.
             profileTool.POCIntersectionType = (너.너내)(a.IsActive ? 1 : 0);
         }
-        private void OnVaExtensionToggled(냣.냣냂 a)
+        private void OnVaExtensionToggled(냣.ChartToolButton a)
         {
             profileTool.VAIntersectionType = (너.너내)(a.IsActive ? 1 : 0);
         }
-        private void OnValueAreaToggled(냣.냣냂 a)
+        private void OnValueAreaToggled(냣.ChartToolButton a)
         {
             profileTool.MainContentSettings.ShowValueArea = a.IsActive;
         }
@@ -838,7 +838,7 @@ namespace VolumeProfileTools
 
             fieldSelector.낿(lArgs);
             valueAreaToggle.낿(lArgs);
-            ((냣.냣냂)stepSelector).낿(lArgs);
+            ((냣.ChartToolButton)stepSelector).낿(lArgs);
             pocExtensionToggle.낿(lArgs);
             vaExtensionToggle.낿(lArgs);
         }
@@ -868,7 +868,7 @@ namespace VolumeProfileTools
 
             fieldSelector.낒(lArgs);
             valueAreaToggle.낒(lArgs);
-            ((냣.냣냂)stepSelector).낒(lArgs);
+            ((냣.ChartToolButton)stepSelector).낒(lArgs);
             pocExtensionToggle.낒(lArgs);
             vaExtensionToggle.낒(lArgs);
         }

@@ -60,12 +60,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public class TPAStrategyToolView : PriceTargetsToolView
     {
         Chart chart;
-        냣.냣냂 collapseButton;
-        냣.냣냂 runStopButton;
-        냣.냣냂 settingsButton;
-        냣.냣냂 logsButton;
-        냣.냣낞 percentageButton;
-        냣.냣냅 modeButton;
+        냣.ChartToolButton collapseButton;
+        냣.ChartToolButton runStopButton;
+        냣.ChartToolButton settingsButton;
+        냣.ChartToolButton logsButton;
+        냣.ChartToolSettingButton percentageButton;
+        냣.ChartToolMenuButton modeButton;
         bool showLogs;
         bool collapsed;
         public override string Title
@@ -86,18 +86,18 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         ColorResource warningColorResource = new ColorResource();
         public TPAStrategyToolView(DataCacheTool dataCacheTool) : base(dataCacheTool)
         {
-            runStopButton = new 냣.냣냂 { IsActive = true };
+            runStopButton = new 냣.ChartToolButton { IsActive = true };
             runStopButton.낿(OnRunStopClick);
-            collapseButton = new 냣.냣냂 { IsActive = true, Text = g.qf.낤냃() };
+            collapseButton = new 냣.ChartToolButton { IsActive = true, Text = g.qf.낤냃() };
             collapseButton.낿(OnCollapseClick);
-            settingsButton = new 냣.냣냂 { IsActive = true, Text = g.qf.냴낓() };
+            settingsButton = new 냣.ChartToolButton { IsActive = true, Text = g.qf.냴낓() };
             settingsButton.낿(OnSettingsClick);
-            logsButton = new 냣.냣냂 { IsActive = false, Text = g.qf.냶낲() };
+            logsButton = new 냣.ChartToolButton { IsActive = false, Text = g.qf.냶낲() };
             logsButton.낿(OnLogsClick);
-            percentageButton = new 냣.냣낞 { 낒낦냌 = CreatePercentageSetting };
+            percentageButton = new 냣.ChartToolSettingButton { SettingFactory = CreatePercentageSetting };
             percentageButton.낿(new System.Action<object>(OnPercentageChanged));
             UpdatePercentageText();
-            modeButton = new 냣.냣냅 { 낒낦냓 = GetModeMenuItems };
+            modeButton = new 냣.ChartToolMenuButton { MenuItemsFactory = GetModeMenuItems };
             UpdateModeText();
             OnThemeChanged();
             // The handlers added here are removed in Dispose; both lists must stay in step or a
@@ -221,7 +221,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// The strategy is brought up to date before its settings are opened, so the panel shows
         /// the current values.
         /// </summary>
-        void OnSettingsClick(냣.냣냂 a)
+        void OnSettingsClick(냣.ChartToolButton a)
         {
             ApplySettingsToStrategy();
             var b = ((TPAStrategyDataCacheTool)dataCacheTool);
@@ -230,17 +230,17 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             TradingPlatform.PresentationLayer.Plugins.Application.Instance.SendCommand(c);
             TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(g.qf.냴냻());
         }
-        void OnLogsClick(냣.냣냂 a)
+        void OnLogsClick(냣.ChartToolButton a)
         {
             showLogs = !showLogs;
             logsButton.IsActive = showLogs;
         }
-        void OnCollapseClick(냣.냣냂 a)
+        void OnCollapseClick(냣.ChartToolButton a)
         {
             collapsed = !collapsed;
             collapseButton.IsActive = collapsed;
         }
-        void OnRunStopClick(냣.냣냂 a)
+        void OnRunStopClick(냣.ChartToolButton a)
         {
             TPAStrategyDataCacheTool b = dataCacheTool as TPAStrategyDataCacheTool;
             if (b != null)
@@ -550,7 +550,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             settingsButton.낿(b);
             logsButton.낿(b);
             collapseButton.낿(b);
-            ((냣.냣냂)percentageButton).낿(b);
+            ((냣.ChartToolButton)percentageButton).낿(b);
             modeButton.낿(b);
         }
         void OnChartMouseDown(object a, TradingPlatform.BusinessLayer.Chart.ChartMouseNativeEventArgs b)
@@ -577,7 +577,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             settingsButton.낒(b);
             if (StrategyIsStopped)
             {
-                ((냣.냣냂)percentageButton).낒(b);
+                ((냣.ChartToolButton)percentageButton).낒(b);
                 modeButton.낒(b);
             }
             logsButton.낒(b);

@@ -17,36 +17,36 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     public class WhaleSplashToolView : RectangleToolView
     {
         private Chart chart;
-        private 냣.냣냂 startStopButton;
-        private 냣.냣낞 percentageButton;
-        private 냣.냣냅 sideButton;
-        private 냣.냣냂 settingsButton;
-        private 냣.냣냂 logsButton;
+        private 냣.ChartToolButton startStopButton;
+        private 냣.ChartToolSettingButton percentageButton;
+        private 냣.ChartToolMenuButton sideButton;
+        private 냣.ChartToolButton settingsButton;
+        private 냣.ChartToolButton logsButton;
         private bool showLogs;
 
         private ColorResource logsColor = new ColorResource();
 
         public WhaleSplashToolView(DataCacheTool dataCacheTool) : base(dataCacheTool)
         {
-            startStopButton = new 냣.냣냂() { IsActive = true };
+            startStopButton = new 냣.ChartToolButton() { IsActive = true };
             startStopButton.낿(OnStartStopClick);
 
-            settingsButton = new 냣.냣냂() { IsActive = true };
+            settingsButton = new 냣.ChartToolButton() { IsActive = true };
             settingsButton.낿(OnSettingsClick);
 
-            percentageButton = new 냣.냣낞() { 낒낦냌 = CreatePercentageSetting };
+            percentageButton = new 냣.ChartToolSettingButton() { SettingFactory = CreatePercentageSetting };
             percentageButton.낿(OnPercentageChanged);
 
             // Must follow percentageButton's creation: UpdatePercentageText does nothing while the
             // button is null.
             UpdatePercentageText();
 
-            sideButton = new 냣.냣냅() { 낒낦냓 = CreateSideMenuItems };
+            sideButton = new 냣.ChartToolMenuButton() { MenuItemsFactory = CreateSideMenuItems };
             // Runs after sideButton exists for the same reason, and also sets the data tool's
             // color to the theme's buy or sell color.
             UpdateSideText();
 
-            logsButton = new 냣.냣냂() { IsActive = false, Text = qf.냶낲() };
+            logsButton = new 냣.ChartToolButton() { IsActive = false, Text = qf.냶낲() };
             logsButton.낿(OnLogsClick);
 
             // Called once here so buttons and the log brush pick up the current theme before the
@@ -184,7 +184,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             startStopButton.낿(e);
             settingsButton.낿(e);
             logsButton.낿(e);
-            ((냣.냣냂)percentageButton).낿(e);
+            ((냣.ChartToolButton)percentageButton).낿(e);
             sideButton.낿(e);
         }
 
@@ -212,7 +212,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             startStopButton.낒(e);
             settingsButton.낒(e);
             logsButton.낒(e);
-            ((냣.냣냂)percentageButton).낒(e);
+            ((냣.ChartToolButton)percentageButton).낒(e);
             sideButton.낒(e);
         }
 
@@ -235,7 +235,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             base.Dispose();
         }
 
-        private void OnStartStopClick(냣.냣냂 button) {
+        private void OnStartStopClick(냣.ChartToolButton button) {
             if (dataCacheTool is WhaleSplashDataCacheTool w && chart != null && w.whaleSplashStrategy != null)
             {
                 // Both Stopped and NotStarted count as startable; any other state is treated as
@@ -254,7 +254,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
         }
 
-        private void OnSettingsClick(냣.냣냂 button) {
+        private void OnSettingsClick(냣.ChartToolButton button) {
             if (dataCacheTool is WhaleSplashDataCacheTool w && chart != null && w.whaleSplashStrategy != null)
             {
                 Application.Instance.SendCommand(new ApplicationCommandOpenPlugin()
@@ -358,7 +358,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
             }
         }
 
-        private void OnLogsClick(냣.냣냂 button)
+        private void OnLogsClick(냣.ChartToolButton button)
         {
             showLogs = !showLogs;
             // The button's active state mirrors whether the log is drawn.
