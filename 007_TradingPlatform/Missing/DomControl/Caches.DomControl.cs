@@ -19,9 +19,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
     /// <summary>The book-changes columns' provider (난냊): a price's level and all levels.</summary>
     internal partial class LiquidityChangesCache : 난.난냊
     {
-        bool 난.난냊.낿(double price, out 너.너냩 level) => TryGetLevel(price, out level);
+        bool 난.난냊.낿(double price, out 너.LiquidityLevel level) => TryGetLevel(price, out level);
 
-        IEnumerable<너.너냩> 난.난냊.냬() => GetLevels();
+        IEnumerable<너.LiquidityLevel> 난.난냊.냬() => GetLevels();
 
         /// <summary>Drops the changes counted for the side(s) of the cumulative, number and change columns.</summary>
         public void ResetCache(bool cumulative, bool numbers, bool liquidityChanges, ScalperLiquidityChangesDataType type)

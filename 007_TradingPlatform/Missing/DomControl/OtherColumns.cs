@@ -135,7 +135,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers
         public override string ColumnId => nameof(ScalperLiquidityCumulativeChangesRenderer) + DataType;
 
         /// <summary>A rise is written in the rise colours, a fall in the fall colours, no change in the row's text colour.</summary>
-        protected override (double bidSize, Brush BidBrush, Brush BidBackgoundBrush, double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.너냩 item, int index)
+        protected override (double bidSize, Brush BidBrush, Brush BidBackgoundBrush, double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.LiquidityLevel item, int index)
         {
             var text = 넌(index);
             return (item.Bid.Cumulative, item.Bid.Cumulative == 0 ? text : item.Bid.Cumulative > 0 ? 낒냩넆 : 낒냩냺, item.Bid.Cumulative > 0 ? 낒냩냈 : 낒냩냫,

@@ -151,11 +151,11 @@ namespace 냤
 
         public void SubscribeProviderReset(Action handler) => ContextMenuItemClicked += handler;
 
-        protected abstract (double bidSize, Brush BidBrush, Brush BidBackgoundBrush, double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.너냩 item, int index);
+        protected abstract (double bidSize, Brush BidBrush, Brush BidBackgoundBrush, double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.LiquidityLevel item, int index);
 
         protected abstract (double min, double max) 낿(ScalperLiquidityChangesDataType dataType);
 
-        protected sealed override (double bidValue, Brush bidFontBrush, Brush bidHistogramBrush, double askValue, Brush askFontBrush, Brush askHistogramBrush) GetLevelValues(너.너냩 level, int index) => 낿(level, index);
+        protected sealed override (double bidValue, Brush bidFontBrush, Brush bidHistogramBrush, double askValue, Brush askFontBrush, Brush askHistogramBrush) GetLevelValues(너.LiquidityLevel level, int index) => 낿(level, index);
 
         protected sealed override (double MaxValue, double MinValue) GetValueRange(ScalperLiquidityChangesDataType type) => 낿(type);
     }
@@ -168,9 +168,9 @@ namespace 난
     /// <summary>The levels a book-changes column reads: a price's level 낿, all levels 냬 (the DOM model's liquidity changes).</summary>
     internal interface 난냊
     {
-        bool 낿(double price, out 너.너냩 level);
+        bool 낿(double price, out 너.LiquidityLevel level);
 
-        IEnumerable<너.너냩> 냬();
+        IEnumerable<너.LiquidityLevel> 냬();
     }
 }
 

@@ -98,7 +98,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         public bool TryGetChange(ScalperDataItemType type, double price, out (double Added, double Removed) change)
         {
             change = default;
-            if (!this.TryGetLevel(price, out 너.너냩 level) || type != ScalperDataItemType.Ask && type != ScalperDataItemType.Bid)
+            if (!this.TryGetLevel(price, out 너.LiquidityLevel level) || type != ScalperDataItemType.Ask && type != ScalperDataItemType.Bid)
                 return false;
             double sum = (type == ScalperDataItemType.Ask ? level.Ask : level.Bid).Cumulative;
             change = (Math.Max(sum, 0), Math.Max(-sum, 0));

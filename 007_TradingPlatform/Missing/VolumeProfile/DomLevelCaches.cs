@@ -1,10 +1,10 @@
 // Volume profile: the pieces the DOM model's two level caches of the repository name and nothing
 // holds, written from them: the recent cumulative levels cache 난냛 (src/_/VolumeProfileView.cs: traded volume per price
-// by side since a reset, with its time resetter 난낧) and LiquidityChangesCalculator (size added to/taken from each book
-// level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name 난냛 overrides); 너낟 = how values are
-// reset (never, after a time, after a number of trades, at a new trading day); 너냆 = a resetter (handlers told when it
-// triggers, restart, trades fed to it), 난냲 = the trades-count resetter, 난넂 = the new-day resetter (a recent cumulative
-// level and its side are the built PreparedValues/RecentFilledData, 난냛's calls renamed); 너냩/너냗 = a liquidity level and its side; 너냼.낒 = ticks in a price distance.
+// by side since a reset, with its time resetter TimeResetter) and LiquidityChangesCalculator (size added to/taken from each book
+// level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name 난냛 overrides); ResetType = how values are
+// reset (never, after a time, after a number of trades, at a new trading day); IResetter = a resetter (handlers told when it
+// triggers, restart, trades fed to it), TradesCountResetter = the trades-count resetter, TradingDayResetter = the new-day resetter (a recent cumulative
+// level and its side are the built PreparedValues/RecentFilledData since audit007, 난냛's calls renamed); LiquidityLevel/LiquiditySideChanges = a liquidity level and its side; 너냼.낒 = ticks in a price distance.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -15,27 +15,27 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 
 namespace 너
 {
-    internal enum 너낟
+    internal enum ResetType
     {
         [Description("None")]
-        낒냶냀,
+        None,
 
         [Description("By time")]
-        낒냶냞,
+        ByTime,
 
         [Description("By trades count")]
-        낒냶냼,
+        ByTradesCount,
 
         [Description("By trading day")]
-        낒냶넄,
+        ByTradingDay,
     }
 
     /// <summary>A resetter: tells its handlers when values are to be reset.</summary>
-    internal interface 너냆
+    internal interface IResetter
     {
-        void 낿(Action<너냆> handler);
+        void 낿(Action<IResetter> handler);
 
-        void 낒(Action<너냆> handler);
+        void 낒(Action<IResetter> handler);
 
         /// <summary>Restarts (from now, or from no trades).</summary>
         void 낒();
@@ -53,15 +53,15 @@ namespace 너
     }
 
     /// <summary>A liquidity level: the changes of the ask and bid sizes at a price.</summary>
-    internal class 너냩
+    internal class LiquidityLevel
     {
-        public 너냗 Ask { get; } = new 너냗();
+        public LiquiditySideChanges Ask { get; } = new LiquiditySideChanges();
 
-        public 너냗 Bid { get; } = new 너냗();
+        public LiquiditySideChanges Bid { get; } = new LiquiditySideChanges();
     }
 
     /// <summary>A side's size changes: the last size seen, the last change, the count of changes and their sum.</summary>
-    internal class 너냗
+    internal class LiquiditySideChanges
     {
         public double PrevSize { get; set; }
 
@@ -85,17 +85,17 @@ namespace 너
 namespace 난
 {
     /// <summary>Triggers after a number of trades.</summary>
-    internal class 난냲 : 너.너냆, IDisposable, ICustomizable
+    internal class TradesCountResetter : 너.IResetter, IDisposable, ICustomizable
     {
         private const string TradesCountKey = "ResetTradesCount";
-        private event Action<너.너냆> Triggered;
+        private event Action<너.IResetter> Triggered;
         private int count;
 
         internal int TradesCount { get; set; } = 1000;
 
-        public void 낿(Action<너.너냆> handler) => this.Triggered += handler;
+        public void 낿(Action<너.IResetter> handler) => this.Triggered += handler;
 
-        public void 낒(Action<너.너냆> handler) => this.Triggered -= handler;
+        public void 낒(Action<너.IResetter> handler) => this.Triggered -= handler;
 
         public void 낒() => this.count = 0;
 
@@ -123,16 +123,16 @@ namespace 난
     }
 
     /// <summary>Triggers at the first trade of a new (UTC) trading day of the symbol.</summary>
-    internal class 난넂 : 너.너냆, IDisposable, ICustomizable
+    internal class TradingDayResetter : 너.IResetter, IDisposable, ICustomizable
     {
-        private event Action<너.너냆> Triggered;
+        private event Action<너.IResetter> Triggered;
         private DateTime day;
 
         public Symbol CurrentSymbol { get; set; }
 
-        public void 낿(Action<너.너냆> handler) => this.Triggered += handler;
+        public void 낿(Action<너.IResetter> handler) => this.Triggered += handler;
 
-        public void 낒(Action<너.너냆> handler) => this.Triggered -= handler;
+        public void 낒(Action<너.IResetter> handler) => this.Triggered -= handler;
 
         public void 낒() => this.day = default;
 

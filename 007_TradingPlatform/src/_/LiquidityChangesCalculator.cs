@@ -14,14 +14,14 @@ namespace 난
     internal class LiquidityChangesCalculator : 너.LiquidityCalculatorBase
     {
         private readonly DOMDataModelBase domDataModel;
-        private readonly 난낧 firstResetter;
-        private readonly 난냲 secondResetter;
-        private readonly 난넂 thirdResetter;
-        private readonly IDictionary<double, 너.너냩> levels;
+        private readonly TimeResetter firstResetter;
+        private readonly TradesCountResetter secondResetter;
+        private readonly TradingDayResetter thirdResetter;
+        private readonly IDictionary<double, 너.LiquidityLevel> levels;
 
         private Symbol currentSymbol;
-        private 너.너낟 resetType;
-        private 너.너냆 activeResetter;
+        private 너.ResetType resetType;
+        private 너.IResetter activeResetter;
 
         public override Symbol CurrentSymbol
         {
@@ -50,7 +50,7 @@ namespace 난
             }
         }
 
-        internal 너.너낟 ResetType
+        internal 너.ResetType ResetType
         {
             get => resetType;
             private set
@@ -65,13 +65,13 @@ namespace 난
 
                 switch (value)
                 {
-                    case 너.너낟.낒냶냞:
+                    case 너.ResetType.ByTime:
                         activeResetter = firstResetter;
                         break;
-                    case 너.너낟.낒냶냼:
+                    case 너.ResetType.ByTradesCount:
                         activeResetter = secondResetter;
                         break;
-                    case 너.너낟.낒냶넄:
+                    case 너.ResetType.ByTradingDay:
                         activeResetter = thirdResetter;
                         break;
                     default:
@@ -92,12 +92,12 @@ namespace 난
         public LiquidityChangesCalculator(DOMDataModelBase domDataModel)
         {
             this.domDataModel = domDataModel;
-            levels = new ConcurrentDictionary<double, 너.너냩>();
-            firstResetter = new 난낧();
-            secondResetter = new 난냲();
-            thirdResetter = new 난넂();
+            levels = new ConcurrentDictionary<double, 너.LiquidityLevel>();
+            firstResetter = new TimeResetter();
+            secondResetter = new TradesCountResetter();
+            thirdResetter = new TradingDayResetter();
             // Starting in the none mode leaves no resetter attached until settings choose one.
-            ResetType = 너.너낟.낒냶냀;
+            ResetType = 너.ResetType.None;
             this.domDataModel.CustomTickSizeChanged += DomDataModelOnCustomTickSizeChanged;
         }
 
@@ -110,9 +110,9 @@ namespace 난
 
             // The level is created before the type check, so a price seen only through a non-bid,
             // non-ask item still gets an empty entry.
-            if (!levels.TryGetValue(item.Price, out 너.너냩 level))
+            if (!levels.TryGetValue(item.Price, out 너.LiquidityLevel level))
             {
-                levels[item.Price] = level = new 너.너냩();
+                levels[item.Price] = level = new 너.LiquidityLevel();
             }
 
             if (item.Type != ScalperDataItemType.Bid && item.Type != ScalperDataItemType.Ask)
@@ -122,7 +122,7 @@ namespace 난
 
             // Only the chosen side is touched, so a bid update never alters the ask figures at the
             // same price.
-            너.너냗 side = item.Type == ScalperDataItemType.Ask ? level.Ask : level.Bid;
+            너.LiquiditySideChanges side = item.Type == ScalperDataItemType.Ask ? level.Ask : level.Bid;
             // An update with an unchanged size is not a change, so the count and running total
             // stay as they were.
             if (side.PrevSize != item.Size)
@@ -146,7 +146,7 @@ namespace 난
             }
         }
 
-        internal bool TryGetLevel(double price, out 너.너냩 level)
+        internal bool TryGetLevel(double price, out 너.LiquidityLevel level)
         {
             return levels.TryGetValue(price, out level);
         }
@@ -175,7 +175,7 @@ namespace 난
 
             // Values are copied first so levels added by concurrent updates during the loop do not
             // disturb the iteration.
-            foreach (너.너냩 level in levels.Values.ToArray())
+            foreach (너.LiquidityLevel level in levels.Values.ToArray())
             {
                 if (level == null)
                 {
@@ -232,13 +232,13 @@ namespace 난
 
             // The first mode is driven by the clock through this call, while the other modes are
             // driven by trades in the last-trade handler.
-            if (ResetType == 너.너낟.낒냶냞)
+            if (ResetType == 너.ResetType.ByTime)
             {
                 firstResetter.낿(Core.Instance.TimeUtils.DateTimeUtcNow.Ticks);
             }
         }
 
-        internal IEnumerable<너.너냩> GetLevels()
+        internal IEnumerable<너.LiquidityLevel> GetLevels()
         {
             return levels.Values;
         }
@@ -260,10 +260,10 @@ namespace 난
                 var settings = new List<SettingItem>();
 
                 var separatorGroup = new SettingItemSeparatorGroup(loc._(g.qf.냯납(), null, g.qf.냯낷()), 40);
-                var noneItem = new SelectItem(loc._(너.너낟.낒냶냀.GetDescription(), null, g.qf.냯낷()), 0);
-                var firstItem = new SelectItem(loc._(너.너낟.낒냶냞.GetDescription(), null, g.qf.냯낷()), 1);
-                var secondItem = new SelectItem(loc._(너.너낟.낒냶냼.GetDescription(), null, g.qf.냯낷()), 2);
-                var thirdItem = new SelectItem(loc._(너.너낟.낒냶넄.GetDescription(), null, g.qf.냯낷()), 3);
+                var noneItem = new SelectItem(loc._(너.ResetType.None.GetDescription(), null, g.qf.냯낷()), 0);
+                var firstItem = new SelectItem(loc._(너.ResetType.ByTime.GetDescription(), null, g.qf.냯낷()), 1);
+                var secondItem = new SelectItem(loc._(너.ResetType.ByTradesCount.GetDescription(), null, g.qf.냯낷()), 2);
+                var thirdItem = new SelectItem(loc._(너.ResetType.ByTradingDay.GetDescription(), null, g.qf.냯낷()), 3);
 
                 var resetTypeSelector = new SettingItemSelectorLocalized(
                     g.qf.냯냂(),
@@ -310,7 +310,7 @@ namespace 난
                 {
                     // The mode is applied before each resetter's own settings, so switching mode
                     // resets the newly active resetter first.
-                    ResetType = (너.너낟)selectItem.Value;
+                    ResetType = (너.ResetType)selectItem.Value;
                 }
 
                 if (holder.TryGetValue(g.qf.냯냭(), out item) && item.Value is IList<SettingItem> firstSettings)
@@ -368,13 +368,13 @@ namespace 난
             }
 
             // The first mode is excluded here because it is advanced by time, not by trades.
-            if (ResetType != 너.너낟.낒냶냞)
+            if (ResetType != 너.ResetType.ByTime)
             {
                 activeResetter?.낿(last);
             }
         }
 
-        private void OnResetterTriggered(너.너냆 resetter)
+        private void OnResetterTriggered(너.IResetter resetter)
         {
             // Any trigger clears all three groups of figures on both sides.
             ResetValues(true, true, true, ScalperLiquidityChangesDataType.BidAsk);

@@ -55,7 +55,7 @@ namespace 냤
       /// Both sides always get the cell background as the first brush and 낒냩냹 as the second,
       /// whatever the count. Only the numbers differ between bid and ask.
       /// </summary>
-      protected override (Double bidSize, Brush BidBrush, Brush BidBackgoundBrush, Double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.너냩 item, Int32 價格在Ladder中的Index)
+      protected override (Double bidSize, Brush BidBrush, Brush BidBackgoundBrush, Double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.LiquidityLevel item, Int32 價格在Ladder中的Index)
       {
          var cellBackBrush = 넌(價格在Ladder中的Index);
          return (item.Bid.LiquidityChangesCount,

@@ -56,7 +56,7 @@ namespace 냤
       /// untouched. A positive change uses 낒냩넆 for text and 낒냩냈 for background; a negative one uses
       /// 낒냩냺 and 낒냩냫. For example, Bid.ChangeSize -3 gets 낒냩냺 and 낒냩냫.
       /// </summary>
-      protected override (Double bidSize, Brush BidBrush, Brush BidBackgoundBrush, Double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.너냩 item, Int32 價格在Ladder中的Index)
+      protected override (Double bidSize, Brush BidBrush, Brush BidBackgoundBrush, Double askSize, Brush askBrush, Brush askBackgoundBrush) 낿(너.LiquidityLevel item, Int32 價格在Ladder中的Index)
       {
          var cellBackBrush = 넌(價格在Ladder中的Index);
          return (item.Bid.ChangeSize, (item.Bid.ChangeSize == 0) ? cellBackBrush : item.Bid.ChangeSize > 0 ? 낒냩넆 : 낒냩냺, (item.Bid.ChangeSize == 0) ? cellBackBrush : item.Bid.ChangeSize > 0 ? 낒냩냈 : 낒냩냫,

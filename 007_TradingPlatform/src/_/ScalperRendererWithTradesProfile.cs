@@ -210,7 +210,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 	/// Supplies both sides' values and brushes for one level; the row index is passed for per-row
 	/// state.
 	/// </summary>
-	protected abstract (double bidValue, System.Drawing.Brush bidFontBrush, System.Drawing.Brush bidHistogramBrush, double askValue, System.Drawing.Brush askFontBrush, System.Drawing.Brush askHistogramBrush) GetLevelValues(너.너냩 level, int index);
+	protected abstract (double bidValue, System.Drawing.Brush bidFontBrush, System.Drawing.Brush bidHistogramBrush, double askValue, System.Drawing.Brush askFontBrush, System.Drawing.Brush askHistogramBrush) GetLevelValues(너.LiquidityLevel level, int index);
 
 	/// <summary>
 	/// Returns the range used to scale bars and shading for one side.
@@ -262,7 +262,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 			TradingPlatform.PresentationLayer.Renderers.Scalper.Model.ScalperDataItemBase dataItem = 낒날넎.Items[i];
 			System.Drawing.Brush separatorBrush = 넌(i);
 			// Prices without a level from the provider are not drawn.
-			if (!scalperProvider.낿(dataItem.Price, out 너.너냩 level))
+			if (!scalperProvider.낿(dataItem.Price, out 너.LiquidityLevel level))
 			{
 				continue;
 			}

@@ -20,12 +20,12 @@ namespace 난
         private DeltaCalculationTypeWithDefault deltaCalculation;
         private double resetLastCumulatedTradeSizeDelay;
         private double resetLastCumulatedTradeSizeDelayTicks;
-        private readonly 난낧 timeResetter;
-        private readonly 난냲 secondaryResetter;
-        private readonly 난넂 symbolResetter;
+        private readonly TimeResetter timeResetter;
+        private readonly TradesCountResetter secondaryResetter;
+        private readonly TradingDayResetter symbolResetter;
         private bool resetLastCumulatedTradeSizeEnabled;
-        private 너.너낟 resetType;
-        private 너.너냆 activeResetter;
+        private 너.ResetType resetType;
+        private 너.IResetter activeResetter;
         private DeltaCalculationType deltaCalculationType;
 
         public override Symbol CurrentSymbol
@@ -81,7 +81,7 @@ namespace 난
             }
         }
 
-        internal 너.너낟 ResetType
+        internal 너.ResetType ResetType
         {
             get => resetType;
             private set
@@ -96,16 +96,16 @@ namespace 난
 
                 switch (value)
                 {
-                    case 너.너낟.낒냶냞:
+                    case 너.ResetType.ByTime:
                         activeResetter = timeResetter;
                         break;
-                    case 너.너낟.낒냶냼:
+                    case 너.ResetType.ByTradesCount:
                         activeResetter = secondaryResetter;
                         break;
-                    case 너.너낟.낒냶넄:
+                    case 너.ResetType.ByTradingDay:
                         activeResetter = symbolResetter;
                         break;
-                    // 낒냶냀 lands here, so that type has no resetter and only the passed-level check
+                    // None lands here, so that type has no resetter and only the passed-level check
                     // clears old volume.
                     default:
                         activeResetter = null;
@@ -130,12 +130,12 @@ namespace 난
             // Enumerating a ConcurrentDictionary does not throw while entries are added, which 낿
             // and 낒 rely on while trades keep arriving.
             levels = new System.Collections.Concurrent.ConcurrentDictionary<double, PreparedValues>();
-            timeResetter = new 난낧();
-            secondaryResetter = new 난냲();
-            symbolResetter = new 난넂();
+            timeResetter = new TimeResetter();
+            secondaryResetter = new TradesCountResetter();
+            symbolResetter = new TradingDayResetter();
             // Must run after the resetters are created, since the setter picks one of those
             // fields.
-            ResetType = 너.너낟.낒냶냀;
+            ResetType = 너.ResetType.None;
             resetLastCumulatedTradeSizeEnabled = true;
             dataModel.CustomTickSizeChanged += OnCustomTickSizeChanged;
         }
@@ -195,7 +195,7 @@ namespace 난
                 return;
             }
 
-            if (ResetType == 너.너낟.낒냶냞)
+            if (ResetType == 너.ResetType.ByTime)
             {
                 timeResetter.낿(Core.Instance.TimeUtils.DateTimeUtcNow.Ticks);
             }
@@ -219,14 +219,14 @@ namespace 난
                     Text = loc._(g.qf.냯냡(), null, g.qf.냯넎())
                 };
                 settings.Add(delayItem);
-                var timeItem = new SelectItem(loc._(너.너낟.낒냶냞.GetDescription(), null, g.qf.냯넎()), 1);
-                var secondaryItem = new SelectItem(loc._(너.너낟.낒냶냼.GetDescription(), null, g.qf.냯넎()), 2);
-                var symbolItem = new SelectItem(loc._(너.너낟.낒냶넄.GetDescription(), null, g.qf.냯넎()), 3);
-                // The numbers 0–3 are cast straight back to 너.너낟 in the setter, so they must equal
+                var timeItem = new SelectItem(loc._(너.ResetType.ByTime.GetDescription(), null, g.qf.냯넎()), 1);
+                var secondaryItem = new SelectItem(loc._(너.ResetType.ByTradesCount.GetDescription(), null, g.qf.냯넎()), 2);
+                var symbolItem = new SelectItem(loc._(너.ResetType.ByTradingDay.GetDescription(), null, g.qf.냯넎()), 3);
+                // The numbers 0–3 are cast straight back to 너.ResetType in the setter, so they must equal
                 // that enum's values.
                 var resetTypeItem = new SettingItemSelectorLocalized(g.qf.냯낙(), new SelectItem(g.qf.냐(), (int)ResetType), new List<SelectItem>
                 {
-                    new SelectItem(loc._(너.너낟.낒냶냀.GetDescription(), null, g.qf.냯넎()), 0),
+                    new SelectItem(loc._(너.ResetType.None.GetDescription(), null, g.qf.냯넎()), 0),
                     timeItem,
                     secondaryItem,
                     symbolItem
@@ -275,7 +275,7 @@ namespace 난
 
                 if (holder.TryGetValue(g.qf.냯낙(), out item) && item.Value is SelectItem selected)
                 {
-                    ResetType = (너.너낟)selected.Value;
+                    ResetType = (너.ResetType)selected.Value;
                 }
 
                 if (holder.TryGetValue(g.qf.냯낗(), out item) && item.Value is IList<SettingItem> timeSettings)
@@ -336,7 +336,7 @@ namespace 난
             // Non-time resetters get each trade before it is counted, so a reset this trade causes
             // clears Ask and Bid before its volume is added. The time resetter is polled from 냯
             // instead.
-            if (ResetType != 너.너낟.낒냶냞)
+            if (ResetType != 너.ResetType.ByTime)
             {
                 activeResetter?.낿(last);
             }
@@ -419,7 +419,7 @@ namespace 난
         /// <summary>
         /// Last totals are not cleared here, only Ask and Bid.
         /// </summary>
-        private void OnResetTriggered(너.너냆 resetter)
+        private void OnResetTriggered(너.IResetter resetter)
         {
             낿(RecentCumulativeLevelType.Ask | RecentCumulativeLevelType.Bid);
         }
@@ -533,13 +533,13 @@ namespace 난
         }
     }
 
-    internal class 난낧 : 너.너냆, IDisposable, ICustomizable
+    internal class TimeResetter : 너.IResetter, IDisposable, ICustomizable
     {
         private double timeDelay;
         private long timeDelayTicks;
         private DateTime lastTriggeredTime;
 
-        private event Action<너.너냆> Triggered;
+        private event Action<너.IResetter> Triggered;
 
         internal double TimeDelay
         {
@@ -558,12 +558,12 @@ namespace 난
             set => lastTriggeredTime = value;
         }
 
-        public void 낿(Action<너.너냆> handler)
+        public void 낿(Action<너.IResetter> handler)
         {
             Triggered += handler;
         }
 
-        public void 낒(Action<너.너냆> handler)
+        public void 낒(Action<너.IResetter> handler)
         {
             Triggered -= handler;
         }
@@ -592,7 +592,7 @@ namespace 난
             }
         }
 
-        public 난낧()
+        public TimeResetter()
         {
             TimeDelay = 300;
         }
