@@ -1,21 +1,21 @@
 // The market-depth ladder's row colourings (written from MDDataModel, their one caller). Each returns a (font, back) pair
-// for a row of a side: 냣냳 is their base (sell/buy colour pairs, their settings, the theme's colours), 넎넊 colours
-// relative to the side's sizes, 넎냃 in steps to the side's largest size. 너낙 is one size-threshold colour level. The
+// for a row of a side: MDRowColoringBase is their base (sell/buy colour pairs, their settings, the theme's colours), RelativeToSizeColoring colours
+// relative to the side's sizes, StepToMaxSizeColoring in steps to the side's largest size. SizeLevelColor is one size-threshold colour level. The
 // colourings by rows, by cumulative size and by price are src/_'s PriceLevelMDColoringModeCumulative, ...Gradient and
 // ...GradientPoints (their tier bases in Missing/MarketDepth/RowColoringTiers.cs).
 namespace 너
 {
     using System.Drawing;
 
-    /// <summary>A size threshold with its sell (ask) and buy (bid) row colours; 낒낭낞 switches it on.</summary>
-    internal class 너낙
+    /// <summary>A size threshold with its sell (ask) and buy (bid) row colours; Enabled switches it on.</summary>
+    internal class SizeLevelColor
     {
-        internal Color 낒넌낿; // sell back
-        internal Color 낒낭낮; // sell font
-        internal Color 낒넌낭; // buy back
-        internal Color 낒넌낒; // buy font
-        internal double 낒넌넌; // threshold
-        internal bool 낒낭낞; // enabled
+        internal Color SellBack;
+        internal Color SellFont;
+        internal Color BuyBack;
+        internal Color BuyFont;
+        internal double Threshold;
+        internal bool Enabled; // enabled
     }
 }
 
@@ -29,11 +29,11 @@ namespace 냣
     using TradingPlatform.PresentationLayer.Plugins;
 
     /// <summary>Base of the row colourings: a font/back pair per side, saved under the colouring's own names.</summary>
-    internal abstract class 냣냳
+    internal abstract class MDRowColoringBase
     {
         protected Color SellFont, SellBack, BuyFont, BuyBack;
 
-        protected 냣냳() => OnThemeChanged();
+        protected MDRowColoringBase() => OnThemeChanged();
 
         /// <summary>Prefix of this colouring's setting names.</summary>
         protected abstract string Name { get; }
@@ -99,7 +99,7 @@ namespace 넎
     using TradingPlatform.PresentationLayer.Plugins;
 
     /// <summary>Relative to size: the side's colour fades with the row's size between the side's smallest and largest.</summary>
-    internal class 넎넊 : 냣.냣냳
+    internal class RelativeToSizeColoring : 냣.MDRowColoringBase
     {
         protected override string Name => "RelativeToSize";
 
@@ -111,7 +111,7 @@ namespace 넎
     }
 
     /// <summary>Step to max size: as relative to size, in a number of equal steps up to the side's largest size.</summary>
-    internal class 넎냃 : 냣.냣냳
+    internal class StepToMaxSizeColoring : 냣.MDRowColoringBase
     {
         internal int Steps = 5;
 

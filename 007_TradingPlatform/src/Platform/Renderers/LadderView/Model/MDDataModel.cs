@@ -33,31 +33,31 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
     /// Three size-threshold levels seeded at 100, 200 and 300 with the theme's sell and buy colours
     /// and white text. Settings can change their thresholds, colours and enabled state.
     /// </summary>
-    private readonly List<너.너낙> sizeLevelColors = new()
+    private readonly List<너.SizeLevelColor> sizeLevelColors = new()
     {
-        new 너.너낙
+        new 너.SizeLevelColor
         {
-            낒넌낿 = Application.Instance.Themes.SelectedTheme.SellActiveColor,
-            낒낭낮 = Color.White,
-            낒넌낭 = Application.Instance.Themes.SelectedTheme.BuyActiveColor,
-            낒넌낒 = Color.White,
-            낒넌넌 = 100
+            SellBack = Application.Instance.Themes.SelectedTheme.SellActiveColor,
+            SellFont = Color.White,
+            BuyBack = Application.Instance.Themes.SelectedTheme.BuyActiveColor,
+            BuyFont = Color.White,
+            Threshold = 100
         },
-        new 너.너낙
+        new 너.SizeLevelColor
         {
-            낒넌낿 = Application.Instance.Themes.SelectedTheme.SellActiveColor,
-            낒낭낮 = Color.White,
-            낒넌낭 = Application.Instance.Themes.SelectedTheme.BuyActiveColor,
-            낒넌낒 = Color.White,
-            낒넌넌 = 200
+            SellBack = Application.Instance.Themes.SelectedTheme.SellActiveColor,
+            SellFont = Color.White,
+            BuyBack = Application.Instance.Themes.SelectedTheme.BuyActiveColor,
+            BuyFont = Color.White,
+            Threshold = 200
         },
-        new 너.너낙
+        new 너.SizeLevelColor
         {
-            낒넌낿 = Application.Instance.Themes.SelectedTheme.SellActiveColor,
-            낒낭낮 = Color.White,
-            낒넌낭 = Application.Instance.Themes.SelectedTheme.BuyActiveColor,
-            낒넌낒 = Color.White,
-            낒넌넌 = 300
+            SellBack = Application.Instance.Themes.SelectedTheme.SellActiveColor,
+            SellFont = Color.White,
+            BuyBack = Application.Instance.Themes.SelectedTheme.BuyActiveColor,
+            BuyFont = Color.White,
+            Threshold = 300
         }
     };
 
@@ -72,8 +72,8 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
     private readonly 넎.PriceLevelMDColoringModeCumulative defaultColoring = new 넎.PriceLevelMDColoringModeCumulative();
     private readonly 넎.PriceLevelMDColoringModeGradient cumulativeSizeColoring = new 넎.PriceLevelMDColoringModeGradient();
     private readonly 냣.PriceLevelMDColoringModeGradientPoints priceColoring = new 냣.PriceLevelMDColoringModeGradientPoints();
-    private readonly 넎.넎넊 relativeToSizeColoring = new 넎.넎넊();
-    private readonly 넎.넎냃 stepToMaxSizeColoring = new 넎.넎냃();
+    private readonly 넎.RelativeToSizeColoring relativeToSizeColoring = new 넎.RelativeToSizeColoring();
+    private readonly 넎.StepToMaxSizeColoring stepToMaxSizeColoring = new 넎.StepToMaxSizeColoring();
 
     #endregion
     
@@ -264,12 +264,12 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                     // the Settings setter does. It picks the highest enabled threshold the size
                     // reaches. With thresholds 100, 200 and 300 and a size of 250, the 200 entry
                     // wins. A size below every enabled threshold keeps the method's colours.
-                    var mddvc = sizeLevelColors.LastOrDefault(a => a.낒낭낞 && askItem.Size >= a.낒넌넌);
+                    var mddvc = sizeLevelColors.LastOrDefault(a => a.Enabled && askItem.Size >= a.Threshold);
                     
                     if (mddvc != null)
                     {
-                        rowColor = mddvc.낒넌낿;
-                        rowFontColor = mddvc.낒낭낮;
+                        rowColor = mddvc.SellBack;
+                        rowFontColor = mddvc.SellFont;
                     }
                 }
 
@@ -332,13 +332,13 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
 
                 if (hasEnabledSizeLevelColors)
                 {
-                    var mddvc = sizeLevelColors.LastOrDefault(a => a.낒낭낞 && bidItem.Size >= a.낒넌넌);
+                    var mddvc = sizeLevelColors.LastOrDefault(a => a.Enabled && bidItem.Size >= a.Threshold);
                     if (mddvc != null)
                     {
                         // Bid rows use the buy-side colour pair, while ask rows use the sell-side
                         // pair.
-                        rowColor = mddvc.낒넌낭;
-                        rowFontColor = mddvc.낒넌낒;
+                        rowColor = mddvc.BuyBack;
+                        rowFontColor = mddvc.BuyFont;
                     }
                 }
 
@@ -503,7 +503,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                         bool result = false;
                         try
                         {
-                            var isEnable = value.낒낭낞;
+                            var isEnable = value.Enabled;
                             result = parameters.DependentItem.Visible != isEnable;
                             parameters.DependentItem.Visible = isEnable;
 
@@ -524,11 +524,11 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                 // the values back by sorted position.
                 settings.Add(
                     new SettingItemDouble($"{g.qf.낣난()}{index}{g.qf.낣냣()}",
-                        value.낒넌넌)
+                        value.Threshold)
                     {
                         Text = loc._(g.qf.낣넎()),
                         UseEnabilityToggler = true,
-                        Enabled = value.낒낭낞,
+                        Enabled = value.Enabled,
                         Increment = 0.00000001,
                         DecimalPlaces = 8,
                         SortIndex = sortIndex++,
@@ -538,7 +538,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                 settings.Add(
                     new SettingItemPairColor(
                         $"{g.qf.낣난()}{index}{g.qf.낣냤()}"
-                        , new PairColor(value.낒낭낮, value.낒넌낿, loc._(g.qf.냔())
+                        , new PairColor(value.SellFont, value.SellBack, loc._(g.qf.냔())
                             , loc._(g.qf.냦())))
                     {
                         Text = loc._(g.qf.낣냡()),
@@ -550,7 +550,7 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
                 settings.Add(
                     new SettingItemPairColor(
                         $"{g.qf.낣난()}{index}{g.qf.낣낙()}"
-                        , new PairColor(value.낒넌낒, value.낒넌낭, loc._(g.qf.냔())
+                        , new PairColor(value.BuyFont, value.BuyBack, loc._(g.qf.냔())
                             , loc._(g.qf.냦())))
                     {
                         Text = loc._(g.qf.낣낗()),
@@ -600,32 +600,32 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
 
                 if (settings.TryGetValue($"{g.qf.낣난()}{index}{g.qf.낣냣()}", out item))
                 {
-                    color.낒넌넌 = (double)item.Value;
+                    color.Threshold = (double)item.Value;
                     // The setting's enabled toggle switches the whole threshold level on or off.
-                    color.낒낭낞 = item.Enabled;
+                    color.Enabled = item.Enabled;
                 }
 
                 if (settings.TryGetValue($"{g.qf.낣난()}{index}{g.qf.낣냤()}", out item))
                 {
                     var pair = (PairColor)item.Value;
-                    color.낒낭낮 = pair.Color1;
-                    color.낒넌낿 = pair.Color2;
+                    color.SellFont = pair.Color1;
+                    color.SellBack = pair.Color2;
                 }
 
                 if (settings.TryGetValue($"{g.qf.낣난()}{index}{g.qf.낣낙()}", out item))
                 {
                     var pair = (PairColor)item.Value;
-                    color.낒넌낒 = pair.Color1;
-                    color.낒넌낭 = pair.Color2;
+                    color.BuyFont = pair.Color1;
+                    color.BuyBack = pair.Color2;
                 }
             }
 
             // Recomputed on every apply, so when every level is disabled the per-row threshold
             // lookup is skipped.
-            hasEnabledSizeLevelColors = sizeLevelColors.Any(a => a.낒낭낞);
+            hasEnabledSizeLevelColors = sizeLevelColors.Any(a => a.Enabled);
             // Sorting after all values are read keeps the ascending order that the LastOrDefault
             // lookup in RecalculateItems relies on.
-            sizeLevelColors.Sort((a1, a2) => a1.낒넌넌.CompareTo(a2.낒넌넌));
+            sizeLevelColors.Sort((a1, a2) => a1.Threshold.CompareTo(a2.Threshold));
         }
     }
     
@@ -688,10 +688,10 @@ public class MDDataModel : Level2ModelBase, IThemeChanged
         // thresholds and their enabled state.
         foreach (var value in sizeLevelColors)
         {
-            value.낒넌낿 = Application.Instance.Themes.SelectedTheme.SellActiveColor;
-            value.낒낭낮 = Color.White;
-            value.낒넌낭 = Application.Instance.Themes.SelectedTheme.BuyActiveColor;
-            value.낒넌낒 = Color.White;
+            value.SellBack = Application.Instance.Themes.SelectedTheme.SellActiveColor;
+            value.SellFont = Color.White;
+            value.BuyBack = Application.Instance.Themes.SelectedTheme.BuyActiveColor;
+            value.BuyFont = Color.White;
         }
 
         this.defaultColoring.OnThemeChanged();
