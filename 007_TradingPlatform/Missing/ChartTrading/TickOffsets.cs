@@ -1,17 +1,17 @@
-// Chart trading overlay (h/charttrading, wave 4): 너.너냼, the tick-offset helper the order tool OrderTradingToolView and its controller
-// (OrderTradingObjectControl) call and no file defines; written from their calls: 낒 counts the ticks between a price
-// and that price moved by a difference (a count, its sign left to the caller), 낿 moves a price by a signed number of
+// Chart trading overlay (h/charttrading, wave 4): 너.TickOffsets, the tick-offset helper the order tool OrderTradingToolView and its controller
+// (OrderTradingObjectControl) call and no file defines; written from their calls: CountTicks counts the ticks between a price
+// and that price moved by a difference (a count, its sign left to the caller), MovePrice moves a price by a signed number of
 // ticks; both through the symbol's own tick arithmetic (variable ticks included).
 using System;
 using TradingPlatform.BusinessLayer;
 
 namespace 너
 {
-    internal static class 너냼
+    internal static class TickOffsets
     {
         /// <summary>Ticks between <paramref name="price"/> and <paramref name="price"/> + <paramref name="difference"/>
         /// (unsigned); <paramref name="round"/> rounds the count to whole ticks.</summary>
-        public static decimal 낒(Symbol symbol, double price, decimal difference, bool round, double tickSize = double.NaN)
+        public static decimal CountTicks(Symbol symbol, double price, decimal difference, bool round, double tickSize = double.NaN)
         {
             double to = (double)((decimal)price + difference);
             double ticks;
@@ -28,7 +28,7 @@ namespace 너
         }
 
         /// <summary><paramref name="price"/> moved by <paramref name="ticks"/> ticks (negative: down).</summary>
-        public static decimal 낿(Symbol symbol, double price, decimal ticks, bool round)
+        public static decimal MovePrice(Symbol symbol, double price, decimal ticks, bool round)
         {
             if (symbol == null)
                 return (decimal)price;

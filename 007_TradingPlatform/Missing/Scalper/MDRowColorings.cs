@@ -15,7 +15,7 @@ namespace 너
         internal Color BuyBack;
         internal Color BuyFont;
         internal double Threshold;
-        internal bool Enabled; // enabled
+        internal bool Enabled;
     }
 }
 

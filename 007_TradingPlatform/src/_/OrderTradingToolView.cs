@@ -739,9 +739,9 @@ partial class OrderTradingToolView : TradingToolViewBase, ITradingToolVisualGrou
             if (stopLossTool != null)
             {
                 double oldPrice = Price;
-                decimal newSLOffset = global::너.너냼.낒(order.Symbol, oldPrice, (decimal)stopLossTool.Price - (decimal)oldPrice, false);
+                decimal newSLOffset = global::너.TickOffsets.CountTicks(order.Symbol, oldPrice, (decimal)stopLossTool.Price - (decimal)oldPrice, false);
                 double price = movingPrice;
-                stopLossTool.MovingPrice = (double)global::너.너냼.낿(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newSLOffset * Math.Sign(stopLossTool.Price - oldPrice), false);
+                stopLossTool.MovingPrice = (double)global::너.TickOffsets.MovePrice(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newSLOffset * Math.Sign(stopLossTool.Price - oldPrice), false);
                 switch (dataType)
                 {
                     case ChartCashItemSeriesDataType.Absolute:
@@ -762,9 +762,9 @@ partial class OrderTradingToolView : TradingToolViewBase, ITradingToolVisualGrou
             if (takeProfitTool != null)
             {
                 double oldPrice = Price;
-                decimal newTPOffset = global::너.너냼.낒(order.Symbol, oldPrice, (decimal)takeProfitTool.Price - (decimal)oldPrice, false);
+                decimal newTPOffset = global::너.TickOffsets.CountTicks(order.Symbol, oldPrice, (decimal)takeProfitTool.Price - (decimal)oldPrice, false);
                 double price = movingPrice;
-                takeProfitTool.MovingPrice = (double)global::너.너냼.낿(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newTPOffset * Math.Sign(takeProfitTool.Price - oldPrice), false);
+                takeProfitTool.MovingPrice = (double)global::너.TickOffsets.MovePrice(order.Symbol, order.Symbol.RoundPriceToTickSize(price), newTPOffset * Math.Sign(takeProfitTool.Price - oldPrice), false);
                 switch (dataType)
                 {
                     case ChartCashItemSeriesDataType.Absolute:

@@ -131,7 +131,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 			// ValidPrice. If all of them are NaN, 0 is shown.
 			if(double.IsNaN(offset) && !double.IsNaN(CurrentDraggedPrice) )
 			{
-				offset = (double )global::너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(CurrentDraggedPrice - pp), true);
+				offset = (double )global::너.TickOffsets.CountTicks(ParentOrderPositionBase.Symbol, pp, (decimal)(CurrentDraggedPrice - pp), true);
 			}
 			if (double.IsNaN(offset) && ParentOrder is not null && ParentOrder.StopLoss is not null )
 			{
@@ -148,12 +148,12 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 				}
 				else
 				{
-					offset = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(pp - s.Price), true);
+					offset = (double)global::너.TickOffsets.CountTicks(ParentOrderPositionBase.Symbol, pp, (decimal)(pp - s.Price), true);
 				}
 			}
 			if (double.IsNaN(offset) && ValidPrice != 0 )
 			{
-				offset = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, pp, (decimal)(ValidPrice - pp), true);
+				offset = (double)global::너.TickOffsets.CountTicks(ParentOrderPositionBase.Symbol, pp, (decimal)(ValidPrice - pp), true);
 			}
 			if( double.IsNaN(offset) )
 			{
@@ -299,7 +299,7 @@ internal class ScalperStopLossTool : ScalperSlTpToolBase
 					// price or the position's current price. A plain stop moves by changing its
 					// trigger price.
 					double op = ParentOrder?.Price ?? ParentPosition.CurrentPrice;
-					decimal offs = (decimal)global::너.너냼.낒( Order.Symbol, op, (decimal)( CurrentDraggedPrice - op), true);
+					decimal offs = (decimal)global::너.TickOffsets.CountTicks( Order.Symbol, op, (decimal)( CurrentDraggedPrice - op), true);
 					p0.TrailOffset = Order.Symbol.RoundPriceToTickSize((double)offs);
 				}
 				else

@@ -101,7 +101,7 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 			num2 = ParentOrderPositionBase.Symbol.RoundPriceToTickSize(num2);
 			if (double.IsNaN(num) && !double.IsNaN(CurrentDraggedPrice))
 			{
-				num = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(CurrentDraggedPrice - num2), true, double.NaN);
+				num = (double)global::너.TickOffsets.CountTicks(ParentOrderPositionBase.Symbol, num2, (decimal)(CurrentDraggedPrice - num2), true, double.NaN);
 			}
 			if (double.IsNaN(num) && ParentOrder != null && ParentOrder.TakeProfit != null)
 			{
@@ -112,11 +112,11 @@ internal class ScalperTakeProfitTool : ScalperSlTpToolBase
 				}
 				// Offset holders already store the distance, so only absolute prices need
 				// converting.
-				num = ((slTpHolder.PriceMeasurement != PriceMeasurement.Offset) ? ((double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(slTpHolder.Price - num2), true, double.NaN)) : slTpHolder.Price);
+				num = ((slTpHolder.PriceMeasurement != PriceMeasurement.Offset) ? ((double)global::너.TickOffsets.CountTicks(ParentOrderPositionBase.Symbol, num2, (decimal)(slTpHolder.Price - num2), true, double.NaN)) : slTpHolder.Price);
 			}
 			if (double.IsNaN(num) && ValidPrice != 0.0)
 			{
-				num = (double)global::너.너냼.낒(ParentOrderPositionBase.Symbol, num2, (decimal)(ValidPrice - num2), true, double.NaN);
+				num = (double)global::너.TickOffsets.CountTicks(ParentOrderPositionBase.Symbol, num2, (decimal)(ValidPrice - num2), true, double.NaN);
 			}
 			// Shows 0 rather than NaN when no distance could be derived.
 			if (double.IsNaN(num))

@@ -481,7 +481,7 @@ namespace 난
 
                 // Absolute value and the int cast give a whole tick count no matter which way the
                 // price moved.
-                var ticksCount = dataModel.UseCustomTickSize ? (int)Math.Abs(너.너냼.낒(CurrentSymbol, previousPrice, (decimal)Math.Abs(previousPrice - currentPrice), false, dataModel.CustomTickSize)) : (int)Math.Abs(CurrentSymbol.CalculateTicks(previousPrice, currentPrice));
+                var ticksCount = dataModel.UseCustomTickSize ? (int)Math.Abs(너.TickOffsets.CountTicks(CurrentSymbol, previousPrice, (decimal)Math.Abs(previousPrice - currentPrice), false, dataModel.CustomTickSize)) : (int)Math.Abs(CurrentSymbol.CalculateTicks(previousPrice, currentPrice));
                 var tickSize = dataModel.UseCustomTickSize ? dataModel.CustomTickSize : CurrentSymbol.TickSize;
                 var step = currentPrice > previousPrice ? tickSize : tickSize * -1;
                 // The start price is skipped and the end price is included: moving from 100.00 to

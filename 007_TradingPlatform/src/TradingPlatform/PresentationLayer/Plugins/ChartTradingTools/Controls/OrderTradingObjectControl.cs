@@ -470,7 +470,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
                     {
                         case ChartTradingToolsRendererPnlType.Ticks:
                         case ChartTradingToolsRendererPnlType.TicksAndCurrency:
-                            slPreviewController.Description = (int)너.너냼.낒(order.Symbol, orderPrise, (decimal)(CurrentSLPrice - orderPrise), false, double.NaN) + g.qf.냎너();
+                            slPreviewController.Description = (int)너.TickOffsets.CountTicks(order.Symbol, orderPrise, (decimal)(CurrentSLPrice - orderPrise), false, double.NaN) + g.qf.냎너();
                             break;
                         case ChartTradingToolsRendererPnlType.Points:
                             string description = order.Symbol.GetFormattedPoints(order.Side, CurrentSLPrice, orderPrise);
@@ -580,7 +580,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ChartTradingTools.Controls
                     {
                         case ChartTradingToolsRendererPnlType.Ticks:
                         case ChartTradingToolsRendererPnlType.TicksAndCurrency:
-                            tpPreviewController.Description = (int)너.너냼.낒(order.Symbol, orderPrise, (decimal)(CurrentTPPrice - orderPrise), false, double.NaN) + g.qf.냎너();
+                            tpPreviewController.Description = (int)너.TickOffsets.CountTicks(order.Symbol, orderPrise, (decimal)(CurrentTPPrice - orderPrise), false, double.NaN) + g.qf.냎너();
                             break;
                         case ChartTradingToolsRendererPnlType.Points:
                             string description = order.Symbol.GetFormattedPoints(order.Side, CurrentTPPrice, orderPrise);

@@ -459,7 +459,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 					if (pnlType == ChartTradingToolsRendererPnlType.Ticks || pnlType == ChartTradingToolsRendererPnlType.TicksAndCurrency)
 					{
 						// Fractional ticks are dropped by the int cast, so 12.7 ticks shows as 12.
-						decimal ticks = 너냼.낒(Position.Symbol, openPrice, (decimal)(CurrentSLPrice - openPrice), false, double.NaN);
+						decimal ticks = TickOffsets.CountTicks(Position.Symbol, openPrice, (decimal)(CurrentSLPrice - openPrice), false, double.NaN);
 						slPreviewController.Description = ((int)ticks).ToString() + qf.냎너();
 					}
 					else if (pnlType == ChartTradingToolsRendererPnlType.Points)
@@ -557,7 +557,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 					ChartTradingToolsRendererPnlType pnlType = bracketsTradingToolStyle.TakeProfit.PnLType;
 					if (pnlType == ChartTradingToolsRendererPnlType.Ticks || pnlType == ChartTradingToolsRendererPnlType.TicksAndCurrency)
 					{
-						decimal ticks = 너냼.낒(Position.Symbol, openPrice, (decimal)(CurrentTPPrice - openPrice), false, double.NaN);
+						decimal ticks = TickOffsets.CountTicks(Position.Symbol, openPrice, (decimal)(CurrentTPPrice - openPrice), false, double.NaN);
 						tpPreviewController.Description = ((int)ticks).ToString() + qf.냎너();
 					}
 					else if (pnlType == ChartTradingToolsRendererPnlType.Points)
