@@ -29,7 +29,7 @@ namespace ScalperColumns
     /// A ladder column on the ladder's settings (<see cref="GeneralSettings"/>) and data model (<see cref="Host"/>), with
     /// its share of the control's width (<see cref="낒낻낫"/>, a fraction of 1) or a fixed pixel width (<see cref="낒낻낖"/>).
     /// </summary>
-    internal abstract class ScalperColumnBase : 넎.넎냳
+    internal abstract class ScalperColumnBase : 넎.LadderRendererBase
     {
         /// <summary>A fore brush the column draws its values with in place of the settings' text colours (null: those).</summary>
         protected Brush foreBrush;

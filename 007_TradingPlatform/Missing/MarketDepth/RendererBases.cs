@@ -1,5 +1,5 @@
 // Bases of the market-depth control's renderers that the repository lacks (written from their callers:
-// src/_/LadderTool.cs, TotalsRowRenderer.cs, LadderViewRendererGrid.cs and the market-depth columns).
+// src/_/DayRangeRenderer.cs, TotalsRowRenderer.cs, LadderViewRendererGrid.cs and the market-depth columns).
 namespace 넎
 {
     using TradingPlatform.PresentationLayer.Renderers.LadderView.Model;
@@ -10,13 +10,13 @@ namespace 넎
     /// A ladder renderer bound to the ladder's general settings (<see cref="낒넑낤"/>: fonts, grid, value formatting) and
     /// to its data model (<see cref="낒날넎"/>: rows, tick height, symbol).
     /// </summary>
-    internal abstract class 넎냳 : ScalperRendererBase
+    internal abstract class LadderRendererBase : ScalperRendererBase
     {
         protected readonly ScalperGeneralSettings 낒넑낤;
 
         protected readonly Level2ModelBase 낒날넎;
 
-        protected 넎냳(ScalperGeneralSettings settings, Level2ModelBase model)
+        protected LadderRendererBase(ScalperGeneralSettings settings, Level2ModelBase model)
         {
             낒넑낤 = settings;
             낒날넎 = model;
@@ -32,11 +32,11 @@ namespace 냣
     /// <summary>
     /// A renderer drawn over the ladder's data area, bound to its data model only (<see cref="낒날넎"/>).
     /// </summary>
-    internal abstract class 냣냺 : ScalperRendererBase
+    internal abstract class LadderDataRendererBase : ScalperRendererBase
     {
         protected readonly Level2ModelBase 낒날넎;
 
-        protected 냣냺(Level2ModelBase model)
+        protected LadderDataRendererBase(Level2ModelBase model)
         {
             낒날넎 = model;
         }

@@ -6,7 +6,7 @@ using TradingPlatform.PresentationLayer.Renderers.LadderView.Model;
 
 namespace 넎
 {
-    internal class 넎냦 : 냣.냣냺
+    internal class LadderViewRendererGrid : 냣.LadderDataRendererBase
     {
         private Color gridColor;
 
@@ -31,7 +31,7 @@ namespace 넎
 
         public 너.너낸 낒넑냂 = 너.너낸.낒냶낻;
 
-        public 넎냦(Level2ModelBase renderer) : base(renderer)
+        public LadderViewRendererGrid(Level2ModelBase renderer) : base(renderer)
         {
         }
 

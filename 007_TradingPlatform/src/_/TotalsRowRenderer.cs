@@ -11,7 +11,7 @@ namespace 냤
     /// Paints the totals row across all columns, using each column's X and width with the row's own
     /// Y and height.
     /// </summary>
-    sealed class TotalsRowRenderer: 넎.넎냳
+    sealed class TotalsRowRenderer: 넎.LadderRendererBase
     {
         private Font customFont;
         private StringFormat stringFormat;

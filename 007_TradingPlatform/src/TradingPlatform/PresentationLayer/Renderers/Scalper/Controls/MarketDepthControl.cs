@@ -43,7 +43,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Market depth data renderer.
     /// </summary>
-    private 넎냦 dataRenderer;
+    private LadderViewRendererGrid dataRenderer;
 
     /// <summary>
     /// Ticker renderer.
@@ -104,7 +104,7 @@ public class MarketDepthControl : ScalperControlBase
     /// <summary>
     /// Renderer shown above the header, hidden by default.
     /// </summary>
-    private 냤냕 topRenderer;
+    private DayRangeRenderer topRenderer;
     /// <summary>
     /// Columns in their display order.
     /// </summary>
@@ -215,7 +215,7 @@ public class MarketDepthControl : ScalperControlBase
         Renderers.Add(headerRenderer = new LadderHeaderRenderer(GeneralSettings));
         headerRenderer.Click += OnHeaderChanged; // mdcontrol: the header's reorder event (Click)
 
-        Renderers.Add(topRenderer = new 냤냕(GeneralSettings, model) { Visible = false });
+        Renderers.Add(topRenderer = new DayRangeRenderer(GeneralSettings, model) { Visible = false });
 
         var columns = columnRenderers;
 
@@ -317,7 +317,7 @@ public class MarketDepthControl : ScalperControlBase
         headerRenderer.낒날냤 = columnRenderers;
         headerRenderer.AllowSetColumnsVisibility = true;
 
-        Renderers.Add(dataRenderer = new 넎냦(model) { 낒넑냂 = 너낸.낒냶낓 });
+        Renderers.Add(dataRenderer = new LadderViewRendererGrid(model) { 낒넑냂 = 너낸.낒냶낓 });
         dataRenderer.낒넑냬.AddRange(columnRenderers);
         Renderers.Add(tickerRenderer = new TotalsRowRenderer(GeneralSettings, model, columnRenderers));
 

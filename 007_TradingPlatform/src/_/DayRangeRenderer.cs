@@ -15,7 +15,7 @@ namespace 냤
     /// Draws the day's low-to-high range as a horizontal bar between the formatted low and high
     /// prices, with a thin mark at the current ask.
     /// </summary>
-    internal class 냤냕 : 넎.넎냳
+    internal class DayRangeRenderer : 넎.LadderRendererBase
     {
         private Color backgroundColor; // BackColor
         private Brush backgroundBrush;
@@ -55,7 +55,7 @@ namespace 냤
             }
         }
 
-        public 냤냕(ScalperGeneralSettings settings, Level2ModelBase model) : base(settings, model)
+        public DayRangeRenderer(ScalperGeneralSettings settings, Level2ModelBase model) : base(settings, model)
         {
         }
 
