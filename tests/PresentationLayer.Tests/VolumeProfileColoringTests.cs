@@ -8,7 +8,7 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 namespace PresentationLayer.Tests;
 
 /// <summary>The profile contents' and cluster cells' custom level colouring (the repository's VolumeProfileColoring) and
-/// the DOM model's recent cumulative levels (the repository's 난냛).</summary>
+/// the DOM model's recent cumulative levels (the repository's RecentCumulativeLevelsCalculator).</summary>
 public class VolumeProfileColoringTests
 {
     private const BindingFlags Any = BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic;

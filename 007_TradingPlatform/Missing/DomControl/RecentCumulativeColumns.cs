@@ -1,6 +1,6 @@
 // DOM columns: the DOM's recent bid and ask trade-size columns are src/ScalperPriceLadder's
 // BidCumulativeColumnBase/AskCumulativeColumnBase (each price's volume traded at the bid or ask since a reset, from the DOM
-// model's recent cumulative levels 난냛, with the side's total) in place of the written RecentBid/AskTradeSizeRenderer
+// model's recent cumulative levels RecentCumulativeLevelsCalculator, with the side's total) in place of the written RecentBid/AskTradeSizeRenderer
 // (aliases in Aliases.cs). Their absent base ScalperColumnBase is written here on the DOM column base of the Plugins/Scalper
 // columns, under the names LevelColumnBase calls: the ladder model (ScalperObject), its recent-levels model
 // (EmulatorBasedHelper: the DOM model), the general settings (LayoutManager), the row's configured brushes, a histogram bar

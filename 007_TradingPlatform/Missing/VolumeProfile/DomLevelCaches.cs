@@ -1,10 +1,10 @@
 // Volume profile: the pieces the DOM model's two level caches of the repository name and nothing
-// holds, written from them: the recent cumulative levels cache 난냛 (src/_/VolumeProfileView.cs: traded volume per price
+// holds, written from them: the recent cumulative levels cache RecentCumulativeLevelsCalculator (src/_/RecentCumulativeLevelsCalculator.cs: traded volume per price
 // by side since a reset, with its time resetter TimeResetter) and LiquidityChangesCalculator (size added to/taken from each book
-// level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name 난냛 overrides); ResetType = how values are
+// level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name RecentCumulativeLevelsCalculator overrides); ResetType = how values are
 // reset (never, after a time, after a number of trades, at a new trading day); IResetter = a resetter (handlers told when it
 // triggers, restart, trades fed to it), TradesCountResetter = the trades-count resetter, TradingDayResetter = the new-day resetter (a recent cumulative
-// level and its side are the built PreparedValues/RecentFilledData since audit007, 난냛's calls renamed); LiquidityLevel/LiquiditySideChanges = a liquidity level and its side; TickOffsets.CountTicks = ticks in a price distance.
+// level and its side are the built PreparedValues/RecentFilledData since audit007, RecentCumulativeLevelsCalculator's calls renamed); LiquidityLevel/LiquiditySideChanges = a liquidity level and its side; TickOffsets.CountTicks = ticks in a price distance.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;
@@ -44,7 +44,7 @@ namespace 너
         void 낿(Last last);
     }
 
-    /// <summary>The calculator base with the hook 난냛 overrides (told the previous calculate state).</summary>
+    /// <summary>The calculator base with the hook RecentCumulativeLevelsCalculator overrides (told the previous calculate state).</summary>
     internal abstract class 너냋 : LiquidityCalculatorBase
     {
         protected override void OnCanCalculateChanged(bool previousCanCalculate) => this.낿(previousCanCalculate);

@@ -10,7 +10,7 @@ using System.Linq;
 
 namespace 난
 {
-    internal class 난냛 : 너.너냋
+    internal class RecentCumulativeLevelsCalculator : 너.너냋
     {
         private double lastBid;
         private double lastAsk;
@@ -122,7 +122,7 @@ namespace 난
             }
         }
 
-        public 난냛(DOMDataModelBase model, DeltaCalculationTypeWithDefault calculation)
+        public RecentCumulativeLevelsCalculator(DOMDataModelBase model, DeltaCalculationTypeWithDefault calculation)
         {
             dataModel = model;
             DeltaCalculation = calculation;
