@@ -46,13 +46,13 @@ namespace 너
 namespace 냣
 {
     /// <summary>A text label a chart tool draws on the chart (status, totals): its text, alignment and last area.</summary>
-    internal sealed class 냣낤
+    internal sealed class ToolTextLabel
     {
         private const int Padding = 3;
         private SolidBrush textBrush;
         private SolidBrush backBrush;
 
-        public 냣낤() => this.낿();
+        public ToolTextLabel() => this.낿();
 
         public string Text { get; set; } = string.Empty;
 

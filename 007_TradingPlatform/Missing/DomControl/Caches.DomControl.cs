@@ -16,12 +16,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         public bool TryGetEntry(double price, out TradingPlatform.PresentationLayer.Renderers.Scalper.Calculations.PreparedValues level) => this.낿(price, out level);
     }
 
-    /// <summary>The book-changes columns' provider (난냊): a price's level and all levels.</summary>
-    internal partial class LiquidityChangesCache : 난.난냊
+    /// <summary>The book-changes columns' provider (ILiquidityLevelsProvider): a price's level and all levels.</summary>
+    internal partial class LiquidityChangesCache : 난.ILiquidityLevelsProvider
     {
-        bool 난.난냊.낿(double price, out 너.LiquidityLevel level) => TryGetLevel(price, out level);
+        bool 난.ILiquidityLevelsProvider.낿(double price, out 너.LiquidityLevel level) => TryGetLevel(price, out level);
 
-        IEnumerable<너.LiquidityLevel> 난.난냊.냬() => GetLevels();
+        IEnumerable<너.LiquidityLevel> 난.ILiquidityLevelsProvider.냬() => GetLevels();
 
         /// <summary>Drops the changes counted for the side(s) of the cumulative, number and change columns.</summary>
         public void ResetCache(bool cumulative, bool numbers, bool liquidityChanges, ScalperLiquidityChangesDataType type)

@@ -116,7 +116,7 @@ namespace 너
 
     /// <summary>What a ladder's columns read from the control: the order type a click places and the spread state
     /// (the hidden name the src/_ columns and OrderHintRenderer take; IShowSpread is its alias, DomControl/Aliases.cs).</summary>
-    public interface IShowSpread : 너났
+    public interface IShowSpread : IMousePriceProvider
     {
         /// <summary>The order type a click on a size cell places (limit, or stop with Shift / the stop setting).</summary>
         OrderType OrderType { get; }
@@ -132,14 +132,14 @@ namespace 너
 
     /// <summary>The price under the mouse in a trading column (NaN: none): what src/_'s new-order hint OrderHintRenderer
     /// reads its price from (the control).</summary>
-    public interface 너났
+    public interface IMousePriceProvider
     {
         double MouseOnPrice { get; }
     }
 
     /// <summary>The cursor's place in the control, where OrderHintRenderer draws its hint (ScalperControlBase's
     /// CurCursorLocation).</summary>
-    public interface 너넑
+    public interface ICursorLocationProvider
     {
         Point CurCursorLocation { get; }
     }

@@ -3,7 +3,7 @@
 // per row of the ladder) with the row's text brush 넌, the row's style 낒 (a highlight of the row: CellStyle of kind CellStyleType), the
 // text format 낒낻냷 of the column's alignment, the widest text drawn 낒낻냲 (fitted to on a double click of the header's
 // edge), a bracket 낿 around a cell and its context menu. Also the book-changes columns' base ScalperLiquidityChangesRendererBase (ScalperRendererWithTradesProfile
-// under the names the columns use), their provider 난냊 (the DOM model's liquidity changes) and the histogram's enums.
+// under the names the columns use), their provider ILiquidityLevelsProvider (the DOM model's liquidity changes) and the histogram's enums.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -131,11 +131,11 @@ namespace 냤
     /// </summary>
     internal abstract class ScalperLiquidityChangesRendererBase : ScalperRendererWithTradesProfile
     {
-        protected ScalperLiquidityChangesRendererBase(ScalperGeneralSettings settings, Level2ModelBase model, 난.난냊 provider, IModifierKeys modifierKeys) : base(settings, model, provider, modifierKeys)
+        protected ScalperLiquidityChangesRendererBase(ScalperGeneralSettings settings, Level2ModelBase model, 난.ILiquidityLevelsProvider provider, IModifierKeys modifierKeys) : base(settings, model, provider, modifierKeys)
         {
         }
 
-        protected 난.난냊 낒냩냍 => scalperProvider;
+        protected 난.ILiquidityLevelsProvider 낒냩냍 => scalperProvider;
 
         protected Brush 낒냩넆 => positiveBrush;
 
@@ -166,7 +166,7 @@ namespace 난
     using System.Collections.Generic;
 
     /// <summary>The levels a book-changes column reads: a price's level 낿, all levels 냬 (the DOM model's liquidity changes).</summary>
-    internal interface 난냊
+    internal interface ILiquidityLevelsProvider
     {
         bool 낿(double price, out 너.LiquidityLevel level);
 

@@ -1,7 +1,7 @@
 // DOM columns (cols20b, issue 20): what src/_'s volume-analysis column VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs, the control's VolumeAnalysisRenderer)
-// stands on and lacks, written from it: its base 냤낼 (a DOM column on 냤냒 with the last trade's size drawn on the last
-// price's row, 낿, when ShowLTS), the colour processor 난냷 (a value threshold past which a level takes its own colours),
-// the bar alignment, the reload kinds, the cell colouring kinds, the standard ranges 너낶 and the setting keys
+// stands on and lacks, written from it: its base VolumeAnalysisRendererBase (a DOM column on 냤냒 with the last trade's size drawn on the last
+// price's row, 낿, when ShowLTS), the colour processor VolumeAnalysisColors (a value threshold past which a level takes its own colours),
+// the bar alignment, the reload kinds, the cell colouring kinds, the standard ranges IVolumeAnalysisRanges and the setting keys
 // ScalperResource (a hidden table: markers made from each name), and the reload kind ReloadType (VolumeAnalysisRenderer's ReloadType) of the
 // volume-profile table SimpleVolsProfileColumn. The control calls both by the written renderers' names (Refresh,
 // ResetVolumeAnalysis/ResetCache, RestoreAnalysisFromCache/RestoreCachedValues, OnCustomTickSizeChanged): the columns'
@@ -18,11 +18,11 @@ using TradingPlatform.PresentationLayer.Renderers.Scalper.Model;
 namespace 냤
 {
     /// <summary>The DOM columns of a volume analysis (see the file's head).</summary>
-    internal abstract class 냤낼 : 냤냒
+    internal abstract class VolumeAnalysisRendererBase : 냤냒
     {
         private readonly SolidBrush buyBrush = new(Color.Empty), sellBrush = new(Color.Empty), neutralBrush = new(Color.Empty), ltsBackBrush = new(Color.Empty);
 
-        protected 냤낼(ScalperGeneralSettings settings, DOMDataModelBase model, IModifierKeys modifierKeys) : base(settings, model, modifierKeys)
+        protected VolumeAnalysisRendererBase(ScalperGeneralSettings settings, DOMDataModelBase model, IModifierKeys modifierKeys) : base(settings, model, modifierKeys)
         {
         }
 
@@ -170,7 +170,7 @@ namespace 난
 {
     /// <summary>The volume-analysis column's value colours: past a threshold (of the value's size) a level takes the
     /// colours set here, else the column's own (null brushes).</summary>
-    internal sealed class 난냷 : IDisposable
+    internal sealed class VolumeAnalysisColors : IDisposable
     {
         private const string EnabledName = "{난냷.Enabled}", ThresholdName = "{난냷.Threshold}", ColorsName = "{난냷.Colors}";
         private readonly SolidBrush fore = new(Color.Empty), back = new(Color.Empty);
@@ -228,7 +228,7 @@ namespace 너
     }
 
     /// <summary>The ranges a volume-analysis column offers, and the current trading session's.</summary>
-    internal interface 너낶
+    internal interface IVolumeAnalysisRanges
     {
         static IEnumerable<KeyValuePair<string, DateTimeRange>> 낿() => new[]
         {

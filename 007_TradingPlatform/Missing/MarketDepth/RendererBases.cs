@@ -83,7 +83,7 @@ namespace 냤
     using System.Drawing;
 
     /// <summary>A column that draws its own header cell (the header calls it instead of drawing the header text).</summary>
-    internal interface 냤넀
+    internal interface IHeaderCellRenderer
     {
         void 낿(Graphics gr, Font font, Brush brush, Rectangle rect, StringFormat format);
     }

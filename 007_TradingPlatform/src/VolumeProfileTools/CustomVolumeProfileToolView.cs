@@ -32,8 +32,8 @@ namespace VolumeProfileTools
         private readonly 냣.ChartToolButton pocExtensionToggle;
         private readonly 냣.ChartToolButton vaExtensionToggle;
         private Chart currentChart;
-        private readonly 냣.냣낤 statusLabel;
-        private readonly 냣.냣낤 totalLabel;
+        private readonly 냣.ToolTextLabel statusLabel;
+        private readonly 냣.ToolTextLabel totalLabel;
 
         public override string Title
         {
@@ -73,9 +73,9 @@ namespace VolumeProfileTools
             };
             stepSelector.낿(new Action<object>(OnStepChanged));
 
-            statusLabel = new 냣.냣낤();
+            statusLabel = new 냣.ToolTextLabel();
 
-            totalLabel = new 냣.냣낤 { Alignment = 너.너냊.낒낣낔 };
+            totalLabel = new 냣.ToolTextLabel { Alignment = 너.너냊.낒낣낔 };
 
             Localize();
         }

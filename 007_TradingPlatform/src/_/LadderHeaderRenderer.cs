@@ -244,7 +244,7 @@ namespace 냣
                             rect.Width -= 15;
                         }
 
-                        if (column is 냤.냤넀 headerColumn)
+                        if (column is 냤.IHeaderCellRenderer headerColumn)
                         {
                             headerColumn.낿(gr, headerFont, foreBrush, rect, format);
                         }

@@ -13,8 +13,8 @@ namespace 냣
     /// </summary>
     class OrderHintRenderer: ScalperRendererBase
     {
-        private readonly 너.너넑 cursorProvider;
-        private readonly 너.너났 priceProvider;
+        private readonly 너.ICursorLocationProvider cursorProvider;
+        private readonly 너.IMousePriceProvider priceProvider;
         private readonly IGetOrderParameters orderParameters;
         private readonly 너.IShowSpread orderTypeProvider;
         private PlaceOrderRequestParameters placeOrderParameters;
@@ -23,7 +23,7 @@ namespace 냣
         private SolidBrush hintBackBrush;
         private readonly StringFormat hintFormat;
 
-        public OrderHintRenderer(너.너넑 cursorProvider, 너.너났 priceProvider, IGetOrderParameters orderParameters, 너.IShowSpread orderTypeProvider) {
+        public OrderHintRenderer(너.ICursorLocationProvider cursorProvider, 너.IMousePriceProvider priceProvider, IGetOrderParameters orderParameters, 너.IShowSpread orderTypeProvider) {
             this.cursorProvider = cursorProvider;
             this.priceProvider = priceProvider;
             this.orderParameters = orderParameters;

@@ -23,7 +23,7 @@ namespace 냤
          _ => g.qf.낚낿(),
       };
 
-      public ScalperLiquidityChangesNumbersRenderer(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, 난냊 domDataWindow, IModifierKeys modifierKeys)
+      public ScalperLiquidityChangesNumbersRenderer(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, ILiquidityLevelsProvider domDataWindow, IModifierKeys modifierKeys)
          : base(settings, ladderModel, domDataWindow, modifierKeys)
       {
          낒냩넉 = false;

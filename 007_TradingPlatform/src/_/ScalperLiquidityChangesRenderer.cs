@@ -23,7 +23,7 @@ namespace 냤
          _ => g.qf.낚낣()
       };
 
-      public ScalperLiquidityChangesRenderer(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, 난냊 domDataWindow, IModifierKeys modifierKeys)
+      public ScalperLiquidityChangesRenderer(ScalperGeneralSettings settings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase ladderModel, ILiquidityLevelsProvider domDataWindow, IModifierKeys modifierKeys)
          : base(settings, ladderModel, domDataWindow, modifierKeys)
       {
          // Change sizes can be negative, so this column opts into separate positive and negative

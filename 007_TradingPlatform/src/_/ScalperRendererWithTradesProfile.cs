@@ -10,7 +10,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 
 	private const char MinusSign = '-';
 
-	protected readonly 난.난냊 scalperProvider;
+	protected readonly 난.ILiquidityLevelsProvider scalperProvider;
 
 	private readonly System.Drawing.StringFormat stringFormat;
 
@@ -217,7 +217,7 @@ internal abstract class ScalperRendererWithTradesProfile : 냤냒, 너.IScalperC
 	/// </summary>
 	protected abstract (double MaxValue, double MinValue) GetValueRange(TradingPlatform.PresentationLayer.Renderers.Scalper.Renderers.LiqidationChangesRenderers.ScalperLiquidityChangesDataType type);
 
-	public ScalperRendererWithTradesProfile(TradingPlatform.PresentationLayer.Renderers.Scalper.Model.ScalperGeneralSettings controlRenderSettings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase model, 난.난냊 scalperProvider, TradingPlatform.PresentationLayer.Plugins.IModifierKeys modifierKeys)
+	public ScalperRendererWithTradesProfile(TradingPlatform.PresentationLayer.Renderers.Scalper.Model.ScalperGeneralSettings controlRenderSettings, TradingPlatform.PresentationLayer.Renderers.LadderView.Model.Level2ModelBase model, 난.ILiquidityLevelsProvider scalperProvider, TradingPlatform.PresentationLayer.Plugins.IModifierKeys modifierKeys)
 		: base(controlRenderSettings, model, modifierKeys)
 	{
 		this.scalperProvider = scalperProvider;

@@ -11,7 +11,7 @@ using TradingPlatform.PresentationLayer;
 
 namespace 냤
 {
-    partial class SimpleVolsProfileColumn : 냤냒, 너.너낶
+    partial class SimpleVolsProfileColumn : 냤냒, 너.IVolumeAnalysisRanges
     {
         public override string ColumnId { get => g.qf.납낽(); }
         public override bool Visible
@@ -290,7 +290,7 @@ namespace 냤
                 });
 
                 var separatorGroup = new SettingItemSeparatorGroup(string.Empty, 200);
-                var ranges = 너.너낶.낿().Select(x => new SelectItem(x.Key, x.Value)).ToList();
+                var ranges = 너.IVolumeAnalysisRanges.낿().Select(x => new SelectItem(x.Key, x.Value)).ToList();
                 // The current-session entry uses a range from DateTime.MinValue to
                 // DateTime.MaxValue, and the same value is shown as selected while
                 // ShowOnlyCurrentSession is on.
@@ -367,7 +367,7 @@ namespace 냤
                         if (edtr.RangeType == DateTimeRangeType.Custom)
                         {
                             this.ShowOnlyCurrentSession = true;
-                            this.Range = 너.너낶.낿(DataModel);
+                            this.Range = 너.IVolumeAnalysisRanges.낿(DataModel);
                         }
                         else
                         {
@@ -387,7 +387,7 @@ namespace 냤
                         if (window.RangeType == DateTimeRangeType.Custom)
                         {
                             this.ShowOnlyCurrentSession = true;
-                            this.Range = 너.너낶.낿(DataModel);
+                            this.Range = 너.IVolumeAnalysisRanges.낿(DataModel);
                         }
                         else
                         {
@@ -441,7 +441,7 @@ namespace 냤
                 Items = new()
             };
             // Selecting a fixed range always leaves current-session mode.
-            foreach (var range in 너.너낶.낿())
+            foreach (var range in 너.IVolumeAnalysisRanges.낿())
                 rangeTypeItem.Items.Add(new()
                 {
                     Text = loc._(range.Key, levels: g.qf.남낵()),
@@ -510,7 +510,7 @@ namespace 냤
             }
             else if (ShowOnlyCurrentSession)
             {
-                var currentsession = 너.너낶.낿(DataModel);
+                var currentsession = 너.IVolumeAnalysisRanges.낿(DataModel);
                 // Assigning Range goes through its setter, which skips the reload when From and To
                 // are unchanged.
                 if (currentsession != null && currentsession != Range)
@@ -682,7 +682,7 @@ namespace 냤
         private void OnCurrentSessionMenuItemClick(TradingPlatform.PresentationLayer.Plugins.NativeMenuItem a)
         {
             this.ShowOnlyCurrentSession = true;
-            this.Range = 너.너낶.낿(DataModel);
+            this.Range = 너.IVolumeAnalysisRanges.낿(DataModel);
         }
 
         private void OnReloadAllMenuItemClick(TradingPlatform.PresentationLayer.Plugins.NativeMenuItem a)

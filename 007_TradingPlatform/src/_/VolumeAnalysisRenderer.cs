@@ -18,7 +18,7 @@ namespace 냤
 	/// <summary>
 	/// Scalper item: volume profile for symbol (target = symbol) based on selected range and field type.
 	/// </summary>
-	partial class VolumeAnalysisRenderer : 냤낼
+	partial class VolumeAnalysisRenderer : VolumeAnalysisRendererBase
 	{
 		public override string ColumnId => "929A57A4-33E3-497F-8B62-007C32C5297C";
 
@@ -48,7 +48,7 @@ namespace 냤
 		private double valueAreaTopPrice;
 		private double valueAreaBottomPrice;
 
-		private readonly 난냷 _presentationProcessor;
+		private readonly VolumeAnalysisColors _presentationProcessor;
 
 		/// <summary>
 		/// 특정 볼륨 프로파일 필드 떄문에 VA, POC 계산 실행함.
@@ -198,7 +198,7 @@ namespace 냤
 			_range = new DateTimeRange(TradingPlatform.BusinessLayer.Period.DAY1, DateTimeRangeType.Last);
 			ReloadRequest = ReloadType.None;
 			ShowOnlyCurrentSession = false;
-			_presentationProcessor = new 난냷();
+			_presentationProcessor = new VolumeAnalysisColors();
 			IsSupportedHighlightingBestAsk = true;
 			IsSupportedHighlightingBestBid = true;
 			IsSupportedHighlightingSpread = true;
@@ -505,7 +505,7 @@ namespace 냤
 					SeparatorGroup = rangeSectionGroup,
 				});
 
-				var ranges = 너낶.낿().
+				var ranges = IVolumeAnalysisRanges.낿().
 					Select(range => new SelectItem(range.Key,
 						range.Value as IComparable)).ToList();
 				// The "current session" entry is marked by a MinValue..MaxValue range. The
@@ -678,7 +678,7 @@ namespace 냤
 							// The session flag is set before Range. The Range setter requests the
 							// reload, and LoadData branches on this flag.
 							ShowOnlyCurrentSession = true;
-							Range = 너낶.낿((DOMDataModelBase)낒날넎);
+							Range = IVolumeAnalysisRanges.낿((DOMDataModelBase)낒날넎);
 						}
 						else
 						{
@@ -698,7 +698,7 @@ namespace 냤
 						if (range.RangeType == DateTimeRangeType.CurrentTradingSession)
 						{
 							ShowOnlyCurrentSession = true;
-							Range = 너낶.낿((DOMDataModelBase)낒날넎);
+							Range = IVolumeAnalysisRanges.낿((DOMDataModelBase)낒날넎);
 						}
 						else
 						{
@@ -838,7 +838,7 @@ namespace 냤
             {
                 // In session mode the range follows the session boundaries. Assigning a different
                 // session goes through the Range setter, which requests a full reload.
-                var currentSession = 너낶.낿((DOMDataModelBase)낒날넎);
+                var currentSession = IVolumeAnalysisRanges.낿((DOMDataModelBase)낒날넎);
                 if (currentSession != null && currentSession != Range)
                 {
                     Range = currentSession;
@@ -1107,7 +1107,7 @@ namespace 냤
                 Items = new List<NativeMenuItem>(),
             };
 
-            foreach (var range in 너낶.낿())
+            foreach (var range in IVolumeAnalysisRanges.낿())
             {
                 ranges.Items.Add(new NativeMenuItem
                 {
@@ -1135,7 +1135,7 @@ namespace 냤
                     ShowOnlyCurrentSession = true;
                     // The session flag is set first so the reload triggered by the Range setter
                     // uses session mode.
-                    Range = 너낶.낿((DOMDataModelBase)낒날넎);
+                    Range = IVolumeAnalysisRanges.낿((DOMDataModelBase)낒날넎);
                 },
             });
 

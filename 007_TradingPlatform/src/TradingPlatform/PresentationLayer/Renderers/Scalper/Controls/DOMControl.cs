@@ -26,7 +26,7 @@ public sealed class DOMControl :
     IShowInSpread,
     너.너낵,
     IShowSpread,
-    너.너넑,
+    너.ICursorLocationProvider,
     IAutoSizeColumnsControl,
     ICollapsedSpreadControl,
     IAutoCenteringControl,
