@@ -1,11 +1,11 @@
 // Volume profile: the pieces the repository's custom level colouring (src/_/VolumeProfileColoring.cs,
 // its colouring base VolumeProfileColoringBase in src/_/VolumeProfileColoringBase.cs and the level item
-// ColoringLevelItem) names and nothing holds, written from those callers. 냣남 = ColoringLevelItem (a level with its
+// ColoringLevelItem) names and nothing holds, written from those callers. ColoringLevelItem (a level with its
 // session and alert); 냣낚 = VolumeProfileColoringBase under the names VolumeProfileColoring calls; CustomLevelColoringMode = the colouring
 // mode the cluster chart asks (selected colour, or changed by the value); 난넁 = how a level's value is read (as a value,
 // or in percent of the range's maximum); 넎냁/냤냭 = the numeric and percent colourings (a value takes the checked level
 // with the highest threshold it reaches).
-global using 냣남 = 냣.ColoringLevelItem;
+global using ColoringLevelItem = 냣.ColoringLevelItem;
 global using CustomLevelColoringMode = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode;
 
 using System;
@@ -59,7 +59,7 @@ namespace 냣
     internal abstract class VolumeProfileLevelsColoring : 냣낚
     {
         private readonly string name;
-        protected readonly List<냣남> levels;
+        protected readonly List<ColoringLevelItem> levels;
 
         protected VolumeProfileLevelsColoring(string name, params double[] values)
         {

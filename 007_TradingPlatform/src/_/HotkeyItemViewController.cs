@@ -43,9 +43,9 @@ partial class HotkeyItemViewController : TemplateViewController
     remove => saveClicked -= value;
   }
   private readonly List<넎넑> modifierControllers;
-  private 넎냟 keyController;
+  private KeyTemplateViewController keyController;
   private bool isActive;
-  private readonly 넎냪 emptyKeyController;
+  private readonly EmptyTemplateViewController emptyKeyController;
   private Action<HotkeyItemViewController> clicked;
   private Action<HotkeyItemViewController> saveClicked;
 
@@ -56,7 +56,7 @@ partial class HotkeyItemViewController : TemplateViewController
     modifierControllers = [];
     // Created once here and reused across repopulations, unlike the modifier and key controllers,
     // which are rebuilt on every populate.
-    emptyKeyController = new 넎냪(bindable, 넎.Resources.넌넞넘넏, ParentId);
+    emptyKeyController = new EmptyTemplateViewController(bindable, 넎.Resources.넌넞넘넏, ParentId);
   }
 
   protected override void OnInitialize()
@@ -113,7 +113,7 @@ partial class HotkeyItemViewController : TemplateViewController
         modifierControllers.Add(new 넎넑(BindedObject, NativeModifierKeys.Alt, 넎.Resources.넡낱넵, ParentId));
       }
 
-      keyController = new 넎냟(BindedObject, HotkeyInformation.Key, 넎.Resources.넏넠넘넞넏, ParentId);
+      keyController = new KeyTemplateViewController(BindedObject, HotkeyInformation.Key, 넎.Resources.넏넠넘넞넏, ParentId);
 
       // Modifier chips are populated before the key chip so that the key is rendered last.
       foreach (var item in modifierControllers)

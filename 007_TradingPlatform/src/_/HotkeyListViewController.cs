@@ -24,7 +24,7 @@ namespace  넎
         private const int ControlKeyCode = 17;
         private const int AltKeyCode = 18;
 
-        private readonly List<넎낵> hotkeyViewControllers;
+        private readonly List<HotkeyItemViewController> hotkeyViewControllers;
         private readonly List<TemplateViewController> separatorViewControllers;
         /// <summary>
         /// Maps browser key codes to NativeKey. A code that is missing here is ignored on key down,
@@ -47,7 +47,7 @@ namespace  넎
             [190] = NativeKey.OemPeriod, [219] = NativeKey.Oem4, [221] = NativeKey.Oem6, [222] = NativeKey.Oem7
         };
 
-        private 넎낵 activeHotkeyViewController;
+        private HotkeyItemViewController activeHotkeyViewController;
         private readonly CustomHotkeysContainer customHotkeysContainer;
         /// <summary>
         /// Key code to down/up state. Validation runs only once every recorded key is up, so the
@@ -72,7 +72,7 @@ namespace  넎
 
         public HotkeyListViewController(IHtmlBindable bindedObject, SettingItem settingItem, string placeholderId = null) : base(bindedObject, settingItem, g.qf.냖냪(), placeholderId)
         {
-            hotkeyViewControllers = new List<넎낵>();
+            hotkeyViewControllers = new List<HotkeyItemViewController>();
             separatorViewControllers = new List<TemplateViewController>();
             pressedKeys = new Dictionary<int, bool>();
 
@@ -130,7 +130,7 @@ namespace  넎
 
                 foreach (var hotkey in innerHotkeys)
                 {
-                    var hotkeySettingViewController = new 넎낵(BindedObject, hotkey, g.qf.냖냟(), separator.InnerContainerID);
+                    var hotkeySettingViewController = new HotkeyItemViewController(BindedObject, hotkey, g.qf.냖냟(), separator.InnerContainerID);
                     hotkeySettingViewController.낿(OnHotkeyActivated);
                     hotkeySettingViewController.낭(OnHotkeyCleared);
                     hotkeySettingViewController.Initialize();
@@ -309,7 +309,7 @@ namespace  넎
             DeactivateHotkey();
         }
 
-        private void OnHotkeyCleared(넎낵 hotkeySettingViewController)
+        private void OnHotkeyCleared(HotkeyItemViewController hotkeySettingViewController)
         {
             hotkeySettingViewController.HotkeyInformation.Key = NativeKey.None;
             hotkeySettingViewController.HotkeyInformation.Modifiers = NativeModifierKeys.None;
@@ -317,7 +317,7 @@ namespace  넎
             OnValueChanged(null);
         }
 
-        private void OnHotkeyActivated(넎낵 hotkeySettingViewController)
+        private void OnHotkeyActivated(HotkeyItemViewController hotkeySettingViewController)
         {
             activeHotkeyViewController = hotkeySettingViewController;
             modifiersTracked = false;
@@ -389,23 +389,23 @@ namespace  넎
 
         private void OnCustomHotkeyAdded(CustomHotkeyViewController item)
         {
-            ((넎낵) item).낿(OnHotkeyActivated);
+            ((HotkeyItemViewController) item).낿(OnHotkeyActivated);
             item.낭(OnHotkeyCleared);
             // Custom entries also deactivate capture through this event.
             item.낿(DeactivateHotkey);
-            hotkeyViewControllers.Add((넎낵) item);
+            hotkeyViewControllers.Add((HotkeyItemViewController) item);
         }
 
         private void OnCustomHotkeyRemoved(CustomHotkeyViewController item)
         {
-            ((넎낵) item).낒(OnHotkeyActivated);
+            ((HotkeyItemViewController) item).낒(OnHotkeyActivated);
             item.넌(OnHotkeyCleared);
             item.낒(DeactivateHotkey);
             
-            hotkeyViewControllers.Remove((넎낵) item);
+            hotkeyViewControllers.Remove((HotkeyItemViewController) item);
         }
 
-        private 넎낵 FindHotkey(NativeKey key, NativeModifierKeys modifiers, 넎낵 except = null)
+        private HotkeyItemViewController FindHotkey(NativeKey key, NativeModifierKeys modifiers, HotkeyItemViewController except = null)
         {
             foreach (var hotkeySettingViewController in hotkeyViewControllers)
             {

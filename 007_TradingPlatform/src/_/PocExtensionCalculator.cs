@@ -15,7 +15,7 @@ namespace 난
         private bool isUpdated;
         private readonly object syncRoot;
         private readonly IList<PocExtensionLineInfo> extensionLines;
-        private readonly List<난낡> allSettings;
+        private readonly List<ExtensionLineSettings> allSettings;
         private readonly Dictionary<VolumeAnalysisField, LinkedList<PocExtensionLineInfo>> linesByField;
         private readonly LinkedList<PriceRange> barRanges;
         private IHistoryItem lastBar;
@@ -28,9 +28,9 @@ namespace 난
         /// </summary>
         public IEnumerable<PocExtensionLineInfo> ExtensionsLinesInfo { get { lock (syncRoot) { return extensionLines.ToArray(); } } }
 
-        public PocExtensionCalculator(params 난낡[] extensionsSettings)
+        public PocExtensionCalculator(params ExtensionLineSettings[] extensionsSettings)
         {
-            allSettings = new List<난낡>(extensionsSettings.Length);
+            allSettings = new List<ExtensionLineSettings>(extensionsSettings.Length);
             allSettings.AddRange(extensionsSettings);
             extensionLines = new List<PocExtensionLineInfo>();
             linesByField = new Dictionary<VolumeAnalysisField, LinkedList<PocExtensionLineInfo>>();
@@ -126,7 +126,7 @@ namespace 난
                         continue;
                     }
 
-                    var profile = 난낲.낿(va, setting.Field, true, double.MaxValue, double.MinValue, false, double.NaN);
+                    var profile = VolumeAnalysisSortedItem.낿(va, setting.Field, true, double.MaxValue, double.MinValue, false, double.NaN);
 
                     if (profile.DataItems.Count <= 0)
                     {
@@ -223,7 +223,7 @@ namespace 난
                     continue;
                 }
 
-                var profile = 난낲.낿(va, setting.Field, true, double.MaxValue, double.MinValue, false, double.NaN);
+                var profile = VolumeAnalysisSortedItem.낿(va, setting.Field, true, double.MaxValue, double.MinValue, false, double.NaN);
                 // Like Rebuild, this skips a null volume-analysis result or an empty profile.
                 if (profile.DataItems.Count <= 0)
                 {
@@ -305,7 +305,7 @@ namespace 난
         /// A POC is valid when filtering is off, or when its value is not below FilterPOCValue; the
         /// "not less than" form also lets a NaN value through.
         /// </summary>
-        private bool IsValidPoc(난낡 setting, VolumeAnalysisItem pocItem)
+        private bool IsValidPoc(ExtensionLineSettings setting, VolumeAnalysisItem pocItem)
         {
             bool isValid = false;
 

@@ -1044,7 +1044,7 @@ namespace 냤
 			LastValueAreaCalculationUtcTime = Core.Instance.TimeUtils.DateTimeUtcNow;
 
 			// Let's caclulate Value Area.
-			난낲 parser_info = 난낲.낿(VolumeAnalysisResult, FieldType, ShowValueArea, double.MaxValue, double.MinValue);
+			VolumeAnalysisSortedItem parser_info = VolumeAnalysisSortedItem.낿(VolumeAnalysisResult, FieldType, ShowValueArea, double.MaxValue, double.MinValue);
 
 			// The indices are bounds-checked. When they are out of range, the previous POC and
 			// value-area prices stay in place.

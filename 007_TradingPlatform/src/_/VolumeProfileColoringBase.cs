@@ -86,9 +86,9 @@ namespace 냣
     /// <summary>
     /// Null entries in the list are skipped, so callers may pass sparse lists.
     /// </summary>
-    protected void SetLevelColors(List<냣남> levels, Color leftColor, Color rightColor)
+    protected void SetLevelColors(List<ColoringLevelItem> levels, Color leftColor, Color rightColor)
     {
-      foreach (냣남 obj in levels)
+      foreach (ColoringLevelItem obj in levels)
       {
         if (obj != null)
         {
@@ -109,9 +109,9 @@ namespace 냣
     /// <summary>
     /// A null or empty label falls back to the localized default left or right label.
     /// </summary>
-    protected 냣남 CreateLevel(bool isChecked, double value, string leftColorLabel = null, string rightColorLabel = null)
+    protected ColoringLevelItem CreateLevel(bool isChecked, double value, string leftColorLabel = null, string rightColorLabel = null)
     {
-      return new 냣남()
+      return new ColoringLevelItem()
       {
         Level = new VolumeProfileCustomColoringLevel()
         {

@@ -10,7 +10,7 @@ namespace 난 {
     /// </summary>
     class VwapArea : System.IDisposable {
         private IVwapHistoryItem vwapItem;
-        public 난낒 VwapLine {
+        public TimeInterval VwapLine {
             get {
                 return this.vwapLine;
             }
@@ -18,10 +18,10 @@ namespace 난 {
                 this.vwapLine = value;
             }
         }
-        private 난낒 vwapLine;
-        public IList<냣냕> Deviations;
+        private TimeInterval vwapLine;
+        public IList<IndicatorInterval> Deviations;
 
-        public IList<난낒> UpMpd {
+        public IList<TimeInterval> UpMpd {
             get {
                 return this.upMpd;
             }
@@ -29,9 +29,9 @@ namespace 난 {
                 this.upMpd = value;
             }
         }
-        private IList<난낒> upMpd;
+        private IList<TimeInterval> upMpd;
 
-        public IList<난낒> DownMpd {
+        public IList<TimeInterval> DownMpd {
             get {
                 return this.downMpd;
             }
@@ -39,14 +39,14 @@ namespace 난 {
                 this.downMpd = value;
             }
         }
-        private IList<난낒> downMpd;
+        private IList<TimeInterval> downMpd;
 
         /// <summary>
         /// Yields the average line, then the upper deviation lines, then the upper and lower
         /// permissible bands. Lower deviation lines are reached only through each upper line's
         /// link.
         /// </summary>
-        public System.Collections.Generic.IEnumerable<난낒> Lines {
+        public System.Collections.Generic.IEnumerable<TimeInterval> Lines {
             get {
                 if (this.VwapLine != null) {
                     yield return this.VwapLine;
@@ -81,14 +81,14 @@ namespace 난 {
         }
 
         public void CreateDeviations(List<냣.Deviation> deviations) {
-            var list = new List<냣냕>();
-            냣냕 line = null;
-            난낒 down = null;
+            var list = new List<IndicatorInterval>();
+            IndicatorInterval line = null;
+            TimeInterval down = null;
 
             // Each upper line keeps links to the previous pair and to its own lower line. Only the
             // first has no previous line, so IsLimited is false for it alone.
             foreach (var i in deviations) {
-                var lineUp = new 냣냕(i.Id) {
+                var lineUp = new IndicatorInterval(i.Id) {
                     Price = 난낣.낿(this.vwapItem, i.낿(this.vwapItem)),
                     StartTimeTicks = this.vwapItem.TicksLeft,
                     Type = 난낭.DeviationForwardExtension,
@@ -97,7 +97,7 @@ namespace 난 {
                     IsLimited = line != null
                 };
 
-                var nlineDown = new 난낒() {
+                var nlineDown = new TimeInterval() {
                     Price = 난낣.낿(this.vwapItem, -i.낿(this.vwapItem)),
                     StartTimeTicks = this.vwapItem.TicksLeft,
                     Type = 난낭.DeviationForwardExtension
@@ -114,18 +114,18 @@ namespace 난 {
         }
 
         public void CreateMpd(int count, double deviationValue) {
-            var upList = new List<난낒>();
-            var downList = new List<난낒>();
+            var upList = new List<TimeInterval>();
+            var downList = new List<TimeInterval>();
 
             // Band i is placed at step i + 1, so with count 1 only the first step is made.
             for (int i = 0; i < count; i++) {
-                upList.Add(new 난낒() {
+                upList.Add(new TimeInterval() {
                     Price = 난낣.낿(this.vwapItem, deviationValue, i + 1),
                     StartTimeTicks = this.vwapItem.TicksLeft,
                     Type = 난낭.MpdForwardExtension
                 });
 
-                downList.Add(new 난낒() {
+                downList.Add(new TimeInterval() {
                     Price = 난낣.낿(this.vwapItem, -deviationValue, i + 1),
                     StartTimeTicks = this.vwapItem.TicksLeft,
                     Type = 난낭.MpdForwardExtension
@@ -176,7 +176,7 @@ namespace 난 {
             this.vwapItem = item;
 
             if (this.VwapLine == null) {
-                this.VwapLine = new 난낒() {
+                this.VwapLine = new TimeInterval() {
                     Type = 난낭.VwapForwardExtension
                 };
             }

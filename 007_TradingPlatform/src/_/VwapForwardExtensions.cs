@@ -229,7 +229,7 @@ namespace 너 {
             this.ProcessVwapItem(item);
         }
 
-        internal void CloseIntersectedLines(IHistoryItem currentBar, IHistoryItem previousBar, IEnumerable<난낒> lines) {
+        internal void CloseIntersectedLines(IHistoryItem currentBar, IHistoryItem previousBar, IEnumerable<TimeInterval> lines) {
             if (this.sessionsContainer != null && !this.sessionsContainer.ContainsDate(currentBar.TicksLeft)) {
                 return;
             }

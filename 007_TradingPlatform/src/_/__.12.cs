@@ -18,7 +18,7 @@ namespace 넎
         private Color defaultSecondBackColor;
         private string id;
 
-        protected readonly Dictionary<string, List<냣.냣남>> 낒냪남;
+        protected readonly Dictionary<string, List<냣.ColoringLevelItem>> 낒냪남;
 
         protected virtual string FirstGroupSeparatorText => loc.key(g.qf.냼냽());
 
@@ -53,9 +53,9 @@ namespace 넎
             Id = id;
             // Both groups start with the same five levels at 15, 25, 50, 70 and 90, with no colors
             // and no alert.
-            낒냪남 = new Dictionary<string, List<냣.냣남>>
+            낒냪남 = new Dictionary<string, List<냣.ColoringLevelItem>>
             {
-                [g.qf.냼낹()] = new List<냣.냣남>
+                [g.qf.냼낹()] = new List<냣.ColoringLevelItem>
                 {
                     낿(false, 15d, null, null),
                     낿(false, 25d, null, null),
@@ -63,7 +63,7 @@ namespace 넎
                     낿(false, 70d, null, null),
                     낿(false, 90d, null, null)
                 },
-                [g.qf.냼내()] = new List<냣.냣남>
+                [g.qf.냼내()] = new List<냣.ColoringLevelItem>
                 {
                     낿(false, 15d, null, null),
                     낿(false, 25d, null, null),
@@ -74,7 +74,7 @@ namespace 넎
             };
         }
 
-        public 넎냱(List<냣.냣남> firstList, List<냣.냣남> secondList, string id) : this(id)
+        public 넎냱(List<냣.ColoringLevelItem> firstList, List<냣.ColoringLevelItem> secondList, string id) : this(id)
         {
             // The lists are copied, so later edits to the caller's lists do not reach these
             // settings. Both arguments must be non-null.

@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers.CustomHotkey
 /// 낰 = RaiseDataChanged, 낒낕낮 = the settings button, 낿(sender, e) = its click, 낒() = its tooltip, 낿/낒(Action) =
 /// add/remove a handler of "the row is being edited" (the hotkeys editor stops listening for keys then).
 /// </summary>
-internal class CustomHotkeyViewController : 넎낵
+internal class CustomHotkeyViewController : HotkeyItemViewController
 {
     private Action editStarted;
 

@@ -1,10 +1,8 @@
-// A row of the hotkeys editor is src/_'s HotkeyItemViewController (the list and the custom hotkey rows name it 넎낵):
+// A row of the hotkeys editor is src/_'s HotkeyItemViewController:
 // the list adds and removes its handlers of a click on the row (Clicked: the row takes the next key combination) and
 // of its save button (SaveClicked, which the list handles as clearing the row's key) under the hidden names below; its key
 // chip and empty placeholder are the Hotkeys folder's KeyTemplateViewController and EmptyTemplateViewController.
-global using 넎낵 = 넎.HotkeyItemViewController;
-global using 넎냟 = TradingPlatform.PresentationLayer.Plugins.Hotkeys.KeyTemplateViewController;
-global using 넎냪 = TradingPlatform.PresentationLayer.Plugins.Hotkeys.EmptyTemplateViewController;
+global using HotkeyItemViewController = 넎.HotkeyItemViewController;
 
 namespace 넎;
 
@@ -28,7 +26,7 @@ partial class HotkeyItemViewController
     protected virtual void 낒(string cssClass) => BindedObject.UpdateHtml(ElementId, TradingPlatform.PresentationLayer.Plugins.HtmlAction.RemoveClass, cssClass);
 }
 
-/// <summary>Absent: a modifier chip of the row (the modifier's name), beside the key chip (넎냟).</summary>
+/// <summary>Absent: a modifier chip of the row (the modifier's name), beside the key chip (KeyTemplateViewController).</summary>
 internal class 넎넑 : TradingPlatform.PresentationLayer.Plugins.ViewControllers.TemplateViewController
 {
     private readonly TradingPlatform.BusinessLayer.NativeModifierKeys modifier;

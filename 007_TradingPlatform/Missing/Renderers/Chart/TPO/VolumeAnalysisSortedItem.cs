@@ -22,7 +22,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         public static VolumeAnalysisSortedItem Create(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice, bool includeEmptyLevels, double tickSize)
             => new(FilteredResult.Create(data, field, useAbsoluteExtremes, minPrice, maxPrice, includeEmptyLevels, tickSize));
 
-        /// <summary>Create under the name src/_ gives it (난낲.낿).</summary>
+        /// <summary>Create under the name src/_ gives it (VolumeAnalysisSortedItem.낿).</summary>
         internal static VolumeAnalysisSortedItem 낿(VolumeAnalysisData data, VolumeAnalysisField field, bool useAbsoluteExtremes, double maxPrice, double minPrice, bool includeEmptyLevels, double tickSize)
             => Create(data, field, useAbsoluteExtremes, maxPrice, minPrice, includeEmptyLevels, tickSize);
 

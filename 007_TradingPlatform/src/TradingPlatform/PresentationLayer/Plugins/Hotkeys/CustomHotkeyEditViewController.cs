@@ -11,7 +11,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Hotkeys
     /// View controller for one custom hotkey row: an active switch, an editable name, a settings
     /// button, a remove button and an error marker, all written straight back to the hotkey.
     /// </summary>
-    internal class CustomHotkeyEditViewController : 넎낵
+    internal class CustomHotkeyEditViewController : HotkeyItemViewController
     {
         internal const string StrategyClass = "strategy",
             SelectClass = "select",

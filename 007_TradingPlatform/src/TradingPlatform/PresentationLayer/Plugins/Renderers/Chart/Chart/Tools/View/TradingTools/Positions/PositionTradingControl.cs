@@ -27,7 +27,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 		private TradingTextRectangle textRectangle, additionalTextRectangle;
 		private Point lastMousePoint;
 		private ChartTradingToolsRenderer renderer;
-		private readonly 냣널 positionStyle;
+		private readonly PnlPlateStyle positionStyle;
 
 		protected override string Glyph => qf.낟냠();
 
@@ -161,7 +161,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.Chart.Chart.Tools.
 
 		public PositionTradingControl(Position position,
 			ChartTradingToolsRenderer renderer,
-			냣널 positionStyle,
+			PnlPlateStyle positionStyle,
 			BracketsTradingToolStyle style)
 			: base(positionStyle, style)
 		{
