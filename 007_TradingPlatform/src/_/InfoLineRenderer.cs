@@ -189,13 +189,13 @@ namespace 냣
             // values here are defaults until settings load.
             allMetrics = new 냣냎[]
             {
-                new 냣낪(rulerSettings) { Visible = true },
+                new BarsCount(rulerSettings) { Visible = true },
                 new PriceDeltaDistance(rulerSettings) { Visible = true },
                 new PercentRiskDistance(rulerSettings) { Visible = false },
                 new TicksRiskDistance(rulerSettings) { Visible = true },
                 new TimeRiskDistance(rulerSettings) { Visible = true },
                 new PriceRiskDistance(rulerSettings) { Visible = false },
-                new 냣낯(rulerSettings) { Visible = false },
+                new Angle(rulerSettings) { Visible = false },
 
                 new MoneyRiskDistance(rulerSettings, MoneyValueMetricMode.SelectedQuantity) { Visible = true },
                 new MoneyRiskDistance(rulerSettings, MoneyValueMetricMode.OneLotQuantity) { Visible = true },
@@ -205,11 +205,11 @@ namespace 냣
                 new 넎.Delta(rulerSettings) { Visible = false },
                 new 넎.MaxAmountByBalanceRAM(rulerSettings) { Visible = false },
 
-                new 냤.냤냾(rulerSettings) { Visible = false },
+                new 냤.BuyVolume(rulerSettings) { Visible = false },
                 new 냤.SellVolume(rulerSettings) { Visible = false },
-                new 냤.냤낖(rulerSettings) { Visible = false },
-                new 냤.냤냖(rulerSettings) { Visible = false },
-                new 냤.냤냄(rulerSettings) { Visible = false },
+                new 냤.VolumeAnalysisDelta(rulerSettings) { Visible = false },
+                new 냤.DeltaVolumePercent(rulerSettings) { Visible = false },
+                new 냤.DeltaTrades(rulerSettings) { Visible = false },
                 new 냤.DeltaTradesRate(rulerSettings) { Visible = false },
 
                 new MaxBalanceDangerByRisk(rulerSettings) { Visible = false }

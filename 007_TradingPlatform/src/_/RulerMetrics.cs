@@ -3,11 +3,11 @@ using TradingPlatform.BusinessLayer;
 
 namespace 냣
 {
-    internal class 냣낯 : 냣냎
+    internal class Angle : 냣냎
     {
         protected override string LabelText => g.qf.냡냅();
 
-        public 냣낯(냣냶 a)
+        public Angle(냣냶 a)
             : base(a)
         {
         }
@@ -25,11 +25,11 @@ namespace 냣
         }
     }
 
-    internal class 냣낪 : 냣냎
+    internal class BarsCount : 냣냎
     {
         protected override string LabelText => g.qf.냡낮();
 
-        public 냣낪(냣냶 a)
+        public BarsCount(냣냶 a)
             : base(a)
         {
         }
@@ -44,12 +44,12 @@ namespace 냣
 
 namespace 냤
 {
-    internal class 냤냾 : VolumeAnalysisFieldMetric
+    internal class BuyVolume : VolumeAnalysisFieldMetric
     {
         protected override string LabelText => g.qf.날낤();
         protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.BuyVolume;
 
-        public 냤냾(냣.냣냶 a)
+        public BuyVolume(냣.냣냶 a)
             : base(a)
         {
         }
@@ -60,12 +60,12 @@ namespace 냤
         }
     }
 
-    internal class 냤낖 : VolumeAnalysisFieldMetric
+    internal class VolumeAnalysisDelta : VolumeAnalysisFieldMetric
     {
         protected override string LabelText => g.qf.냎낾();
         protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.Delta;
 
-        public 냤낖(냣.냣냶 a)
+        public VolumeAnalysisDelta(냣.냣냶 a)
             : base(a)
         {
         }
@@ -76,11 +76,11 @@ namespace 냤
         }
     }
 
-    internal class 냤냖 : 넎.VolumeAnalysisMetric
+    internal class DeltaVolumePercent : 넎.VolumeAnalysisMetric
     {
         protected override string LabelText => g.qf.냎낻();
 
-        public 냤냖(냣.냣냶 a)
+        public DeltaVolumePercent(냣.냣냶 a)
             : base(a)
         {
         }
@@ -114,11 +114,11 @@ namespace 냤
         }
     }
 
-    internal class 냤냄 : 넎.VolumeAnalysisMetric
+    internal class DeltaTrades : 넎.VolumeAnalysisMetric
     {
         protected override string LabelText => g.qf.냎냱();
 
-        public 냤냄(냣.냣냶 a)
+        public DeltaTrades(냣.냣냶 a)
             : base(a)
         {
         }
