@@ -214,7 +214,7 @@ public class ChartInfoTests
     public void A_ruler_row_shows_the_measured_price_delta() => ChartPanelClassTests.Branded(() =>
     {
         var (chart, _) = LoadedChartItems("CHI5");
-        var row = New("냣.PriceDeltaDistance", New("냣.냣냶"));
+        var row = New("냣.PriceDeltaDistance", New("냣.RulerDefinition"));
         var data = New("너.MeasureData");
         Set(data, "Symbol", chart.Instrument);
         Set(data, "PriceDelta", 1.25);

@@ -1,19 +1,19 @@
 // Chart centre (h/chartC), joined by h/chartinfo (wave 4): the chart ruler's (InfoLineRenderer) pieces under the obfuscated names its
 // files use. They were written here from their callers; they are the repository's info-window item generation of
-// Plugins/ChartTools: the base of the ruler's metrics 냣냎 (one label/value row of the ruler's table) is
+// Plugins/ChartTools: the base of the ruler's metrics RulerMetric (one label/value row of the ruler's table) is
 // InfoWindowItem (GetValue = 낿, Update = 낒, GetLabelBounds/GetValueBounds = 낿/낒(graphics), Draw = 낿(graphics, …)),
-// the ruler's look 냣냶 is InfoWindowDefinition (line, fills, fonts and colours; theme, settings). Only the names are
+// the ruler's look RulerDefinition is InfoWindowDefinition (line, fills, fonts and colours; theme, settings). Only the names are
 // mapped here.
 using System.Drawing;
 using TradingPlatform.PresentationLayer.Plugins.ChartTools;
 
 namespace 냣
 {
-    internal abstract class 냣냎 : InfoWindowItem
+    internal abstract class RulerMetric : InfoWindowItem
     {
-        protected readonly 냣냶 tool;
+        protected readonly RulerDefinition tool;
 
-        protected 냣냎(냣냶 tool) : base(tool)
+        protected RulerMetric(RulerDefinition tool) : base(tool)
         {
             this.tool = tool;
             // the ruler measures its rows before it is first localized
@@ -38,7 +38,7 @@ namespace 냣
             => this.Draw(graphics, labelBrush, valueBrush, labelLeft, valueLeft, top);
     }
 
-    internal class 냣냶 : InfoWindowDefinition
+    internal class RulerDefinition : InfoWindowDefinition
     {
     }
 }

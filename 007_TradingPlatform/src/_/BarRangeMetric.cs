@@ -9,9 +9,9 @@ namespace 냣
     /// Base for metrics that sum over the bars covered by the measured span; subclasses get a
     /// clamped index range from TryGetBarRange.
     /// </summary>
-    abstract class BarRangeMetric : 냣냎
+    abstract class BarRangeMetric : RulerMetric
     {
-        protected BarRangeMetric(냣냶 tool) : base(tool) { }
+        protected BarRangeMetric(RulerDefinition tool) : base(tool) { }
         /// <returns>true if data is ok</returns>
         protected bool TryGetBarRange(너.MeasureData measure, out Interval<int> pair)
         {

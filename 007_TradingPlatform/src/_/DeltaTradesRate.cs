@@ -10,7 +10,7 @@ namespace 냤
     {
         protected override string LabelText => nameof(DeltaTradesRate);
 
-        public DeltaTradesRate(냣.냣냶 tool) : base(tool) { }
+        public DeltaTradesRate(냣.RulerDefinition tool) : base(tool) { }
 
         protected override string 낿(너.MeasureData measure)
         {

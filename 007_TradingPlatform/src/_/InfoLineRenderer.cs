@@ -184,10 +184,10 @@ namespace 냣
             riskUnit = RiskUnitMode.Percent;
 
             orderParametersProvider = a;
-            rulerSettings = new 냣냶();
+            rulerSettings = new RulerDefinition();
             // Array order is both the row order on the chart and the settings order. The Visible
             // values here are defaults until settings load.
-            allMetrics = new 냣냎[]
+            allMetrics = new RulerMetric[]
             {
                 new BarsCount(rulerSettings) { Visible = true },
                 new PriceDeltaDistance(rulerSettings) { Visible = true },
@@ -530,8 +530,8 @@ namespace 냣
 
         #region Variables
 
-        private readonly 냣냶 rulerSettings;
-        private readonly 냣냎[] allMetrics;
+        private readonly RulerDefinition rulerSettings;
+        private readonly RulerMetric[] allMetrics;
 
         private Point mouseDownPosition;
         private Point currentMousePosition;
@@ -542,7 +542,7 @@ namespace 냣
         private readonly IGetOrderParameters orderParametersProvider;
         private OrderRequestParameters currentOrderParameters;
 
-        private 냣냎[] visibleMetrics;
+        private RulerMetric[] visibleMetrics;
         private Pen linePen;
         private bool isMeasuring;
         private bool needRecalculate;

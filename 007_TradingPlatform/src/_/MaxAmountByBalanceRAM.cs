@@ -9,7 +9,7 @@ namespace 넎
     {
         protected override string LabelText => nameof(MaxAmountByBalanceRAM);
 
-        public MaxAmountByBalanceRAM(냣.냣냶 tool) : base(tool) { }
+        public MaxAmountByBalanceRAM(냣.RulerDefinition tool) : base(tool) { }
 
         protected override string 낿(너.MeasureData measure)
         {

@@ -4,11 +4,11 @@ namespace 냣
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers.Chart;
 
-    class MaxBalanceDangerByRisk : 냣냎
+    class MaxBalanceDangerByRisk : RulerMetric
     {
         protected override string LabelText => "Account Risk Ratio";
 
-        public MaxBalanceDangerByRisk(냣냶 tool) :
+        public MaxBalanceDangerByRisk(RulerDefinition tool) :
 
 
             base(tool)

@@ -5,7 +5,7 @@ namespace 냣
     using TradingPlatform.PresentationLayer.Plugins;
     using TradingPlatform.PresentationLayer.Renderers.Chart;
 
-    class MoneyRiskDistance : 냣냎
+    class MoneyRiskDistance : RulerMetric
     {
         private readonly MoneyValueMetricMode mode;
 
@@ -13,7 +13,7 @@ namespace 냣
             ? nameof(MoneyRiskDistance)
             : "Size Risk";
 
-        public MoneyRiskDistance(냣냶 tool, MoneyValueMetricMode mode) : base(tool)
+        public MoneyRiskDistance(RulerDefinition tool, MoneyValueMetricMode mode) : base(tool)
         {
             this.mode = mode;
         }

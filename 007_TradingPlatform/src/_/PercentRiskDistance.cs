@@ -5,11 +5,11 @@ namespace 냣
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Plugins;
 
-    class PercentRiskDistance : 냣냎
+    class PercentRiskDistance : RulerMetric
     {
         protected override string LabelText => nameof(PercentRiskDistance);
 
-        public PercentRiskDistance(냣냶 tool) : base(tool)
+        public PercentRiskDistance(RulerDefinition tool) : base(tool)
         {
         }
 

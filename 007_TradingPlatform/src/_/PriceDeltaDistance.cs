@@ -4,11 +4,11 @@ namespace 냣
     using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
 
-    class PriceDeltaDistance : 냣냎
+    class PriceDeltaDistance : RulerMetric
     {
         protected override string LabelText => nameof(TimeRiskDistance);
 
-        public PriceDeltaDistance(냣냶 tool) : base(tool) { }
+        public PriceDeltaDistance(RulerDefinition tool) : base(tool) { }
 
         protected override string 낿(너.MeasureData measure)
         {

@@ -3,11 +3,11 @@ namespace 냣
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Plugins;
 
-    class PriceRiskDistance : 냣냎
+    class PriceRiskDistance : RulerMetric
     {
         protected override string LabelText => nameof(PriceRiskDistance);
 
-        public PriceRiskDistance(냣냶 tool)
+        public PriceRiskDistance(RulerDefinition tool)
             : base(tool)
         {
         }

@@ -3,11 +3,11 @@ using TradingPlatform.BusinessLayer;
 
 namespace 냣
 {
-    internal class Angle : 냣냎
+    internal class Angle : RulerMetric
     {
         protected override string LabelText => g.qf.냡냅();
 
-        public Angle(냣냶 a)
+        public Angle(RulerDefinition a)
             : base(a)
         {
         }
@@ -25,11 +25,11 @@ namespace 냣
         }
     }
 
-    internal class BarsCount : 냣냎
+    internal class BarsCount : RulerMetric
     {
         protected override string LabelText => g.qf.냡낮();
 
-        public BarsCount(냣냶 a)
+        public BarsCount(RulerDefinition a)
             : base(a)
         {
         }
@@ -49,7 +49,7 @@ namespace 냤
         protected override string LabelText => g.qf.날낤();
         protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.BuyVolume;
 
-        public BuyVolume(냣.냣냶 a)
+        public BuyVolume(냣.RulerDefinition a)
             : base(a)
         {
         }
@@ -65,7 +65,7 @@ namespace 냤
         protected override string LabelText => g.qf.냎낾();
         protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.Delta;
 
-        public VolumeAnalysisDelta(냣.냣냶 a)
+        public VolumeAnalysisDelta(냣.RulerDefinition a)
             : base(a)
         {
         }
@@ -80,7 +80,7 @@ namespace 냤
     {
         protected override string LabelText => g.qf.냎낻();
 
-        public DeltaVolumePercent(냣.냣냶 a)
+        public DeltaVolumePercent(냣.RulerDefinition a)
             : base(a)
         {
         }
@@ -118,7 +118,7 @@ namespace 냤
     {
         protected override string LabelText => g.qf.냎냱();
 
-        public DeltaTrades(냣.냣냶 a)
+        public DeltaTrades(냣.RulerDefinition a)
             : base(a)
         {
         }

@@ -9,7 +9,7 @@ namespace 냤
         protected override string LabelText => nameof(SellVolume);
         protected override VolumeAnalysisField VolumeAnalysisField => VolumeAnalysisField.SellVolume;
 
-        public SellVolume(냣.냣냶 tool) : base(tool) { }
+        public SellVolume(냣.RulerDefinition tool) : base(tool) { }
 
         protected override double? GetValue(VolumeAnalysisData data)
         {

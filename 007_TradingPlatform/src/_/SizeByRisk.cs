@@ -5,11 +5,11 @@ namespace 냣
     using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Plugins;
 
-    class SizeByRisk : 냣냎
+    class SizeByRisk : RulerMetric
     {
         protected override string LabelText => nameof(SizeByRisk);
 
-        public SizeByRisk(냣냶 tool) : base(tool)
+        public SizeByRisk(RulerDefinition tool) : base(tool)
         {
 
         }

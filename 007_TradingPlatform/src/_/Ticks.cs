@@ -10,7 +10,7 @@ namespace 넎
     {
         protected override string LabelText => nameof(Ticks);
 
-        public Ticks(냣.냣냶 tool) : base(tool) { }
+        public Ticks(냣.RulerDefinition tool) : base(tool) { }
 
         protected override string 낿(너.MeasureData measure)
         {

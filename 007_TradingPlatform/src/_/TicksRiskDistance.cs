@@ -3,11 +3,11 @@ namespace 냣
     using TradingPlatform.BusinessLayer;
     using TradingPlatform.PresentationLayer.Plugins;
 
-    class TicksRiskDistance : 냣냎
+    class TicksRiskDistance : RulerMetric
     {
         protected override string LabelText => nameof(TicksRiskDistance);
 
-        public TicksRiskDistance(냣냶 tool) : base(tool) { }
+        public TicksRiskDistance(RulerDefinition tool) : base(tool) { }
 
         protected override string 낿(너.MeasureData measure)
         {

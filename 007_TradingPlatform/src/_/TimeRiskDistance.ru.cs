@@ -4,11 +4,11 @@ namespace 냣
     using TradingPlatform.BusinessLayer.Utils;
     using TradingPlatform.PresentationLayer.Renderers.Chart;
 
-    class TimeRiskDistance : 냣냎
+    class TimeRiskDistance : RulerMetric
     {
         protected override string LabelText => nameof(TimeRiskDistance);
 
-        public TimeRiskDistance(냣냶 tool) : base(tool) { }
+        public TimeRiskDistance(RulerDefinition tool) : base(tool) { }
 
         protected override string 낿(너.MeasureData measure)
         {

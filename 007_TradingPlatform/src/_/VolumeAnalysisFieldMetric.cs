@@ -6,7 +6,7 @@ namespace 냤
 
     abstract class VolumeAnalysisFieldMetric : VolumeAnalysisMetric
     {
-        protected VolumeAnalysisFieldMetric(냣.냣냶 tool) : base(tool)
+        protected VolumeAnalysisFieldMetric(냣.RulerDefinition tool) : base(tool)
         {
 
         }

@@ -5,7 +5,7 @@ namespace 넎
 
     abstract class VolumeAnalysisMetric : 냣.BarRangeMetric
     {
-        protected VolumeAnalysisMetric(냣.냣냶 tool)
+        protected VolumeAnalysisMetric(냣.RulerDefinition tool)
 
             : base(tool)
         {
