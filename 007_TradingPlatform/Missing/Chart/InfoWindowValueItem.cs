@@ -8,9 +8,9 @@ namespace 냣
     /// <see cref="InfoWindowCore.InfoWindowItem.GetFormattedValue"/> under the name the TPO rows override; a row with
     /// nothing of its own shows the default text.
     /// </summary>
-    internal abstract class 냣냋 : InfoWindowCore.InfoWindowItem
+    internal abstract class InfoWindowValueItem : InfoWindowCore.InfoWindowItem
     {
-        protected 냣냋(Chart chart) : base(chart)
+        protected InfoWindowValueItem(Chart chart) : base(chart)
         {
         }
 

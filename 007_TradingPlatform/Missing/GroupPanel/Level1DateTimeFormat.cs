@@ -2,7 +2,7 @@
 // the item keeps the text the base formats, or shows the long time (낒냭냇) of its DateTime value.
 namespace 난
 {
-    internal enum 난낾
+    internal enum Level1DateTimeFormat
     {
         Default,
         낒냭냇

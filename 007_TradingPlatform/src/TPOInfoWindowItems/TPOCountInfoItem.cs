@@ -10,7 +10,7 @@ namespace TPOInfoWindowItems
     /// <summary>
     /// Popup item showing a TPO profile's TPO count as plain text.
     /// </summary>
-    internal class TPOCountInfoItem : 냣냋
+    internal class TPOCountInfoItem : InfoWindowValueItem
     {
         public TPOCountInfoItem(Chart chart) : base(chart)
         {

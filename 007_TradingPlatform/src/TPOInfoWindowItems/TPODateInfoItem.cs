@@ -11,7 +11,7 @@ namespace TPOInfoWindowItems
     /// <summary>
     /// Popup item showing the date of a TPO profile's start, in the chart's time zone.
     /// </summary>
-    internal class TPODateInfoItem : 냣냋, RangesWithHeaderItem
+    internal class TPODateInfoItem : InfoWindowValueItem, RangesWithHeaderItem
     {
         public TPODateInfoItem(Chart chart) : base(chart)
         {

@@ -11,7 +11,7 @@ namespace TPOInfoWindowItems
     /// Popup item showing the total delta of a TPO profile, computed from the main series history
     /// and the chart's current session container.
     /// </summary>
-    internal class TPODeltaInfoItem : 냣냋
+    internal class TPODeltaInfoItem : InfoWindowValueItem
     {
         public TPODeltaInfoItem(Chart chart) : base(chart)
         {

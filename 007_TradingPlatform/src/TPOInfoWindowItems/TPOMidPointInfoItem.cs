@@ -10,7 +10,7 @@ namespace TPOInfoWindowItems
     /// Popup item showing a TPO profile's mid-point level, formatted with the instrument's price
     /// format.
     /// </summary>
-    internal class TPOMidPointInfoItem : 냣냋
+    internal class TPOMidPointInfoItem : InfoWindowValueItem
     {
         public TPOMidPointInfoItem(Chart chart) : base(chart)
         {

@@ -10,7 +10,7 @@ namespace TPOInfoWindowItems
     /// <summary>
     /// Popup item showing a TPO profile's POC level. The long and short names use the same key.
     /// </summary>
-    internal class TPOPocInfoItem : 냣냋
+    internal class TPOPocInfoItem : InfoWindowValueItem
     {
         public TPOPocInfoItem(Chart chart) : base(chart)
         {

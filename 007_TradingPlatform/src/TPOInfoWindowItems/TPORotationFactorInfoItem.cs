@@ -11,7 +11,7 @@ namespace TPOInfoWindowItems
     /// Popup item showing a TPO profile's RF value as plain text. The long and short names use the
     /// same key.
     /// </summary>
-    internal class TPORotationFactorInfoItem : 냣냋
+    internal class TPORotationFactorInfoItem : InfoWindowValueItem
     {
         public TPORotationFactorInfoItem(Chart chart) : base(chart)
         {

@@ -10,7 +10,7 @@ namespace TPOInfoWindowItems
     /// <summary>
     /// Popup item showing the start time of a TPO profile, with seconds, in the chart's time zone.
     /// </summary>
-    internal class TPOTimeInfoItem : 냣냋, RangesWithHeaderItem
+    internal class TPOTimeInfoItem : InfoWindowValueItem, RangesWithHeaderItem
     {
         public TPOTimeInfoItem(Chart chart) : base(chart)
         {

@@ -11,7 +11,7 @@ namespace TPOInfoWindowItems
     /// <summary>
     /// Popup item showing a TPO profile's total trade count from its volume info.
     /// </summary>
-    internal class TPOTradesInfoItem : 냣냋
+    internal class TPOTradesInfoItem : InfoWindowValueItem
     {
         public TPOTradesInfoItem(Chart chart) : base(chart)
         {

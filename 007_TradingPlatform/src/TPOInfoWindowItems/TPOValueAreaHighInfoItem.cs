@@ -11,7 +11,7 @@ namespace TPOInfoWindowItems
     /// Popup item showing the upper price of a TPO profile's value area, formatted with the
     /// instrument's price format.
     /// </summary>
-    internal class TPOValueAreaHighInfoItem : 냣냋
+    internal class TPOValueAreaHighInfoItem : InfoWindowValueItem
     {
         public TPOValueAreaHighInfoItem(Chart chart) : base(chart)
         {

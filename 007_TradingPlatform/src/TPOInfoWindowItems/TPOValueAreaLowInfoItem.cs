@@ -11,7 +11,7 @@ namespace TPOInfoWindowItems
     /// Popup item showing the lower price of a TPO profile's value area, formatted with the
     /// instrument's price format.
     /// </summary>
-    internal class TPOValueAreaLowInfoItem : 냣냋
+    internal class TPOValueAreaLowInfoItem : InfoWindowValueItem
     {
         public TPOValueAreaLowInfoItem(Chart chart) : base(chart)
         {

@@ -10,7 +10,7 @@ namespace TPOInfoWindowItems
     /// Popup item showing a TPO profile's total volume, computed from the main series history and
     /// the chart's current session container.
     /// </summary>
-    internal class TPOVolumeInfoItem : 냣냋
+    internal class TPOVolumeInfoItem : InfoWindowValueItem
     {
         public TPOVolumeInfoItem(Chart chart) : base(chart)
         {

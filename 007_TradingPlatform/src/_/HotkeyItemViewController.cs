@@ -42,7 +42,7 @@ partial class HotkeyItemViewController : TemplateViewController
     add => saveClicked += value;
     remove => saveClicked -= value;
   }
-  private readonly List<넎넑> modifierControllers;
+  private readonly List<ModifierTemplateViewController> modifierControllers;
   private KeyTemplateViewController keyController;
   private bool isActive;
   private readonly EmptyTemplateViewController emptyKeyController;
@@ -100,17 +100,17 @@ partial class HotkeyItemViewController : TemplateViewController
       // pressed in.
       if (HotkeyInformation.Modifiers.HasFlag(NativeModifierKeys.Control))
       {
-        modifierControllers.Add(new 넎넑(BindedObject, NativeModifierKeys.Control, 넎.Resources.넡낱넵, ParentId));
+        modifierControllers.Add(new ModifierTemplateViewController(BindedObject, NativeModifierKeys.Control, 넎.Resources.넡낱넵, ParentId));
       }
 
       if (HotkeyInformation.Modifiers.HasFlag(NativeModifierKeys.Shift))
       {
-        modifierControllers.Add(new 넎넑(BindedObject, NativeModifierKeys.Shift, 넎.Resources.넡낱넵, ParentId));
+        modifierControllers.Add(new ModifierTemplateViewController(BindedObject, NativeModifierKeys.Shift, 넎.Resources.넡낱넵, ParentId));
       }
 
       if (HotkeyInformation.Modifiers.HasFlag(NativeModifierKeys.Alt))
       {
-        modifierControllers.Add(new 넎넑(BindedObject, NativeModifierKeys.Alt, 넎.Resources.넡낱넵, ParentId));
+        modifierControllers.Add(new ModifierTemplateViewController(BindedObject, NativeModifierKeys.Alt, 넎.Resources.넡낱넵, ParentId));
       }
 
       keyController = new KeyTemplateViewController(BindedObject, HotkeyInformation.Key, 넎.Resources.넏넠넘넞넏, ParentId);

@@ -12,7 +12,7 @@ namespace 냤
   /// </summary>
   internal class ToolbarRendererLevel1DateTimeItem : ToolbarRendererLevel1Item
   {
-    private 난.난낾 dateTimeFormat;
+    private 난.Level1DateTimeFormat dateTimeFormat;
 
     private string DateTimeFormatSettingId => this.Id + g.qf.냄냈();
 
@@ -23,7 +23,7 @@ namespace 냤
         return;
       // Only the 낒냭냇 format replaces the text; other formats keep whatever the base produced. The
       // cast assumes value holds a DateTime.
-      if (this.dateTimeFormat == 난.난낾.낒냭냇)
+      if (this.dateTimeFormat == 난.Level1DateTimeFormat.낒냭냇)
         this.ValueText = Core.Instance.TimeUtils.GetFormatedLongTime((DateTime) this.value);
     }
 
@@ -39,7 +39,7 @@ namespace 냤
           (object) true
         });
         List<SelectItem> list = new List<SelectItem>();
-        foreach (난.난낾 obj in Enum.GetValues(typeof (난.난낾)))
+        foreach (난.Level1DateTimeFormat obj in Enum.GetValues(typeof (난.Level1DateTimeFormat)))
           list.Add(new SelectItem(obj.GetDescription(), (int) obj)
           {
             Text = obj.GetDescription().@_(providerName: g.qf.냄낛())
@@ -58,7 +58,7 @@ namespace 냤
         // When the format setting is absent the previous format is kept.
         if (!new SettingsHolder(value).TryGetValue(this.DateTimeFormatSettingId, out settingItem))
           return;
-        this.dateTimeFormat = (난.난낾) (int) ((SelectItem) settingItem.Value).Value;
+        this.dateTimeFormat = (난.Level1DateTimeFormat) (int) ((SelectItem) settingItem.Value).Value;
       }
     }
 

@@ -9,11 +9,11 @@ namespace 넎;
 /// ArbitrageSymbolViewController): the editor hooks its events by obfuscated add/remove methods — 낿/낒 = remove clicked,
 /// 낭/넌 = symbol changed, 냶/냎 = account changed — with handlers of this type, so the row raises them as itself.
 /// </summary>
-internal class 넎낶 : ViewControllerParts.ArbitrageSymbolViewController
+internal class ArbitrageSymbolRowViewController : ViewControllerParts.ArbitrageSymbolViewController
 {
-    private Action<넎낶> removed, symbolChanged, accountChanged;
+    private Action<ArbitrageSymbolRowViewController> removed, symbolChanged, accountChanged;
 
-    public 넎낶(IHtmlBindable bindedObject, ArbitrageSymbol arbitrageSymbol, string parentId = null)
+    public ArbitrageSymbolRowViewController(IHtmlBindable bindedObject, ArbitrageSymbol arbitrageSymbol, string parentId = null)
         : base(bindedObject, arbitrageSymbol, parentId)
     {
         RemoveClicked += _ => removed?.Invoke(this);
@@ -21,15 +21,15 @@ internal class 넎낶 : ViewControllerParts.ArbitrageSymbolViewController
         AccountChanged += _ => accountChanged?.Invoke(this);
     }
 
-    public void 낿(Action<넎낶> handler) => removed += handler;
+    public void 낿(Action<ArbitrageSymbolRowViewController> handler) => removed += handler;
 
-    public void 낒(Action<넎낶> handler) => removed -= handler;
+    public void 낒(Action<ArbitrageSymbolRowViewController> handler) => removed -= handler;
 
-    public void 낭(Action<넎낶> handler) => symbolChanged += handler;
+    public void 낭(Action<ArbitrageSymbolRowViewController> handler) => symbolChanged += handler;
 
-    public void 넌(Action<넎낶> handler) => symbolChanged -= handler;
+    public void 넌(Action<ArbitrageSymbolRowViewController> handler) => symbolChanged -= handler;
 
-    public void 냶(Action<넎낶> handler) => accountChanged += handler;
+    public void 냶(Action<ArbitrageSymbolRowViewController> handler) => accountChanged += handler;
 
-    public void 냎(Action<넎낶> handler) => accountChanged -= handler;
+    public void 냎(Action<ArbitrageSymbolRowViewController> handler) => accountChanged -= handler;
 }

@@ -27,11 +27,11 @@ partial class HotkeyItemViewController
 }
 
 /// <summary>Absent: a modifier chip of the row (the modifier's name), beside the key chip (KeyTemplateViewController).</summary>
-internal class 넎넑 : TradingPlatform.PresentationLayer.Plugins.ViewControllers.TemplateViewController
+internal class ModifierTemplateViewController : TradingPlatform.PresentationLayer.Plugins.ViewControllers.TemplateViewController
 {
     private readonly TradingPlatform.BusinessLayer.NativeModifierKeys modifier;
 
-    public 넎넑(TradingPlatform.PresentationLayer.Plugins.IHtmlBindable bindedObject, TradingPlatform.BusinessLayer.NativeModifierKeys modifier, string elementName, string parentId)
+    public ModifierTemplateViewController(TradingPlatform.PresentationLayer.Plugins.IHtmlBindable bindedObject, TradingPlatform.BusinessLayer.NativeModifierKeys modifier, string elementName, string parentId)
         : base(bindedObject, elementName, parentId) => this.modifier = modifier;
 
     protected override void OnPopulate()

@@ -29,7 +29,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
         /// One row controller per symbol, in display order; a row's position here is written back
         /// as its symbol's Index.
         /// </summary>
-        private readonly List<넎.넎낶> symbolViewControllers;
+        private readonly List<넎.ArbitrageSymbolRowViewController> symbolViewControllers;
         private readonly SettingItemArbitageSymbols arbitrageSymbolsSettingItem;
 
         public SettingItemArbitrageSymbolsViewController(IHtmlBindable bindedObject, SettingItem settingItem, string baseId = null)
@@ -39,13 +39,13 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
             emptyListView = new EmptyListViewController(bindedObject, ElementId + g.qf.냎낣());
             baseMaxQuantityNumeric = new NumericViewController(bindedObject, g.qf.냄낟());
             quotingMaxQuantityNumeric = new NumericViewController(bindedObject, g.qf.냄냆());
-            symbolViewControllers = new List<넎.넎낶>();
+            symbolViewControllers = new List<넎.ArbitrageSymbolRowViewController>();
             arbitrageSymbolsSettingItem = SettingItem as SettingItemArbitageSymbols;
         }
 
-        private 넎.넎낶 CreateSymbolViewController(ArbitrageSymbol symbol)
+        private 넎.ArbitrageSymbolRowViewController CreateSymbolViewController(ArbitrageSymbol symbol)
         {
-            var symbolViewController = new 넎.넎낶(BindedObject, symbol, ElementId + g.qf.냄냘());
+            var symbolViewController = new 넎.ArbitrageSymbolRowViewController(BindedObject, symbol, ElementId + g.qf.냄냘());
             symbolViewController.Initialize();
             symbolViewController.Populate();
             symbolViewController.낿(OnSymbolRemoved);
@@ -178,7 +178,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
             AddSymbol(new ArbitrageSymbol());
         }
 
-        private void OnSymbolRemoved(넎.넎낶 symbol)
+        private void OnSymbolRemoved(넎.ArbitrageSymbolRowViewController symbol)
         {
             // The three change markers are cleared first so only the marker for this event remains
             // set.
@@ -217,7 +217,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
             UpdateTableVisibility();
         }
 
-        private void OnSymbolUpdated(넎.넎낶 symbol)
+        private void OnSymbolUpdated(넎.ArbitrageSymbolRowViewController symbol)
         {
             arbitrageSymbolsSettingItem.RemovedSymbol = null;
             arbitrageSymbolsSettingItem.ModifiedSymbol = null;
@@ -255,7 +255,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Arbitrage
         /// <summary>
         /// Intermediate edit to a row; the change is reported only while the row is valid.
         /// </summary>
-        private void OnSymbolModified(넎.넎낶 symbol)
+        private void OnSymbolModified(넎.ArbitrageSymbolRowViewController symbol)
         {
             arbitrageSymbolsSettingItem.RemovedSymbol = null;
             arbitrageSymbolsSettingItem.ModifiedSymbol = symbol.ArbitrageSymbol;

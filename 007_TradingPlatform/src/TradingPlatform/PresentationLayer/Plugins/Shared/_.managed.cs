@@ -198,7 +198,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Shared
         /// Draws the item into the chart window; the items list is passed through to the drawing
         /// code.
         /// </summary>
-        void Draw(System.Drawing.Graphics graphics, TradingPlatform.PresentationLayer.Renderers.Chart.ChartWindow window, List<냣.냣냋> items);
+        void Draw(System.Drawing.Graphics graphics, TradingPlatform.PresentationLayer.Renderers.Chart.ChartWindow window, List<냣.InfoWindowValueItem> items);
     }
 
     /// <summary>
