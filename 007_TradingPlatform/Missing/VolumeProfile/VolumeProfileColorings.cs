@@ -2,8 +2,8 @@
 // its colouring base VolumeProfileColoringBase in src/_/VolumeProfileColoringBase.cs and the level item
 // ColoringLevelItem) names and nothing holds, written from those callers. ColoringLevelItem (a level with its
 // session and alert); 냣낚 = VolumeProfileColoringBase under the names VolumeProfileColoring calls; CustomLevelColoringMode = the colouring
-// mode the cluster chart asks (selected colour, or changed by the value); 난넁 = how a level's value is read (as a value,
-// or in percent of the range's maximum); 넎냁/냤냭 = the numeric and percent colourings (a value takes the checked level
+// mode the cluster chart asks (selected colour, or changed by the value); LevelValueType = how a level's value is read (as a value,
+// or in percent of the range's maximum); VolumeProfileValuesColoring/VolumeProfilePercentColoring = the numeric and percent colourings (a value takes the checked level
 // with the highest threshold it reaches).
 global using ColoringLevelItem = 냣.ColoringLevelItem;
 global using CustomLevelColoringMode = TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile.VolumeProfileAnalysisCustomLevelColoringMode.CustomLevelColoringMode;
@@ -18,18 +18,18 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace 난
 {
-    /// <summary>How a level's value is read: as a value (낒낤냔) or in percent of the maximum (낒낤냦).</summary>
-    internal enum 난넁
+    /// <summary>How a level's value is read: as a value (Value) or in percent of the maximum (Percent).</summary>
+    internal enum LevelValueType
     {
         [Description("Value")]
-        낒낤냔,
+        Value,
 
         [Description("Percent")]
-        낒낤냦,
+        Percent,
     }
 
     /// <summary>A colouring level as listed by a colouring (ColoringLevelItem is one).</summary>
-    internal abstract class 난넑
+    internal abstract class ColoringLevelItemBase
     {
     }
 }
@@ -48,7 +48,7 @@ namespace 냣
         /// <summary>The level a value reaches (null below all).</summary>
         internal VolumeProfileCustomColoringLevel 낭(long time, double value, double referenceValue, int index) => this.GetColoringLevel(time, value, referenceValue, index);
 
-        internal IEnumerable<난.난넑> 낣() => this.GetAvailableKinds();
+        internal IEnumerable<난.ColoringLevelItemBase> 낣() => this.GetAvailableKinds();
 
         internal void 낿(IList<SettingItem> settings, out bool createOrphaned) => this.UpdateSettings(settings, out createOrphaned);
     }
@@ -76,7 +76,7 @@ namespace 냣
             this.SetLevelColors(this.levels, Color.FromArgb(204, accent), text);
         }
 
-        internal override IEnumerable<난.난넑> GetAvailableKinds() => this.levels;
+        internal override IEnumerable<난.ColoringLevelItemBase> GetAvailableKinds() => this.levels;
 
         internal override VolumeProfileCustomColoringLevel GetColoringLevel(long key, double price, double volume, int levelIndex)
         {
@@ -156,9 +156,9 @@ namespace 넎
 {
     /// <summary>The colouring of values (volumes, trades, deltas): levels at 25, 50, 75 and 90 (of the maximum in percent
     /// level type).</summary>
-    internal class 넎냁 : 냣.VolumeProfileLevelsColoring
+    internal class VolumeProfileValuesColoring : 냣.VolumeProfileLevelsColoring
     {
-        public 넎냁(string name)
+        public VolumeProfileValuesColoring(string name)
             : base(name, 25, 50, 75, 90)
         {
         }
@@ -168,9 +168,9 @@ namespace 넎
 namespace 냤
 {
     /// <summary>The colouring of percent values: levels at 10, 30, 50 and 70.</summary>
-    internal class 냤냭 : 냣.VolumeProfileLevelsColoring
+    internal class VolumeProfilePercentColoring : 냣.VolumeProfileLevelsColoring
     {
-        public 냤냭(string name)
+        public VolumeProfilePercentColoring(string name)
             : base(name, 10, 30, 50, 70)
         {
         }

@@ -7,7 +7,7 @@ using TradingPlatform.BusinessLayer.Utils.Sounds;
 
 namespace 냣
 {
-	internal class ColoringLevelItem : 난넑
+	internal class ColoringLevelItem : ColoringLevelItemBase
 	{
 		private VolumeProfileCustomColoringLevel level;
 		private CustomSessionsContainer sessionsContainer;

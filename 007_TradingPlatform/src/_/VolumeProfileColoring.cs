@@ -21,20 +21,20 @@ namespace 냣
 
 		private readonly MultiModeBrush ReturnColorBG;
 		private readonly MultiModeBrush ReturnColorText;
-		protected readonly 넎냁 numericColoring; // Numeric value coloring
-		protected readonly 냤냭 percentColoring; // percentage value coloring
+		protected readonly VolumeProfileValuesColoring numericColoring; // Numeric value coloring
+		protected readonly VolumeProfilePercentColoring percentColoring; // percentage value coloring
 		protected readonly List<냣낚> colorings;
 
 		private VolumeAnalysisField dataSource;
 		private CustomLevelColoringMode coloringModeType;
-		private 난넁 levelType;
+		private LevelValueType levelType;
 
 		public VolumeAnalysisField DataSource { get => dataSource; set => dataSource = value; }
 		/// <summary>
 		/// When gradient mode is not allowed, the getter always returns SelectedColor whatever was stored.
 		/// </summary>
 		public CustomLevelColoringMode ColoringModeType { get => AllowGradientMode ? coloringModeType : CustomLevelColoringMode.SelectedColor; set => coloringModeType = value; }
-		public 난넁 LevelType
+		public LevelValueType LevelType
 		{
 			get => levelType;
 			set
@@ -65,15 +65,15 @@ namespace 냣
 
 			// Both colorings are added to colorings, which drives settings, theme changes and
 			// disposal. A new coloring must also be added there.
-			numericColoring = new 넎냁(g.qf.냀()) { NumericPrecision = DefaultPrecision };
+			numericColoring = new VolumeProfileValuesColoring(g.qf.냀()) { NumericPrecision = DefaultPrecision };
 			colorings.Add(numericColoring);
 
-			percentColoring = new 냤냭(g.qf.냎낾()) { NumericPrecision = DefaultPrecision };
+			percentColoring = new VolumeProfilePercentColoring(g.qf.냎낾()) { NumericPrecision = DefaultPrecision };
 			colorings.Add(percentColoring);
 
 			// The LevelType setter goes through the property, so the default also reaches both
 			// colorings.
-			LevelType = 난넁.낒낤냔;
+			LevelType = LevelValueType.Value;
 			ColoringModeType = CustomLevelColoringMode.SelectedColorChangeByLevelValue;
 		}
 		#endregion
@@ -109,8 +109,8 @@ namespace 냣
             items.Add(new SettingItemSelectorLocalized(g.qf.난낓(),
                 new SelectItem(g.qf.냐(), (int)LevelType), new List<SelectItem>
                 {
-	                new SelectItem(loc.@_(난넁.낒낤냔.GetDescription(), null, g.qf.난낢()), (int)난넁.낒낤냔),
-	                new SelectItem(loc.@_(난넁.낒낤냦.GetDescription(), null, g.qf.난낢()), (int)난넁.낒낤냦)
+	                new SelectItem(loc.@_(LevelValueType.Value.GetDescription(), null, g.qf.난낢()), (int)LevelValueType.Value),
+	                new SelectItem(loc.@_(LevelValueType.Percent.GetDescription(), null, g.qf.난낢()), (int)LevelValueType.Percent)
                 }, 0) {
 	            Text = loc.@_(g.qf.난낻(), null, g.qf.난낢()),
 	            SeparatorGroup = separatorGroup,
@@ -151,7 +151,7 @@ namespace 냣
 
 			if (dict.TryGetValue(g.qf.난낓(), out var item) && item?.Value is SelectItem si)
 			{
-				LevelType = (난넁)si.Value;
+				LevelType = (LevelValueType)si.Value;
 			}
 
 			if (dict.TryGetValue(g.qf.난낶(), out item) && item?.Value is SelectItem selectItem)
@@ -232,7 +232,7 @@ namespace 냣
 			return numericColoring;
 		}
 
-		internal IEnumerable<난넑> GetLevelItems()
+		internal IEnumerable<ColoringLevelItemBase> GetLevelItems()
 		{
 			return GetColoring(DataSource).낣();
 		}

@@ -21,11 +21,11 @@ namespace 냣
     private SettingItemRelation relation;
     private SettingItemSeparatorGroup separatorGroup;
     private int numericPrecision;
-    private 난.난넁 levelType;
+    private 난.LevelValueType levelType;
 
     public abstract void UpdateSettings(IList<SettingItem> settings, out bool needsRecalculation);
 
-    internal abstract IEnumerable<난.난넑> GetAvailableKinds();
+    internal abstract IEnumerable<난.ColoringLevelItemBase> GetAvailableKinds();
 
     internal virtual Color GetLeftColor(
       long key,
@@ -69,7 +69,7 @@ namespace 냣
       set => numericPrecision = value;
     }
 
-    public 난.난넁 LevelType
+    public 난.LevelValueType LevelType
     {
       get => levelType;
       set => levelType = value;
@@ -124,12 +124,12 @@ namespace 냣
     }
 
     /// <summary>
-    /// For the 낒낤냦 level type the stored value is a percentage of maxValue; a level of 25 with
+    /// For the Percent level type the stored value is a percentage of maxValue; a level of 25 with
     /// maxValue 800 gives 200. Any other type uses the value unchanged.
     /// </summary>
     protected double GetLevelValue(VolumeProfileCustomColoringLevel level, double maxValue)
     {
-      return this.LevelType == 난.난넁.낒낤냦 ? level.Value * maxValue / 100.0 : level.Value;
+      return this.LevelType == 난.LevelValueType.Percent ? level.Value * maxValue / 100.0 : level.Value;
     }
   }
 }

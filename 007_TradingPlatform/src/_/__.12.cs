@@ -313,9 +313,9 @@ namespace 넎
             }
         }
 
-        internal override IEnumerable<난.난넑> 낣()
+        internal override IEnumerable<난.ColoringLevelItemBase> 낣()
         {
-            var result = new List<난.난넑>();
+            var result = new List<난.ColoringLevelItemBase>();
 
             foreach (var data in 낒냪남.Values)
             {
