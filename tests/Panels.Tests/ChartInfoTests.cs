@@ -149,7 +149,7 @@ public class ChartInfoTests
     {
         var (chart, _) = LoadedChartItems("CHI3");
         var manager = New("TradingPlatform.PresentationLayer.Renderers.Chart.Cluster.ClusterInfoWindowManager", chart.MainWindow);
-        var place = Plugins.GetType("난.난냼", true)!.GetMethod("낿")!;
+        var place = Plugins.GetType("난.IInfoWindowPlacement", true)!.GetMethod("낿")!;
         var client = chart.MainWindow.ClientRectangle;
 
         Set(manager, "LastMouseMove", new Point(client.Left + 100, client.Top + 100));

@@ -55,7 +55,7 @@ namespace 너
 namespace 난
 {
     /// <summary>The info window's value helpers: whether a bar index is outside the series, and a series value as the chart shows it.</summary>
-    internal static class 난냮
+    internal static class InfoWindowValues
     {
         /// <summary>True when the index is no bar of the series (the item then shows its empty value).</summary>
         public static bool 낿(int barIndex, ChartCashItemSeries series) => series == null || barIndex < 0 || barIndex >= series.Count;
@@ -87,9 +87,9 @@ namespace 난
     }
 
     /// <summary>One price level of a volume profile: its price and its volume analysis.</summary>
-    internal sealed class 난났
+    internal sealed class VolumeProfilePriceLevel
     {
-        public 난났(double price, VolumeAnalysisItem item)
+        public VolumeProfilePriceLevel(double price, VolumeAnalysisItem item)
         {
             this.Price = price;
             this.Item = item;
@@ -100,7 +100,7 @@ namespace 난
     }
 
     /// <summary>Places the info window as the mouse moves: the mouse positions and the move that gives the new bounds and docking.</summary>
-    internal interface 난냼
+    internal interface IInfoWindowPlacement
     {
         Point LastMouseMove { get; set; }
         Point CurrentMousePosition { get; set; }

@@ -24,7 +24,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, this.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, this.Series))
                 return base.GetFormattedValue(data);
             double value = this.GetValue(data);
             return double.IsNaN(value) ? base.GetFormattedValue(data) : this.Format(value);

@@ -18,7 +18,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace 난
 {
-    /// <summary>How a level's value is read: as a value (Value) or in percent of the maximum (Percent).</summary>
+    /// <summary>How a level's value is read: as a value or in percent of the maximum.</summary>
     internal enum LevelValueType
     {
         [Description("Value")]

@@ -28,7 +28,7 @@ class TimeValue : ItemColumn, RangesWithHeaderItem
     protected override string GetFormattedValue(InfoWindowData args)
     {
         // The value shown here is the bar index itself, not a formatted time.
-        if (난.난냮.낿(args.BarIndex, Series))
+        if (난.InfoWindowValues.낿(args.BarIndex, Series))
             return base.GetFormattedValue(args);
 
         return args.BarIndex.ToString();
@@ -50,7 +50,7 @@ class LocationValue : ItemColumn
 
     protected override string GetFormattedValue(InfoWindowData a)
     {
-        if (난.난냮.낿(a.BarIndex, Series))
+        if (난.InfoWindowValues.낿(a.BarIndex, Series))
             return base.GetFormattedValue(a);
 
         // Reads the series value at slot 9 for this bar.
@@ -84,7 +84,7 @@ class IndexValue : ItemColumn, RangesWithHeaderItem
 
     protected override string GetFormattedValue(InfoWindowData a)
     {
-        if (난.난냮.낿(a.BarIndex, Series))
+        if (난.InfoWindowValues.낿(a.BarIndex, Series))
             return base.GetFormattedValue(a);
 
         // Counts from the other end of the series, e.g. with 100 bars index 0 shows 99.
@@ -107,7 +107,7 @@ class CloseValue : ItemColumn
 
     protected override string GetFormattedValue(InfoWindowData a)
     {
-        if (난.난냮.낿(a.BarIndex, Series))
+        if (난.InfoWindowValues.낿(a.BarIndex, Series))
             return base.GetFormattedValue(a);
 
         // Reads the series value at slot 3 for this bar.
@@ -136,8 +136,8 @@ class ChangeValue : ItemColumn
     protected override string GetFormattedValue(InfoWindowData a)
     {
         // Both this bar and the one before it must be in range.
-        if (난.난냮.낿(a.BarIndex, Series) ||
-            난.난냮.낿(a.BarIndex - 1, Series))
+        if (난.InfoWindowValues.낿(a.BarIndex, Series) ||
+            난.InfoWindowValues.낿(a.BarIndex - 1, Series))
         {
             return base.GetFormattedValue(a);
         }

@@ -27,13 +27,13 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
             // Column 3 of the series is the close. The open, high and low rows read columns 0, 1
             // and 2.
-            return 난.난냮.낿(base.Series.GetValue(data.BarIndex, 3), base.Series, base.Symbol, chart.Model);
+            return 난.InfoWindowValues.낿(base.Series.GetValue(data.BarIndex, 3), base.Series, base.Symbol, chart.Model);
         }
     }
 
@@ -77,7 +77,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -159,7 +159,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -197,12 +197,12 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
             // Column 1 is the high. The range rows read the same column.
-            return 난.난냮.낿(base.Series.GetValue(data.BarIndex, 1), base.Series, base.Symbol, chart.Model);
+            return 난.InfoWindowValues.낿(base.Series.GetValue(data.BarIndex, 1), base.Series, base.Symbol, chart.Model);
         }
     }
 
@@ -236,7 +236,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -277,7 +277,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -315,7 +315,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -353,7 +353,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -390,7 +390,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -424,12 +424,12 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
             // Column 2 is the low. HighLowPercentItem divides by this column.
-            return 난.난냮.낿(base.Series.GetValue(data.BarIndex, 2), base.Series, base.Symbol, chart.Model);
+            return 난.InfoWindowValues.낿(base.Series.GetValue(data.BarIndex, 2), base.Series, base.Symbol, chart.Model);
         }
     }
 
@@ -457,7 +457,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -495,11 +495,11 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
-            return 난.난냮.낿(base.Series.GetValue(data.BarIndex, 0), base.Series, base.Symbol, chart.Model);
+            return 난.InfoWindowValues.낿(base.Series.GetValue(data.BarIndex, 0), base.Series, base.Symbol, chart.Model);
         }
     }
 
@@ -527,7 +527,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -567,7 +567,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -628,7 +628,7 @@ namespace InfoWindowItems
                     return g.qf.낣냔();
                 }
             }
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }
@@ -675,7 +675,7 @@ namespace InfoWindowItems
 
         protected override string GetFormattedValue(TradingPlatform.PresentationLayer.Renderers.Chart.InfoWindow.InfoWindowData data)
         {
-            if (난.난냮.낿(data.BarIndex, base.Series))
+            if (난.InfoWindowValues.낿(data.BarIndex, base.Series))
             {
                 return base.GetFormattedValue(data);
             }

@@ -13,9 +13,9 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart;
 /// <summary>How the info panel follows the mouse: its hover and drag state, and where a move puts it (through its position calculator).</summary>
 internal abstract class InfoWindowTemplateRenderer
 {
-    private readonly 난.난냼 calculator;
+    private readonly 난.IInfoWindowPlacement calculator;
 
-    protected InfoWindowTemplateRenderer(난.난냼 calculator) => this.calculator = calculator;
+    protected InfoWindowTemplateRenderer(난.IInfoWindowPlacement calculator) => this.calculator = calculator;
 
     public bool IsMouseIn { get => this.calculator.IsMouseIn; set => this.calculator.IsMouseIn = value; }
     public bool IsMouseLeaveChart { get => this.calculator.IsMouseLeaveChart; set => this.calculator.IsMouseLeaveChart = value; }

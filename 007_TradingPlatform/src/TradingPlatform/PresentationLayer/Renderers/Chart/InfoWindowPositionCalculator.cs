@@ -6,7 +6,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     /// Computes where the info window goes on each mouse move and whether it docks to the chart's
     /// top edge, its bottom edge, or floats (None).
     /// </summary>
-    internal class InfoWindowPositionCalculator : 난.난냼
+    internal class InfoWindowPositionCalculator : 난.IInfoWindowPlacement
     {
         public System.Drawing.Point LastMouseMove
         {

@@ -10,7 +10,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
     /// </summary>
     partial class VolumeProfileData
     {
-        System.Collections.Generic.List<난.난났> dataItems;
+        System.Collections.Generic.List<난.VolumeProfilePriceLevel> dataItems;
         double maxItem;
         int maxItemIndex;
         double minItem;
@@ -24,7 +24,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
         double percentTotal;
         TradingPlatform.BusinessLayer.VolumeAnalysisField field;
         bool includeEmptyLevels;
-        public System.Collections.Generic.List<난.난났> DataItems
+        public System.Collections.Generic.List<난.VolumeProfilePriceLevel> DataItems
         {
             get { return dataItems; }
             set { dataItems = value; }
@@ -209,7 +209,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
             int index = -1;
             VolumeProfileData result = new VolumeProfileData
             {
-                DataItems = new List<난.난났>(),
+                DataItems = new List<난.VolumeProfilePriceLevel>(),
                 Total = data.Total.GetValue(field),
                 Field = field,
                 IncludeEmptyLevels = includeEmptyLevels
@@ -229,7 +229,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
                 }
                 result = new VolumeProfileData
                 {
-                    DataItems = new List<난.난났>(),
+                    DataItems = new List<난.VolumeProfilePriceLevel>(),
                     Total = rangeTotal,
                     Field = field,
                     IncludeEmptyLevels = includeEmptyLevels
@@ -258,7 +258,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
                         double emptyPrice = (double)((decimal)previousPrice + (decimal)tickSize);
                         for (int j = 0; j < missingLevels; j++)
                         {
-                            result.DataItems.Add(new 난.난났(emptyPrice, CreateEmptyItem()));
+                            result.DataItems.Add(new 난.VolumeProfilePriceLevel(emptyPrice, CreateEmptyItem()));
                             emptyPrice += tickSize;
                             // Inserted empty levels take indices too, so MaxItemIndex and
                             // MinItemIndex stay positions in DataItems.
@@ -269,7 +269,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Renderers.VolumeProfile
                 #endregion
                 previousPrice = price;
                 double value = data.PriceLevels[price].GetValue(field);
-                result.DataItems.Add(new 난.난났(price, data.PriceLevels[price]));
+                result.DataItems.Add(new 난.VolumeProfilePriceLevel(price, data.PriceLevels[price]));
                 if (IsDeltaField(field))
                 {
                     value = Math.Abs(value);
