@@ -6,7 +6,7 @@ public enum NettingType
     Default,
     OmniMulti,
     MultiPosition,
-    // 3, as the parts name one-position netting by number (022's close workers, 007's P/L column, 046's break-even check)
+    // 3, the number the parts' compiled code gave one-position netting (022's close workers, 007's P/L column, 046's break-even check)
     OnePosition,
     Position = OnePosition,
     OneWay = OnePosition,

@@ -200,7 +200,7 @@ internal static class PositionOperations
       return false;
     // For netting type 3 on the symbol or the account, the processor's allowed operations decide
     // instead of the stop rules below.
-    if (pos.Symbol.NettingType == (NettingType) 3 || pos.Account.NettingType == (NettingType) 3)
+    if (pos.Symbol.NettingType == NettingType.OnePosition || pos.Account.NettingType == NettingType.OnePosition)
       return TradingOperationsProcessor.GetAllowedOperationsFor(pos.Symbol, pos.Account).AllowBreakEven;
     // Otherwise breakeven also needs the "Allow SL" rule to pass and an existing stop or trailing
     // stop order tied to this position.

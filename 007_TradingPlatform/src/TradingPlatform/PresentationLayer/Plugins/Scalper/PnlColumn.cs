@@ -21,7 +21,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.Scalper
         /// Netting and quoting values are cast from raw numbers because the code compares against
         /// those values directly.
         /// </summary>
-        private const NettingType OnePositionNetting = (NettingType)3;
+        private const NettingType OnePositionNetting = NettingType.OnePosition;
         private const SymbolQuotingType UnsupportedQuotingType = (SymbolQuotingType)2;
 
         /// <summary>
