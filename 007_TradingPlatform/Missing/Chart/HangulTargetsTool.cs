@@ -1,4 +1,4 @@
-// Chart centre (h/chartD): the targets drawing (obfuscated name 냣.냣나) that the view 넎.넎낒 of src/_/TPAStrategyToolView.cs
+// Chart centre: the targets drawing (obfuscated name 냣.냣나) that the view 넎.넎낒 of src/_/TPAStrategyToolView.cs
 // draws; absent from the repository and made by nothing (the file is built for the TPA strategy's view beside it).
 // Written from the view's calls: a drawing whose segments carry label texts.
 namespace 냣

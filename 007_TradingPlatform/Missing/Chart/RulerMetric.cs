@@ -1,4 +1,4 @@
-// Chart centre (h/chartC), joined by h/chartinfo (wave 4): the chart ruler's (InfoLineRenderer) pieces under the obfuscated names its
+// Chart centre: the chart ruler's (InfoLineRenderer) pieces under the obfuscated names its
 // files use. They were written here from their callers; they are the repository's info-window item generation of
 // Plugins/ChartTools: the base of the ruler's metrics RulerMetric (one label/value row of the ruler's table) is
 // InfoWindowItem (GetValue = 낿, Update = 낒, GetLabelBounds/GetValueBounds = 낿/낒(graphics), Draw = 낿(graphics, …)),

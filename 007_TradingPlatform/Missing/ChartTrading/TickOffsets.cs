@@ -1,4 +1,4 @@
-// Chart trading overlay (h/charttrading, wave 4): 너.TickOffsets, the tick-offset helper the order tool OrderTradingToolView and its controller
+// Chart trading overlay: 너.TickOffsets, the tick-offset helper the order tool OrderTradingToolView and its controller
 // (OrderTradingObjectControl) call and no file defines; written from their calls: CountTicks counts the ticks between a price
 // and that price moved by a difference (a count, its sign left to the caller), MovePrice moves a price by a signed number of
 // ticks; both through the symbol's own tick arithmetic (variable ticks included).

@@ -13,32 +13,32 @@ global using LocalOrders = TradingPlatform.BusinessLayer.LocalOrders;
 global using ToolbarRendererLevel1DateItem = 냤.ToolbarRendererLevel1DateTimeItem;
 // The labels the order columns write on an order and its SL/TP (set in the DOM settings) are CustomScalper's SmartViewStrings.
 global using OrderTypeLabels = CustomScalper.Settings.SmartViewStrings;
-// The book columns' side, order-type provider and owner are the src/_ columns' hidden Quantity, IShowSpread (cols20).
+// The book columns' side, order-type provider and owner are the src/_ columns' hidden Quantity, IShowSpread.
 global using Quantity = 너.Quantity;
 global using IShowSpread = 너.IShowSpread;
-// The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, CountRenderer and CumulativeCountRenderer (cols20).
+// The DOM's size, orders count and cumulative count columns are src/_'s SizeColumn, CountRenderer and CumulativeCountRenderer.
 global using SizeRenderer = 냤.SizeColumn;
 global using CountRenderer = 냤.CountRenderer;
 global using CumulativeCountRenderer = 냤.CumulativeCountRenderer;
 global using IScalperCacheClientRenderer = 너.IScalperCacheClientRenderer;
-// The DOM's book changes and their numbers columns are src/_'s ScalperLiquidityChangesRenderer and ScalperLiquidityChangesNumbersRenderer (ScalperLiquidityChangesRenderer.cs, ScalperLiquidityChangesNumbersRenderer.cs) (cols20).
+// The DOM's book changes and their numbers columns are src/_'s ScalperLiquidityChangesRenderer and ScalperLiquidityChangesNumbersRenderer (ScalperLiquidityChangesRenderer.cs, ScalperLiquidityChangesNumbersRenderer.cs).
 global using ScalperLiquidityChangesRenderer = 냤.ScalperLiquidityChangesRenderer;
 global using ScalperLiquidityChangesNumbersRenderer = 냤.ScalperLiquidityChangesNumbersRenderer;
-// The DOM's P/L column is Plugins/Scalper's PnlColumn; its cell style is src/_'s row style CellStyle of kind CellStyleType (cols20).
+// The DOM's P/L column is Plugins/Scalper's PnlColumn; its cell style is src/_'s row style CellStyle of kind CellStyleType.
 global using ProfitLossRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.PnlColumn;
 global using CellStyle = 너.CellStyle;
 global using CellStyleType = 너.CellStyleType;
-// The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn, a cache client (cols20).
+// The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn, a cache client.
 global using RecentLastTradeSizeRenderer = TradingPlatform.PresentationLayer.Plugins.Scalper.Columns.RecentLastTradeSizeColumn;
 global using IClientColumn = 너.IScalperCacheClientRenderer;
-// The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s ScalperLiquidityChangesRendererBase (cols20).
+// The control counts its book-changes columns as the liquidity cache's clients by this base: src/_'s ScalperLiquidityChangesRendererBase.
 global using ScalperLiquidityChangesRendererBase = 냤.ScalperLiquidityChangesRendererBase;
-// The DOM's comment column is src/_'s price notes column OrderCommentRenderer (OrderCommentRenderer.cs on CommentRendererBase.cs's CommentRendererBase) (cols20).
+// The DOM's comment column is src/_'s price notes column OrderCommentRenderer (OrderCommentRenderer.cs on CommentRendererBase.cs's CommentRendererBase).
 global using OrderCommentRenderer = 냤.OrderCommentRenderer;
-// The DOM's volume-analysis columns are src/_'s volume profile of a range VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs) (cols20b).
+// The DOM's volume-analysis columns are src/_'s volume profile of a range VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs).
 global using VolumeAnalysisRenderer = 냤.VolumeAnalysisRenderer;
 // The volume-analysis columns' reload kinds (VolumeAnalysisRenderer's ReloadType) are SimpleVolsProfileColumn's ReloadType; the DOM's volume-profile
-// table is src/_'s SimpleVolsProfileColumn (cols20b).
+// table is src/_'s SimpleVolsProfileColumn.
 global using ReloadType = 너.ReloadType;
 global using ScalperVolumeAnalysisRenderer = 냤.SimpleVolsProfileColumn;
 // The DOM's new-order hint (order type and quantity beside the cursor over a trading column) is src/_'s OrderHintRenderer

@@ -1,4 +1,4 @@
-// Ladder trading objects (ladder20, issue 20): what src/_'s order, position and SL/TP tools (VisibleObject and its subclasses)
+// Ladder trading objects: what src/_'s order, position and SL/TP tools (VisibleObject and its subclasses)
 // stand on and the repository lacks, written from their calls. The order columns (TradingObjectsRendererBase) keep
 // them under the names the renderer gives them.
 global using TradingObjectsRendererBase = TradingPlatform.PresentationLayer.Renderers.Scalper.TradingObjectsRendererBase;

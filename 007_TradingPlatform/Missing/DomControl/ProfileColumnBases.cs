@@ -182,7 +182,7 @@ namespace 너
         All,
         Highlight,
         Bracket,
-        /// <summary>No brushes configured (the ScalperPriceLadder columns' DOMItemBrushesType, audit007).</summary>
+        /// <summary>No brushes configured (the ScalperPriceLadder columns' DOMItemBrushesType).</summary>
         None
     }
 
@@ -216,7 +216,7 @@ namespace 난
     using TradingPlatform.PresentationLayer.Plugins;
 
     /// <summary>
-    /// The price notes column's controller (written from CommentRendererBase/OrderCommentRenderer, cols20): switched with the column's visibility, its
+    /// The price notes column's controller (written from CommentRendererBase/OrderCommentRenderer): switched with the column's visibility, its
     /// settings shown in the column's basic group and its menu items added to the column's menu. Its jobs are the notes'
     /// import and export (src/_'s ScalperComment*Action), which stand on absent wrappers and are out: it offers none.
     /// </summary>

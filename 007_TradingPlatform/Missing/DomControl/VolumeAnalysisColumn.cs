@@ -1,4 +1,4 @@
-// DOM columns (cols20b, issue 20): what src/_'s volume-analysis column VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs, the control's VolumeAnalysisRenderer)
+// DOM columns: what src/_'s volume-analysis column VolumeAnalysisRenderer (VolumeAnalysisRenderer.cs, the control's VolumeAnalysisRenderer)
 // stands on and lacks, written from it: its base VolumeAnalysisRendererBase (a DOM column on 냤냒 with the last trade's size drawn on the last
 // price's row, 낿, when ShowLTS), the colour processor VolumeAnalysisColors (a value threshold past which a level takes its own colours),
 // the bar alignment, the reload kinds, the cell colouring kinds, the standard ranges IVolumeAnalysisRanges and the setting keys

@@ -1,6 +1,6 @@
 // The DOM ladder model's (DOMDataModelBase) helpers absent from the repository, written from its calls: the recent
 // trades' cumulative levels and the book's liquidity changes (the repository's RecentCumulativeLevelsCalculator/LiquidityChangesCalculator under the
-// model's names, h/volprofile), the position-in-queue calculator, the session high/low
+// model's names), the position-in-queue calculator, the session high/low
 // reader, the VWAP reader and the settings group ids.
 namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
 {
@@ -53,7 +53,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper.Model
         public void Dispose() => CurrentSymbol = null;
     }
 
-    /// <summary>The volumes traded at each price since a reset, by side: the repository's RecentCumulativeLevelsCalculator (h/volprofile) under the
+    /// <summary>The volumes traded at each price since a reset, by side: the repository's RecentCumulativeLevelsCalculator under the
     /// names the DOM model and controls call.</summary>
     internal partial class RecentCumulativeLevelsCache : 난.RecentCumulativeLevelsCalculator
     {

@@ -4,7 +4,7 @@
 // level). 너냋 = their calculator base (LiquidityCalculatorBase under the hook name RecentCumulativeLevelsCalculator overrides); ResetType = how values are
 // reset (never, after a time, after a number of trades, at a new trading day); IResetter = a resetter (handlers told when it
 // triggers, restart, trades fed to it), TradesCountResetter = the trades-count resetter, TradingDayResetter = the new-day resetter (a recent cumulative
-// level and its side are the built PreparedValues/RecentFilledData since audit007, RecentCumulativeLevelsCalculator's calls renamed); LiquidityLevel/LiquiditySideChanges = a liquidity level and its side; TickOffsets.CountTicks = ticks in a price distance.
+// level and its side are the built PreparedValues/RecentFilledData, RecentCumulativeLevelsCalculator's calls renamed); LiquidityLevel/LiquiditySideChanges = a liquidity level and its side; TickOffsets.CountTicks = ticks in a price distance.
 using System;
 using System.Collections.Generic;
 using System.ComponentModel;

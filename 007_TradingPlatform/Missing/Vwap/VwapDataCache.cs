@@ -1,4 +1,4 @@
-// VWAP (h/vwap, wave 4): the VWAP data cache 난.VwapDataCache that the VWAP drawing (ChartTools.CustomVwapDataCacheTool,
+// VWAP: the VWAP data cache 난.VwapDataCache that the VWAP drawing (ChartTools.CustomVwapDataCacheTool,
 // DrawingTools.VwapToolView), the forward extensions (너.VwapForwardExtensions), the alerts (너.VwapAlerts) and the
 // chart's VWAP renderer (ChartVwapRenderer, which named it VwapLoader) share; absent from the repository. It is the
 // repository's VWAP instance manager (PluginHelpers) under the names its callers use.

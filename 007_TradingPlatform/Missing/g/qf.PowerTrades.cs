@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the hidden string table g.qf's accessors the power-trades area source (src/_/PowerTradesAreaSource.cs)
+// Chart centre: the hidden string table g.qf's accessors the power-trades area source (src/_/PowerTradesAreaSource.cs)
 // calls and the table lacks: no text is decoded; each returns a marker made from its own name.
 namespace g
 {

@@ -1,7 +1,7 @@
 // Absent from the repository: pieces of the cluster (footprint) chart, written from ClusterChartRenderer and the
 // volume profile content settings: a bar's cluster data (the repository's ClusterBarData) and the POC extension lines'
-// settings, which are the content settings' "misc" settings (VolumeProfileMiscSettings of h/charta); their calculator is
-// src/_/PocExtensionCalculator.cs (난.PocExtensionCalculator, h/chart20), which names these settings ExtensionLineSettings.
+// settings, which are the content settings' "misc" settings (VolumeProfileMiscSettings); their calculator is
+// src/_/PocExtensionCalculator.cs (난.PocExtensionCalculator), which names these settings ExtensionLineSettings.
 using System;
 using System.Collections.Generic;
 using System.Drawing;

@@ -1,4 +1,4 @@
-// Chart centre (h/chartA): the power-trades renderer's area source is the repository's obfuscated source 냣.PowerTradesAreaSource
+// Chart centre: the power-trades renderer's area source is the repository's obfuscated source 냣.PowerTradesAreaSource
 // (src/_/PowerTradesAreaSource.cs: loads the power-trades history of one item's settings, keeps its areas, draws them and their info);
 // here under the names the renderer calls it by.
 using System;

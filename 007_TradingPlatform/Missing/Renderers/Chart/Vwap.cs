@@ -67,7 +67,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
     }
 }
 
-// h/vwap (wave 4): the band is the type the forward extensions name 냣.Deviation (the settings' name Deviation is joined to it
+// The band is the type the forward extensions name 냣.Deviation (the settings' name Deviation is joined to it
 // in Missing/Vwap/VwapJoins.cs).
 namespace 냣
 {
