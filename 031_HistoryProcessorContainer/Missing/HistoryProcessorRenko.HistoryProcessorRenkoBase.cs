@@ -1,6 +1,6 @@
 // The Renko brick builders' base under the names its two subclasses (HistoryProcessorRenkoHL, HistoryProcessorRenkoHeikinAshi)
-// use: it is the builder base 냭.RenkoBuilder (src/_/RenkoBuilder.cs), whose methods carry obfuscated names. Each name
-// is joined to the RenkoBuilder member of the same signature and role; nothing is computed here.
+// use: it is the builder base 냭.RenkoBuilder (src/_/RenkoBuilder.cs). Each name below is joined to the RenkoBuilder
+// member of the same signature and role; nothing is computed here.
 using TradingPlatform.BusinessLayer;
 
 namespace HistoryProcessorRenko;
@@ -8,17 +8,6 @@ namespace HistoryProcessorRenko;
 internal abstract class HistoryProcessorRenkoBase : 냭.RenkoBuilder
 {
     protected HistoryProcessorRenkoBase(bool useBothWicks) : base(useBothWicks) { }
-
-    public abstract IList<IHistoryItem> ProcessHistory(IList<IHistoryItem> history, int historyPeriod);
-    public sealed override IList<IHistoryItem> 낿(IList<IHistoryItem> history, int progressPercent) => ProcessHistory(history, progressPercent);
-    protected abstract IList<IHistoryItem> BuildHistory();
-    protected sealed override IList<IHistoryItem> 낿() => BuildHistory();
-    protected abstract void CalculateBarPrices(out double open, out double high, out double low, out double close, Trend forceTrend);
-    protected sealed override void 낿(out double open, out double high, out double low, out double close, Trend trend) => CalculateBarPrices(out open, out high, out low, out close, trend);
-    public virtual IList<IHistoryItem> ProcessHistory(HistoryEventArgs e) => base.낿(e);
-    public sealed override IList<IHistoryItem> 낿(HistoryEventArgs args) => ProcessHistory(args);
-    public abstract IHistoryItem HandleUpdatedHistoryItem(IHistoryItem updatedBar);
-    public sealed override IHistoryItem 낿(IHistoryItem historyItem) => HandleUpdatedHistoryItem(historyItem);
 
     // Repaints the current brick from an item (the subclasses call it with the last history item).
     protected void CalculateBarPrices(IHistoryItem item) => HandleUpdatedHistoryItem(item);

@@ -24,7 +24,7 @@ public class RenkoBuilderTests
             Open = c, High = c, Low = c, Close = c, Volume = 1
         }).ToList();
 
-        var bricks = builder.낿(bars, 100).Cast<HistoryItemBar>().Select(b => (b.Open, b.Close)).ToList();
+        var bricks = builder.ProcessHistory(bars, 100).Cast<HistoryItemBar>().Select(b => (b.Open, b.Close)).ToList();
         // Bricks of 2: up at 103, 104 and 106; a reversal needs a close 2 below the last body (101), then 100 closes one more.
         Assert.Equal(new[] { (100.0, 102.0), (102.0, 104.0), (104.0, 106.0), (104.0, 102.0), (102.0, 100.0) }, bricks);
     }
@@ -46,10 +46,10 @@ public class RenkoBuilderTests
             TicksLeft = t0 + minute * TimeSpan.TicksPerMinute, TicksRight = t0 + (minute + 1) * TimeSpan.TicksPerMinute - 1,
             Open = low, High = high, Low = low, Close = high, Volume = 1
         };
-        builder.낿(new List<IHistoryItem> { Bar(0, 100, 100), Bar(1, 100, 100) }, 100);
+        builder.ProcessHistory(new List<IHistoryItem> { Bar(0, 100, 100), Bar(1, 100, 100) }, 100);
 
         // The bar's midpoint rose, so its low is tested before its high and the high is the latest price.
-        var brick = (HistoryItemBar)builder.낿(Bar(2, 101, 100));
+        var brick = (HistoryItemBar)builder.HandleUpdatedHistoryItem(Bar(2, 101, 100));
         Assert.Equal((100.0, 101.0), (brick.Open, brick.Close));
     }
 }

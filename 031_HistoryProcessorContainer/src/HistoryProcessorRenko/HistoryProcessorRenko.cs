@@ -109,7 +109,7 @@ public class HistoryProcessorRenko : HistoryProcessor
 		// Base bars are aggregated first, and the builder turns that list into bricks.
 		var history = _baseProcessor.AggregateHistory(historyHolder);
 
-		return _renkoBuilder.낿(history, historyHolder.ProgressPercent);
+		return _renkoBuilder.ProcessHistory(history, historyHolder.ProgressPercent);
 	}
 	
 	public override void ProcessQuote(MessageQuote messageQuote)
@@ -141,7 +141,7 @@ public class HistoryProcessorRenko : HistoryProcessor
 		// returned brick the completion of a bar already shown as temporary.
 		var ishold = _renkoBuilder?.CurrentRenkoBar == null;
 
-		var newHistory = _renkoBuilder?.낿(args);
+		var newHistory = _renkoBuilder?.ProcessHistory(args);
 
 		if (newHistory == null)
 		{
@@ -183,7 +183,7 @@ public class HistoryProcessorRenko : HistoryProcessor
 			return;
 		}
 
-		var newHistory = _renkoBuilder?.낿(args.HistoryItem);
+		var newHistory = _renkoBuilder?.HandleUpdatedHistoryItem(args.HistoryItem);
 		if (newHistory != null)
 		{
 			OnHistoryItemUpdated(new HistoryEventArgs { HistoryItem = newHistory });

@@ -70,7 +70,7 @@ abstract class RenkoBuilder : IDisposable
 		ResetCurrentBarExtremes();
 	}
 	
-	public abstract IList<IHistoryItem> 낿(IList<IHistoryItem> history, int progressPercent);
+	public abstract IList<IHistoryItem> ProcessHistory(IList<IHistoryItem> history, int progressPercent);
 
 	public static RenkoBuilder Create(HistoryRequestParameters parameters)
 	{
@@ -95,11 +95,11 @@ abstract class RenkoBuilder : IDisposable
 		return builder;
 	}
 	
-	protected abstract IList<IHistoryItem> 낿();
+	protected abstract IList<IHistoryItem> BuildHistory();
 	
-	protected abstract void 낿(out double open, out double high, out double low, out double close, Trend trend);
+	protected abstract void CalculateBarPrices(out double open, out double high, out double low, out double close, Trend trend);
 	
-	public virtual IList<IHistoryItem> 낿(HistoryEventArgs args)
+	public virtual IList<IHistoryItem> ProcessHistory(HistoryEventArgs args)
 	{
 		var list = new List<IHistoryItem>();
 
@@ -108,7 +108,7 @@ abstract class RenkoBuilder : IDisposable
 		// price.
 		if (_lastItem != null && !IsSessionStartedFunc(CurrentRenkoBar.TicksLeft, _lastItem.TicksLeft))
 		{
-			list.AddRange(this.낿());
+			list.AddRange(this.BuildHistory());
 		}
 		else
 		{
@@ -134,11 +134,11 @@ abstract class RenkoBuilder : IDisposable
 		return list;
 	}
 	
-	public abstract IHistoryItem 낿(IHistoryItem historyItem);
+	public abstract IHistoryItem HandleUpdatedHistoryItem(IHistoryItem historyItem);
 	
 	protected void AddBrick(IList<IHistoryItem> items, Trend trend)
 	{
-		this.낿(out double open, out double high, out double low, out double close, trend);
+		this.CalculateBarPrices(out double open, out double high, out double low, out double close, trend);
 		
 		CurrentRenkoBar.Open = open;
 		CurrentRenkoBar.Close = close;
