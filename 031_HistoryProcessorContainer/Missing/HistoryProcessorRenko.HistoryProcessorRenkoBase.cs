@@ -26,7 +26,7 @@ internal abstract class HistoryProcessorRenkoBase : 냭.RenkoBuilder
 
     protected IHistoryItem BaseItem { get => _lastItem; set => _lastItem = value; }
     protected HistoryItemBar _baseItemBar => _baseBar;
-    protected bool _isFirstBar { get => 낞냲; set => 낞냲 = value; }
+    protected bool _isFirstBar { get => _firstBrick; set => _firstBrick = value; }
     protected Symbol BrickSize => _symbol;
     protected int BrickCountValue => _brickSize;
     // The aggregation's ShowWicks: session and current-brick extremes are tracked for the wicks.

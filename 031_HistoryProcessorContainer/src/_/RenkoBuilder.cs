@@ -25,7 +25,7 @@ abstract class RenkoBuilder : IDisposable
 	protected IHistoryItem _lastItem;
 	private Trend _lastTrend;
 	private readonly bool _useBothWicks;
-	protected bool 낞냲;
+	protected bool _firstBrick;
 	private double _inversionOffset;
 	private double _extensionOffset;
 	protected double _sessionHigh;
@@ -282,7 +282,7 @@ abstract class RenkoBuilder : IDisposable
 		// The clone keeps the previous-brick state separate from the current bar that is mutated
 		// later.
 		_baseBar = ((HistoryItem) CurrentRenkoBar).Clone() as HistoryItemBar;
-		낞냲 = true;
+		_firstBrick = true;
 	}
 
 	protected void GetItemValues(IHistoryItem historyItem, out double price, out double volume, out double quoteAssetVolume, out double openInterest, out double fundingRate)
