@@ -69,39 +69,25 @@ namespace 낗
     }
 
     /// <summary>
-    /// The trading site's browser account (WebSiteHelper) under the names the vendor calls; its pages (the tests, which
-    /// have no browser window, give the broker's exports here).
+    /// The trading site's browser account (WebSiteHelper); its page read is virtual (the tests, which have no browser
+    /// window, give the broker's exports here).
     /// </summary>
     internal class TradingSiteAccount : LmaxVendor.WebSiteHelper, IBrowserAccount
     {
         void IBrowserAccount.낒() => Initialize();
 
-        internal ConnectionResult 낿(BrowserSignIn parameters, CancellationToken token) => Connect(parameters, token);
-
-        internal void 넌() => Disconnect();
-
-        internal PingResult 낰() => Ping();
-
-        internal Dictionary<string, WebPositionRecord> 낒() => GetOpenPositions();
-
-        internal double 낒(string instrument) => GetMidPrice(instrument);
-
-        internal virtual string 낿(ReportRequestParameters parameters, string address) => GetResponseForRequest(parameters, address);
+        internal virtual string ReadReportPage(ReportRequestParameters parameters, string address) => GetResponseForRequest(parameters, address);
     }
 
     /// <summary>
-    /// The account site's browser account (LmaxFxAccount) under the names the vendor calls; its statement (the tests,
-    /// which have no browser window, give the broker's records here).
+    /// The account site's browser account (LmaxFxAccount); its statement read is virtual (the tests, which have no
+    /// browser window, give the broker's records here).
     /// </summary>
     internal class AccountSiteAccount : LmaxFxAccount, IBrowserAccount
     {
         void IBrowserAccount.낒() => Initialize();
 
-        internal ConnectionResult 낿(BrowserSignIn parameters, CancellationToken token) => Connect(parameters, token);
-
-        internal void 넌() => Disconnect();
-
-        internal virtual List<string[]> 낿(ReportRequestParameters parameters, out string error) => GetAccountStatement(parameters, out error);
+        internal virtual List<string[]> ReadAccountStatement(ReportRequestParameters parameters, out string error) => GetAccountStatement(parameters, out error);
     }
 
     /// <summary>A symbol's quote subscription state (OrderBookEventState): level one, all levels, the last book event.</summary>

@@ -21,11 +21,11 @@ public sealed class AccountSiteTests
     {
         var site = new 낗.TradingSiteAccount();
         // Signed out (no site address yet) the web ping says disconnected, which the vendor's Ping passes over to the heartbeat.
-        Assert.Equal(PingEnum.Disconnected, site.낰().State);
+        Assert.Equal(PingEnum.Disconnected, site.Ping().State);
 
         // Connect keeps the site's address at the window's sign-in (the hidden root address): here the broker's.
         typeof(LmaxAccount).GetField("address", BindingFlags.NonPublic | BindingFlags.Instance)!.SetValue(site, fixture.Broker.Url);
-        PingResult result = site.낰();
+        PingResult result = site.Ping();
 
         Assert.Equal(PingEnum.Connected, result.State);
         Assert.NotNull(result.PingTime);

@@ -113,7 +113,7 @@ public sealed class ReportTests
     /// <summary>The trading site, signed in: its order history and account statement pages are the broker's exports of the report's range.</summary>
     private sealed class BrokerSite(LmaxBroker broker) : 낗.TradingSiteAccount
     {
-        internal override string 낿(ReportRequestParameters parameters, string address)
+        internal override string ReadReportPage(ReportRequestParameters parameters, string address)
         {
             var (from, to) = RangeOf(parameters);
             return address == a.w.낒냴()
@@ -125,7 +125,7 @@ public sealed class ReportTests
     /// <summary>The account site, signed in: its statement is the broker's trade statement of the report's range, split as the part splits a page.</summary>
     private sealed class BrokerAccountSite(LmaxBroker broker) : 낗.AccountSiteAccount
     {
-        internal override List<string[]> 낿(ReportRequestParameters parameters, out string error)
+        internal override List<string[]> ReadAccountStatement(ReportRequestParameters parameters, out string error)
         {
             error = string.Empty;
             var (from, to) = RangeOf(parameters);

@@ -28,7 +28,7 @@ namespace LMAXVendor
             Report report = new Report();
 
             try {
-                string csv = reportLoader.낿(parameters, a.w.낒냮());
+                string csv = reportLoader.ReadReportPage(parameters, a.w.낒냮());
                 List<string[]> lines = IBrowserAccount.낒(csv);
 
                 if (lines != null && lines.Count > 1) {
@@ -161,7 +161,7 @@ namespace LMAXVendor
 
             try {
 
-                List<string[]> lines = IBrowserAccount.낒(reportLoader.낿(parameters, a.w.낒냴()));
+                List<string[]> lines = IBrowserAccount.낒(reportLoader.ReadReportPage(parameters, a.w.낒냴()));
                 if (lines.Count > 1) {
                     // Raw columns 6 and 7 have no report column. Skipping them keeps columnIndex
                     // aligned with the six columns added above.
@@ -430,7 +430,7 @@ namespace LMAXVendor
 
                 List<string[]> lines;
                 string responseText;
-                lines = tradesLoader.낿(parameters, out responseText);
+                lines = tradesLoader.ReadAccountStatement(parameters, out responseText);
 
                 if (lines.Count <= 1)
                     return report;
@@ -519,7 +519,7 @@ namespace LMAXVendor
             Report report = new Report();
 
             try {
-                var lines = IBrowserAccount.낒(reportLoader.낿(parameters, a.w.낒냮()));
+                var lines = IBrowserAccount.낒(reportLoader.ReadReportPage(parameters, a.w.낒냮()));
 
                 if (lines.Count > 1) {
 

@@ -404,7 +404,7 @@ namespace LMAXVendor
 
                     // Connect via UI
                     ((Shared.IBrowserAccount)this.instrumentResolver).낒();
-                    ConnectionResult result = this.instrumentResolver.낿(internalSetting, token);
+                    ConnectionResult result = this.instrumentResolver.Connect(internalSetting, token);
 
                     if (result.State == ConnectionState.Error)
                     {
@@ -421,7 +421,7 @@ namespace LMAXVendor
                         }
 
                         ((Shared.IBrowserAccount)this.baOrdersWorker).낒();
-                        ConnectionResult brResult = this.baOrdersWorker.낿(internalSetting, token);
+                        ConnectionResult brResult = this.baOrdersWorker.Connect(internalSetting, token);
 
                         if (brResult.State == ConnectionState.Error)
                         {
@@ -461,8 +461,8 @@ namespace LMAXVendor
 
             this.pnlCalculater.Enable = false;
 
-            this.instrumentResolver.넌();
-            this.baOrdersWorker.넌();
+            this.instrumentResolver.Disconnect();
+            this.baOrdersWorker.Disconnect();
 
             this.lmaxClient.NewMessage -= this.lmaxGateway_NewMessage;
             this.lmaxClient.OnPingSuccsess -= LmaxClientOnPingSuccsess;
@@ -1924,7 +1924,7 @@ namespace LMAXVendor
 
                 counter++;
 
-                Dictionary<string, Shared.WebPositionRecord> openPostion = this.instrumentResolver.낒();
+                Dictionary<string, Shared.WebPositionRecord> openPostion = this.instrumentResolver.GetOpenPositions();
 
                 double currentQnt = 0;
                 open_positions.Clear();
@@ -1981,7 +1981,7 @@ namespace LMAXVendor
                 // price.
                 for (int i = 0; i < 30; i++)
                 {
-                    double resolvedPrice = this.instrumentResolver.낒(order_bid1.OrderId);
+                    double resolvedPrice = this.instrumentResolver.GetMidPrice(order_bid1.OrderId);
                     if (resolvedPrice != 0.0)
                     {
                         openPrice = resolvedPrice;
@@ -2537,7 +2537,7 @@ namespace LMAXVendor
                 return new PingResult { State = PingEnum.ConnectionFailed };
             }
 
-            PingResult p = this.instrumentResolver.낰();
+            PingResult p = this.instrumentResolver.Ping();
 
             if (p.State == PingEnum.ConnectionFailed)
             {
