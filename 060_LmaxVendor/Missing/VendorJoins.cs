@@ -26,14 +26,6 @@ namespace 낗
         internal static void 낿(Assembly first, Assembly second) => LmaxVendor.MainFormVerificationHelper.Verify(first, second);
     }
 
-    /// <summary>The browser accounts' start (LmaxAccount.Initialize) and the pages' CSV split (LmaxAccount.ParseCsv).</summary>
-    internal interface IBrowserAccount
-    {
-        void 낒();
-
-        static List<string[]> 낒(string content) => LmaxAccount.ParseCsv(content);
-    }
-
     /// <summary>Sign-in details of the browser accounts (their ConnectionParameters).</summary>
     internal sealed class BrowserSignIn
     {
@@ -72,10 +64,8 @@ namespace 낗
     /// The trading site's browser account (WebSiteHelper); its page read is virtual (the tests, which have no browser
     /// window, give the broker's exports here).
     /// </summary>
-    internal class TradingSiteAccount : LmaxVendor.WebSiteHelper, IBrowserAccount
+    internal class TradingSiteAccount : LmaxVendor.WebSiteHelper
     {
-        void IBrowserAccount.낒() => Initialize();
-
         internal virtual string ReadReportPage(ReportRequestParameters parameters, string address) => GetResponseForRequest(parameters, address);
     }
 
@@ -83,10 +73,8 @@ namespace 낗
     /// The account site's browser account (LmaxFxAccount); its statement read is virtual (the tests, which have no
     /// browser window, give the broker's records here).
     /// </summary>
-    internal class AccountSiteAccount : LmaxFxAccount, IBrowserAccount
+    internal class AccountSiteAccount : LmaxFxAccount
     {
-        void IBrowserAccount.낒() => Initialize();
-
         internal virtual List<string[]> ReadAccountStatement(ReportRequestParameters parameters, out string error) => GetAccountStatement(parameters, out error);
     }
 

@@ -29,7 +29,7 @@ namespace LMAXVendor
 
             try {
                 string csv = reportLoader.ReadReportPage(parameters, a.w.낒냮());
-                List<string[]> lines = IBrowserAccount.낒(csv);
+                List<string[]> lines = LmaxAccount.ParseCsv(csv);
 
                 if (lines != null && lines.Count > 1) {
 
@@ -161,7 +161,7 @@ namespace LMAXVendor
 
             try {
 
-                List<string[]> lines = IBrowserAccount.낒(reportLoader.ReadReportPage(parameters, a.w.낒냴()));
+                List<string[]> lines = LmaxAccount.ParseCsv(reportLoader.ReadReportPage(parameters, a.w.낒냴()));
                 if (lines.Count > 1) {
                     // Raw columns 6 and 7 have no report column. Skipping them keeps columnIndex
                     // aligned with the six columns added above.
@@ -519,7 +519,7 @@ namespace LMAXVendor
             Report report = new Report();
 
             try {
-                var lines = IBrowserAccount.낒(reportLoader.ReadReportPage(parameters, a.w.낒냮()));
+                var lines = LmaxAccount.ParseCsv(reportLoader.ReadReportPage(parameters, a.w.낒냮()));
 
                 if (lines.Count > 1) {
 

@@ -403,7 +403,7 @@ namespace LMAXVendor
                     }
 
                     // Connect via UI
-                    ((Shared.IBrowserAccount)this.instrumentResolver).낒();
+                    this.instrumentResolver.Initialize();
                     ConnectionResult result = this.instrumentResolver.Connect(internalSetting, token);
 
                     if (result.State == ConnectionState.Error)
@@ -420,7 +420,7 @@ namespace LMAXVendor
                                     loc._(a.w.날(), $"{nameof(LMAXVendor)}.{nameof(LMAXVendor.Connect)}"));
                         }
 
-                        ((Shared.IBrowserAccount)this.baOrdersWorker).낒();
+                        this.baOrdersWorker.Initialize();
                         ConnectionResult brResult = this.baOrdersWorker.Connect(internalSetting, token);
 
                         if (brResult.State == ConnectionState.Error)
