@@ -103,17 +103,6 @@ namespace 낗
     /// <summary>An entry of a price pair; nothing in the part reads its members.</summary>
     internal sealed class PricePairEntry { }
 
-    /// <summary>A queued history request (HistoryRequestItem).</summary>
-    internal sealed class QueuedHistoryRequest : HistoryRequestItem
-    {
-
-    }
-
-    /// <summary>The history request queue (HistoryRequestProcessor).</summary>
-    internal sealed class HistoryRequestQueue : HistoryRequestProcessor
-    {
-    }
-
     /// <summary>The position event queue (OpenPositionUpdateProcessor).</summary>
     internal sealed class PositionEventQueue
     {
@@ -148,13 +137,6 @@ namespace 낗
 
     /// <summary>The statement language of the account site's statement.</summary>
     internal enum StatementLanguage { 낒낼낟, 낒낼남, 낒낼냆, 낒낼냘, 낒낼낺, 낒낼날 }
-
-    /// <summary>The account refresher (AccountMessageGenerator): balance, funds and margin each second, the day's P/L.</summary>
-    internal sealed class AccountRefresher : AccountMessageGenerator
-    {
-        public AccountRefresher(LmaxClient client, TradingSiteAccount siteHelper, AccountSiteAccount accountSite, LMAXVendor.LMAXVendor vendor, string login)
-            : base(client, siteHelper, accountSite, vendor, login) { }
-    }
 
     /// <summary>The toolkit's crypto lists the vendor reads (LMAXToolKit).</summary>
     internal static class VendorToolKit

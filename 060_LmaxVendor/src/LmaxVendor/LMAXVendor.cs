@@ -156,7 +156,7 @@ namespace LMAXVendor
         /// <summary>
         /// PnL
         /// </summary>
-        private readonly Shared.AccountRefresher pnlCalculater;
+        private readonly AccountMessageGenerator pnlCalculater;
 
         /// <summary>
         /// Request id
@@ -208,7 +208,7 @@ namespace LMAXVendor
 
         public MessageAccount AccountMessage { get; private set; }
 
-        private Shared.HistoryRequestQueue HistoryRequestResolver { get; set; }
+        private HistoryRequestProcessor HistoryRequestResolver { get; set; }
 
         private DayBarMessageFromHistoryCreator dayBarCreator;
 
@@ -261,7 +261,7 @@ namespace LMAXVendor
 
             this.instrumentResolver = new Shared.TradingSiteAccount();
             this.baOrdersWorker = new Shared.AccountSiteAccount();
-            this.pnlCalculater = new Shared.AccountRefresher(this.lmaxClient, this.instrumentResolver, this.baOrdersWorker, this, this.login);
+            this.pnlCalculater = new AccountMessageGenerator(this.lmaxClient, this.instrumentResolver, this.baOrdersWorker, this, this.login);
 
             evBatcher = new Shared.PositionEventQueue
                             {
@@ -430,7 +430,7 @@ namespace LMAXVendor
                     }                    
                 }
 
-                HistoryRequestResolver = new Shared.HistoryRequestQueue { HistoryLoader = this.LoadLowLevel1History };
+                HistoryRequestResolver = new HistoryRequestProcessor { HistoryLoader = this.LoadLowLevel1History };
                 
                 HistoryRequestResolver.Start();
 
@@ -1157,7 +1157,7 @@ namespace LMAXVendor
 
             // History requests are queued on the resolver, keyed by symbol, and this thread waits
             // for the callback in 200 ms steps; cancelling the token ends the wait by throwing.
-            HistoryRequestResolver.Push(new Shared.QueuedHistoryRequest { Parameters = requestParameters, Callback = callback }, delay, $"{requestParameters.Symbol}");
+            HistoryRequestResolver.Push(new HistoryRequestItem { Parameters = requestParameters, Callback = callback }, delay, $"{requestParameters.Symbol}");
 
             while (!isDone)
             {
