@@ -103,24 +103,10 @@ namespace 낗
     /// <summary>An entry of a price pair; nothing in the part reads its members.</summary>
     internal sealed class PricePairEntry { }
 
-    /// <summary>The position event queue (OpenPositionUpdateProcessor).</summary>
-    internal sealed class PositionEventQueue
-    {
-        private readonly OpenPositionUpdateProcessor processor = new OpenPositionUpdateProcessor();
-
-        internal Action<PositionEvent> OnNotify { get => processor.OnNotify; set => processor.OnNotify = value; }
-
-        internal void Start() => processor.Start();
-
-        internal void Stop() => processor.Stop();
-
-        internal void Push(PositionEvent positionEvent) => processor.Push(positionEvent);
-    }
-
     /// <summary>The time zone lookup (TimeZoneUtility): a zone name to the system's zone, null when unknown.</summary>
     internal static class TimeZoneLookup
     {
-        internal static TimeZoneInfo 낿(string timeZoneId)
+        internal static TimeZoneInfo Find(string timeZoneId)
         {
             if (timeZoneId == null)
                 return null;

@@ -225,7 +225,7 @@ namespace LMAXVendor
 
         private long startTrackTicks;
 
-        private readonly Shared.PositionEventQueue evBatcher;
+        private readonly OpenPositionUpdateProcessor evBatcher;
 
         private CancellationTokenSource cancellationTokenSource;
 
@@ -263,7 +263,7 @@ namespace LMAXVendor
             this.baOrdersWorker = new Shared.AccountSiteAccount();
             this.pnlCalculater = new AccountMessageGenerator(this.lmaxClient, this.instrumentResolver, this.baOrdersWorker, this, this.login);
 
-            evBatcher = new Shared.PositionEventQueue
+            evBatcher = new OpenPositionUpdateProcessor
                             {
                                 OnNotify = ProcessPosition
                             };
@@ -888,8 +888,8 @@ namespace LMAXVendor
                                     {
                                         Sessions = new[]
                                                        {
-                                                           new Session(a.w.냯낽(), TimeSpan_To_TradingPlatformTimeSpan(instrument.Calendar.Open, Shared.TimeZoneLookup.낿(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), TimeSpan_To_TradingPlatformTimeSpan(
-                                                                instrument.Calendar.Close, Shared.TimeZoneLookup.낿(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), SessionType.Day, false)
+                                                           new Session(a.w.냯낽(), TimeSpan_To_TradingPlatformTimeSpan(instrument.Calendar.Open, Shared.TimeZoneLookup.Find(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), TimeSpan_To_TradingPlatformTimeSpan(
+                                                                instrument.Calendar.Close, Shared.TimeZoneLookup.Find(instrument.Calendar.TimeZone) ?? TimeZoneInfo.Utc), SessionType.Day, false)
                                                        },
                                         Days = instrument.Calendar.TradingDays.ToArray()
                                     }
