@@ -7,7 +7,7 @@ using TradingPlatform.BusinessLayer.Utils;
 
 namespace AlpacaVendor.Broker
 {
-    internal class AlpacaBroker : AlpacaBrokerBase
+    internal class AlpacaBroker : AlpacaVendor.Internal.VendorBase
     {
         #region Constants
         private const double EMPTY_VALUE_PRICE_ALPACA = 0.01;
@@ -1072,7 +1072,7 @@ namespace AlpacaVendor.Broker
                             // what was gathered.
                             if (ex.InnerException is RestClientErrorException restClientErrorException)
                             {
-                                base.낿(MessageDealTicket.CreateRefuseDealTicket($"{a.g.넆()}{currenciesPair}", restClientErrorException.Message));
+                                base.PushMessage(MessageDealTicket.CreateRefuseDealTicket($"{a.g.넆()}{currenciesPair}", restClientErrorException.Message));
 
                                 isHistoryAvailable = false;
 
@@ -1116,7 +1116,7 @@ namespace AlpacaVendor.Broker
 
                     if (alpacaAsset.Class == AssetClass.Crypto && historyAggregationTime.HistoryType != HistoryType.Bar)
                     {
-                        base.낿(MessageDealTicket.CreateRefuseDealTicket(a.g.냨()));
+                        base.PushMessage(MessageDealTicket.CreateRefuseDealTicket(a.g.냨()));
 
                         return result;
                     }
@@ -1159,7 +1159,7 @@ namespace AlpacaVendor.Broker
                         {
                             if (ex.InnerException is RestClientErrorException restClientErrorException)
                             {
-                                base.낿(MessageDealTicket.CreateRefuseDealTicket($"{a.g.넆()}{currenciesPair}", restClientErrorException.Message));
+                                base.PushMessage(MessageDealTicket.CreateRefuseDealTicket($"{a.g.넆()}{currenciesPair}", restClientErrorException.Message));
 
                                 isHistoryAvailable = false;
 
@@ -1619,7 +1619,7 @@ namespace AlpacaVendor.Broker
                                     PositionId = positionId
                                 };
 
-                                this.낿(positionCloseMessage);
+                                this.PushMessage(positionCloseMessage);
 
                                 this.openPositions.TryRemove(positionCloseMessage.PositionId, out _);
                             }
@@ -1643,7 +1643,7 @@ namespace AlpacaVendor.Broker
                                 else
                                     this.openPositions[positionId].BasePosition = positionResponse;
 
-                                this.낿(this.CreateOpenPosition(positionId, this.openPositions[positionId]));
+                                this.PushMessage(this.CreateOpenPosition(positionId, this.openPositions[positionId]));
                             }
                         }
 
@@ -1672,16 +1672,16 @@ namespace AlpacaVendor.Broker
                 // Messages go out in this order: open-order state, close-order, history, then
                 // trade, so the platform sees the order change before the fill it caused.
                 if (pendingOrder != null)
-                    this.낿(pendingOrder);
+                    this.PushMessage(pendingOrder);
 
                 if (cancelledOrder != null)
-                    this.낿(cancelledOrder);
+                    this.PushMessage(cancelledOrder);
 
                 if (message != null)
-                    this.낿(message);
+                    this.PushMessage(message);
 
                 if (trade != null)
-                    this.낿(trade);
+                    this.PushMessage(trade);
 
                 // The account is refreshed after every update with a 5-second limit, so balances
                 // follow fills; a failure there is only logged at trace level.
@@ -1693,7 +1693,7 @@ namespace AlpacaVendor.Broker
             if (!this.assetsBySymbol.TryGetValue(updatedInformation.Symbol, out var asset))
                 return;
 
-            this.낿(new Quote(asset.AssetId.ToString(),
+            this.PushMessage(new Quote(asset.AssetId.ToString(),
                 (double)updatedInformation.BidPrice,
                 (double)updatedInformation.BidSize,
                 (double)updatedInformation.AskPrice,
@@ -1712,7 +1712,7 @@ namespace AlpacaVendor.Broker
                 var (askQuote, bidQuote) = this.CreateLevel2Quotes(asset, updatedInformation);
 
                 if (bidQuote != null && askQuote != null)
-                    this.낿(new DOMQuote(asset.AssetId.ToString(),
+                    this.PushMessage(new DOMQuote(asset.AssetId.ToString(),
                         updatedInformation.TimestampUtc)
                     {
                         Asks = new() { askQuote },
@@ -1725,10 +1725,10 @@ namespace AlpacaVendor.Broker
             var (ask, bid) = this.CreateLevel2Quotes(asset, updatedInformation);
 
             if (ask != null)
-                this.낿(ask);
+                this.PushMessage(ask);
 
             if (bid != null)
-                this.낿(bid);
+                this.PushMessage(bid);
         }
 
         private void OnTrade(ITrade updatedInformation)
@@ -1738,7 +1738,7 @@ namespace AlpacaVendor.Broker
             if (!this.assetsBySymbol.TryGetValue(updatedInformation.Symbol, out var asset))
                 return;
 
-            this.낿(new Last(asset.AssetId.ToString(),
+            this.PushMessage(new Last(asset.AssetId.ToString(),
                 (double)updatedInformation.Price, (double)updatedInformation.Size, updatedInformation.TimestampUtc));
         }
 
@@ -1762,16 +1762,16 @@ namespace AlpacaVendor.Broker
                 foreach (var item in orderBook.Bids)
                     response.Bids.Add(this.CreateLevel2Quote(QuotePriceType.Bid, symbol, item, orderBook.TimestampUtc));
 
-                this.낿(response);
+                this.PushMessage(response);
 
                 return;
             }
 
             foreach (var item in orderBook.Asks)
-                this.낿(this.CreateLevel2Quote(QuotePriceType.Ask, symbol, item, orderBook.TimestampUtc));
+                this.PushMessage(this.CreateLevel2Quote(QuotePriceType.Ask, symbol, item, orderBook.TimestampUtc));
 
             foreach (var item in orderBook.Bids)
-                this.낿(this.CreateLevel2Quote(QuotePriceType.Bid, symbol, item, orderBook.TimestampUtc));
+                this.PushMessage(this.CreateLevel2Quote(QuotePriceType.Bid, symbol, item, orderBook.TimestampUtc));
         }
 
         private void OnMinuteBar(IBar updatedInformation)
@@ -1782,13 +1782,13 @@ namespace AlpacaVendor.Broker
             var source = asset.AssetId.ToString();
 
             //차트 차트(1분).
-            this.낿(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.Open, (double)updatedInformation.Volume));
+            this.PushMessage(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.Open, (double)updatedInformation.Volume));
 
-            this.낿(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.High, double.NaN));
+            this.PushMessage(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.High, double.NaN));
 
-            this.낿(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.Low, double.NaN));
+            this.PushMessage(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.Low, double.NaN));
 
-            this.낿(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.Close, double.NaN));
+            this.PushMessage(new Mark(source, updatedInformation.TimeUtc, (double)updatedInformation.Close, double.NaN));
         }
 
         private void OnDailyBar(IBar updatedInformation)
@@ -1820,7 +1820,7 @@ namespace AlpacaVendor.Broker
                 message.ChangePercentage = ((double)updatedInformation.Close / prevClose - 1) * 100;
             }
 
-            this.낿(message);
+            this.PushMessage(message);
         }
 
         private void OnDataSocketOpened()
@@ -1867,7 +1867,7 @@ namespace AlpacaVendor.Broker
 
         private void OnSocketError(Exception ex)
         {
-            this.낿(MessageDealTicket.CreateRefuseDealTicket(ex.Message));
+            this.PushMessage(MessageDealTicket.CreateRefuseDealTicket(ex.Message));
         }
 
         /// <summary>
@@ -2611,7 +2611,7 @@ namespace AlpacaVendor.Broker
             {
                 this.account = this.tradingClient.GetAccountAsync(cancel).Result;
                 if (this.account != null)
-                    base.낿(this.CreateAccount(this.account));
+                    base.PushMessage(this.CreateAccount(this.account));
             }
             catch (Exception e)
             {
@@ -2624,7 +2624,7 @@ namespace AlpacaVendor.Broker
             if (e.InnerException != null)
             {
                 if (e.InnerException is RestClientErrorException restClientErrorException)
-                    base.낿(MessageDealTicket.CreateRefuseDealTicket($"{a.g.낒낺()}{type.GetDescription()}{a.g.낒낚()}{symbol}{a.g.낒냸()}", restClientErrorException.Message));
+                    base.PushMessage(MessageDealTicket.CreateRefuseDealTicket($"{a.g.낒낺()}{type.GetDescription()}{a.g.낒낚()}{symbol}{a.g.낒냸()}", restClientErrorException.Message));
             }
         }
 
