@@ -1,4 +1,4 @@
-// The drawing toolbar's button of a line's colour is src/PresentationLayer's LineOptionsColorItem (the toolbar names it
+// The drawing toolbar's button of a line's colour is src/TradingPlatform/PresentationLayer's LineOptionsColorItem (the toolbar names it
 // LineColorToolButton); its colour button base 냣.냣넉 is absent: written from its calls, as the toolbar's other colour
 // buttons work (the colour under the button; a click opens the drawing's settings, where the colour is picked; a colour
 // set on the button goes to the drawing, undoably).
