@@ -5,7 +5,7 @@ namespace IQFeedVendor
 {
     /// <summary>
     /// The vendor's outgoing messages, written from IQFeedVendor's calls of IQFeedConnection.Submit. Each one is the
-    /// vendor-side name of one of the part's request classes (Requests/*, BarRequests/*, _/Request.cs) and gives that
+    /// vendor-side name of one of the part's request classes (Requests/*, BarRequests/*, IQFeedClient/Request.cs) and gives that
     /// request back from ToRequest; the connection writes its RawData to the channel it names.
     /// </summary>
     internal abstract class ClientRequestMessage

@@ -20,7 +20,7 @@ namespace 낭
     /// <summary>
     /// The part's MQTT-over-WebSocket client of the back-end (absent from the repository), written from what the
     /// market-data vendor BellaVioMarketDataVendor calls on it. It follows the protocol of the part's own Korean-named copy of this client
-    /// (src/BellaVio/__/__.cs, not in the build): connect to ws(s)://host:port/base64/mqtt with the settings as JSON
+    /// (src/BellaVio/특성/로깅소켓.cs, not in the build): connect to ws(s)://host:port/base64/mqtt with the settings as JSON
     /// credentials, subscribe to the client's out-topic, wait for SERVER_READY, publish JSON requests (MESSAGE, MID) to
     /// the in-topic and route replies by MID_REF to their waiters; MARKET_DATA_UPDATE pushes quotes, trades and depth.
     /// The topic prefixes are not in the repository: they are markers ({IN}, {OUT}). Request message names are the
