@@ -21,7 +21,7 @@ namespace IcebergPlaceOrderStrategy
 
         #endregion Input parameters
 
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
         private string currentOrderId;
 
         protected TaskCompletionSource<bool> taskSource;
@@ -40,8 +40,8 @@ namespace IcebergPlaceOrderStrategy
 
         protected override void OnPlaceOrder(PlaceOrderRequestParameters placeOrderRequest)
         {
-            this.welvanix = new CancellationTokenSource();
-            CancellationToken token = this.welvanix.Token;
+            this.cts = new CancellationTokenSource();
+            CancellationToken token = this.cts.Token;
 
             #region Requirements 
 
@@ -139,7 +139,7 @@ namespace IcebergPlaceOrderStrategy
 
         protected override void OnCancel()
         {
-            this.welvanix?.Cancel();
+            this.cts?.Cancel();
         }
 
         private void Instance_OrdersHistoryAdded(OrderHistory orderHistory)

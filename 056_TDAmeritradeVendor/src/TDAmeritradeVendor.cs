@@ -349,16 +349,16 @@ namespace TDAmeritradeVendor
             var quotes = new List<AmeritradeInstrument>();
 
             var tasks = new List<Task>();
-            var welvanix = CancellationToken.None;
+            var cts = CancellationToken.None;
             foreach (var fltr in filterList)
             {
-                tasks.Add(Task.Factory.StartNew(() => SearchInstruments(requestParameters, fltr, quotes), welvanix));
+                tasks.Add(Task.Factory.StartNew(() => SearchInstruments(requestParameters, fltr, quotes), cts));
             }
 
             // The futures search always runs, whatever symbol types were requested.
-            tasks.Add(Task.Factory.StartNew(() => _ = SearchFutures(requestParameters, quotes), welvanix));
+            tasks.Add(Task.Factory.StartNew(() => _ = SearchFutures(requestParameters, quotes), cts));
             // Waits with no cancellation and no timeout, so a search that hangs blocks this call.
-            Task.WaitAll(tasks.ToArray(), welvanix);
+            Task.WaitAll(tasks.ToArray(), cts);
 
             // unique only
             quotes = quotes.DistinctBy(a => a.cusip).ToList();

@@ -77,7 +77,7 @@ namespace VolumeIndicators
         private Interval<DateTime> currentSessionRange;
         private bool hasActiveSessionRange;
 
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
         private Task loadingTickHistoryTask;
         private DynamicVpocCalculator dynamicVpocCalculator;
         private readonly Queue<DynamicVpocSource> realTimeBuffer;
@@ -280,7 +280,7 @@ namespace VolumeIndicators
         {
             base.OnClear();
 
-            this.welvanix?.Cancel();
+            this.cts?.Cancel();
 
             this.dynamicVpocCalculator?.Clear();
 
@@ -419,9 +419,9 @@ namespace VolumeIndicators
             // Cancelling the previous token stops an earlier load that is still running, and that
             // load then returns early. Each load keeps its own token, so it cannot cancel a newer
             // one.
-            this.welvanix?.Cancel();
-            this.welvanix = new CancellationTokenSource();
-            CancellationToken token = this.welvanix.Token;
+            this.cts?.Cancel();
+            this.cts = new CancellationTokenSource();
+            CancellationToken token = this.cts.Token;
 
             // With no bars there is no oldest time to start from, so nothing is loaded. The new
             // token is still created, so the next Reload can cancel it.

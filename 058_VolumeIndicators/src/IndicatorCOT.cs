@@ -22,7 +22,7 @@ namespace VolumeIndicators
 		private CommitmentOfTradersIndicatorState state;
 		private int loadingProgress;
 
-		private CancellationTokenSource welvanix;
+		private CancellationTokenSource cts;
 
 		private readonly StringFormat centerCenterSF;
 
@@ -147,10 +147,10 @@ namespace VolumeIndicators
 		protected override void OnClear()
 		{
 			// Cancels a running load so it stops writing to the cache that is cleared below.
-			if (this.welvanix is not null)
+			if (this.cts is not null)
 			{
-				this.welvanix.Cancel();
-				this.welvanix.Dispose();
+				this.cts.Cancel();
+				this.cts.Dispose();
 			}
 			if (this.Symbol is not null)
 				this.Symbol.NewLast -= Symbol_NewLast;
@@ -290,8 +290,8 @@ namespace VolumeIndicators
 		/// </summary>
 		private void Reload(bool isForceReload = false)
 		{
-			welvanix = new();
-			var token = welvanix.Token;
+			cts = new();
+			var token = cts.Token;
 			this.realtimeLasts.Clear();
 
 			Task.Factory.StartNew(() =>

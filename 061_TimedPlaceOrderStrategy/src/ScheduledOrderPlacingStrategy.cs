@@ -22,7 +22,7 @@ namespace TimedPlaceOrderStrategy
         }
         private const string ERROR_TIME_IN_THE_PAST = "Order release time is in the past";
 
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
         private DateTime time;
 
         /// <summary>
@@ -74,8 +74,8 @@ namespace TimedPlaceOrderStrategy
                 // Subscribed after AddOrder so the handler can filter by the real local id.
                 Core.Instance.LocalOrders.Updated += OnLocalOrderUpdated;
 
-                this.welvanix = new CancellationTokenSource();
-                var ct = this.welvanix.Token;
+                this.cts = new CancellationTokenSource();
+                var ct = this.cts.Token;
                 // Polls every 100 ms and re-reads this.time on each pass, so a release time edited
                 // in the local entry takes effect while waiting. For example, moving the time 5
                 // minutes later keeps the loop running for those extra 5 minutes.
@@ -116,7 +116,7 @@ namespace TimedPlaceOrderStrategy
                 // Removing the pending entry in the UI is how the user stops the send.
                 if (e.Lifecycle == EntityLifecycle.Removed)
                 {
-                    this.welvanix?.Cancel();
+                    this.cts?.Cancel();
                     return;
                 }
 
@@ -151,7 +151,7 @@ namespace TimedPlaceOrderStrategy
         /// </summary>
         protected override void OnCancel()
         {
-            this.welvanix?.Cancel();
+            this.cts?.Cancel();
         }
 
         public override IList<SettingItem> Settings

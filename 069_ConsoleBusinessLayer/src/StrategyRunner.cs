@@ -327,9 +327,9 @@ public  sealed  class StrategyRunner
                     {
                         // The token source is created and registered inside the task. A cancel
                         // that arrives before the task starts finds no entry and is ignored.
-                        var welvanix = new CancellationTokenSource();
+                        var cts = new CancellationTokenSource();
 
-                        cstForProcessingRequests[getUserTrades.RequestId] = welvanix;
+                        cstForProcessingRequests[getUserTrades.RequestId] = cts;
 
                         try
                         {
@@ -344,13 +344,13 @@ public  sealed  class StrategyRunner
                                 {
                                     From = getUserTrades.From,
                                     To = getUserTrades.To,
-                                    CancellationToken = welvanix.Token
+                                    CancellationToken = cts.Token
                                 }, 
                                 connection.Id);
 
                             // A request cancelled after the query returns still gets no response,
                             // so the client should treat a cancel as ending the request.
-                            if (welvanix.Token.IsCancellationRequested)
+                            if (cts.Token.IsCancellationRequested)
                                 return;
 
                             consoleInteraciton.SendMessage(new TransportMessage()
@@ -367,7 +367,7 @@ public  sealed  class StrategyRunner
                             // The token source is disposed before it is removed from the map. A
                             // concurrent cancel that already fetched it may then call Cancel on a
                             // disposed source, and the cancel handler ignores that exception.
-                            welvanix.Dispose();
+                            cts.Dispose();
                             cstForProcessingRequests.TryRemove(getUserTrades.RequestId, out _);
                         }
 
@@ -381,9 +381,9 @@ public  sealed  class StrategyRunner
                 {
                     _ = Task.Factory.StartNew(() =>
                     {
-                        var welvanix = new CancellationTokenSource();
+                        var cts = new CancellationTokenSource();
 
-                        cstForProcessingRequests[getOrdersHistory.RequestId] = welvanix;
+                        cstForProcessingRequests[getOrdersHistory.RequestId] = cts;
 
                         try
                         {
@@ -396,10 +396,10 @@ public  sealed  class StrategyRunner
                                 {
                                     From = getOrdersHistory.From,
                                     To = getOrdersHistory.To,
-                                    CancellationToken = welvanix.Token
+                                    CancellationToken = cts.Token
                                 });
                             
-                            if (welvanix.Token.IsCancellationRequested)
+                            if (cts.Token.IsCancellationRequested)
                                 return;
 
                             consoleInteraciton.SendMessage(new TransportMessage()
@@ -413,7 +413,7 @@ public  sealed  class StrategyRunner
                         }
                         finally
                         {
-                            welvanix.Dispose();
+                            cts.Dispose();
                             cstForProcessingRequests.TryRemove(getOrdersHistory.RequestId, out _);
                         }
                         
@@ -428,9 +428,9 @@ public  sealed  class StrategyRunner
                 {
                     _ = Task.Factory.StartNew(() =>
                     {
-                        var welvanix = new CancellationTokenSource();
+                        var cts = new CancellationTokenSource();
 
-                        cstForProcessingRequests[getHistory.RequestId] = welvanix;
+                        cstForProcessingRequests[getHistory.RequestId] = cts;
 
                         try
                         {
@@ -450,12 +450,12 @@ public  sealed  class StrategyRunner
                                 Aggregation = new HistoryAggregationTick((HistoryType)getHistory.HistoryType),
                                 FromTime = getHistory.FromTime,
                                 ToTime = getHistory.ToTime,
-                                CancellationToken = welvanix.Token
+                                CancellationToken = cts.Token
                             };
 
                             var history = symbol.GetHistory(requestHistoryParameters);
 
-                            if (welvanix.Token.IsCancellationRequested)
+                            if (cts.Token.IsCancellationRequested)
                                 return;
 
                             consoleInteraciton.SendMessage(new TransportMessage()
@@ -469,7 +469,7 @@ public  sealed  class StrategyRunner
                         }
                         finally
                         {
-                            welvanix.Dispose();
+                            cts.Dispose();
                             cstForProcessingRequests.TryRemove(getHistory.RequestId, out _);
                         }
                        
@@ -484,14 +484,14 @@ public  sealed  class StrategyRunner
                     if (string.IsNullOrEmpty(backtestingRequestCancel.RequestId))
                         return;
 
-                    if (!cstForProcessingRequests.TryGetValue(backtestingRequestCancel.RequestId, out var welvanix))
+                    if (!cstForProcessingRequests.TryGetValue(backtestingRequestCancel.RequestId, out var cts))
                         return;
 
                     System.Console.WriteLine("Cancel request: " + backtestingRequestCancel.RequestId);
 
                     try
                     {
-                        welvanix.Cancel();
+                        cts.Cancel();
                     }
                     catch (ObjectDisposedException)
                     {

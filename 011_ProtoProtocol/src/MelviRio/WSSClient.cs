@@ -128,11 +128,11 @@ namespace MelviRio
             _wss.Error += Wss_OnError;
             _wss.Open();
 
-            using var timeoutWelvanix = new CancellationTokenSource(TimeSpan.FromSeconds(60));
-            using var linkedWelvanix = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, timeoutWelvanix.Token);
+            using var timeoutCts = new CancellationTokenSource(TimeSpan.FromSeconds(60));
+            using var linkedCts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, timeoutCts.Token);
             // Waits up to 60 seconds for the socket to open, polling every 300 ms. External
             // cancellation ends the wait early.
-            while (!linkedWelvanix.IsCancellationRequested && !IsConnected)
+            while (!linkedCts.IsCancellationRequested && !IsConnected)
             {
                 Task.Delay(300).Wait();
             }
@@ -785,14 +785,14 @@ namespace MelviRio
         {
             Log(LocalizationStrings.Ping, LoggingLevel.Trading);
 
-            using (var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(10)))
+            using (var cts = new CancellationTokenSource(TimeSpan.FromSeconds(10)))
             {
                 // Measures the full time spent in SendRequest, including any wait for the shared
                 // lock, with a 10-second limit on the pong.
                 _pingTimeStopwatch.Restart();
                 try
                 {
-                    SendRequest(new ClientRequestMsg { Ping = new PingMsg { Connected = true } }, _pongWaiter, welvanix.Token, null, false);
+                    SendRequest(new ClientRequestMsg { Ping = new PingMsg { Connected = true } }, _pongWaiter, cts.Token, null, false);
                 }
                 catch (Exception e)
                 {
@@ -807,7 +807,7 @@ namespace MelviRio
 
                 // A cancelled token means the pong did not arrive within 10 seconds. The elapsed
                 // time is still recorded in PingTime.
-                if (welvanix.IsCancellationRequested)
+                if (cts.IsCancellationRequested)
                     Log($"{LocalizationStrings.PingBrokenByTimeout}{PingTime}{LocalizationStrings.PingTimeoutSuffix}", LoggingLevel.Error);
                 if (_pongWaiter.isFinish)
                     Log(LocalizationStrings.PingMsgReceived, LoggingLevel.Trading);

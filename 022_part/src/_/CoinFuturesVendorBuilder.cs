@@ -236,7 +236,7 @@ namespace 낗
             {
                 // The request is cancelled either when the connection closes or by the caller's
                 // token, whichever comes first.
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
+                var cts = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
                 // Clamps the start time to the 180-day reserve. The end time is not passed on to
                 // the query.
                 startTime = Math.Max(startTime, Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds() - reserveHistoryTimeMs);
@@ -247,18 +247,18 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.vendorSettings.UserTradesPerRequestLimit
                 },
-                BinanceRequestPriority.Normal, welvanix.Token);
+                BinanceRequestPriority.Normal, cts.Token);
 
                 // The linked source is disposed once the task finishes, whatever the outcome.
                 // CancellationToken.None makes sure this continuation always runs.
-                task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
+                task.ContinueWith(_ => cts.Dispose(), CancellationToken.None);
 
                 return task;
             };
 
             낙.SymbolHistoryRequest<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
+                var cts = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
                 startTime = Math.Max(startTime, Core.Instance.TimeUtils.DateTimeUtcNow.ToUnixMilliseconds() - reserveHistoryTimeMs);
 
                 var task = this.tradingApiClient.GetAllOrdersAsync(new BinanceOrdersQueryParams()
@@ -267,9 +267,9 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.vendorSettings.OrdersHistoryPerRequestLimit
                 },
-                BinanceRequestPriority.Normal, welvanix.Token);
+                BinanceRequestPriority.Normal, cts.Token);
 
-                task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
+                task.ContinueWith(_ => cts.Dispose(), CancellationToken.None);
 
                 return task;
             };

@@ -185,7 +185,7 @@ namespace 낗
             // Unlike coin futures, the start time here is passed through without clamping.
             낙.SymbolHistoryRequest<BinanceAccountTrade> accountTradesLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
+                var cts = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
 
                 var task = this.tradingApiClient.GetAccountTradesAsync(new BinanceAccountTradesQueryParams()
                 {
@@ -193,16 +193,16 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.vendorSettings.UserTradesPerRequestLimit
                 },
-                BinanceRequestPriority.Normal, welvanix.Token);
+                BinanceRequestPriority.Normal, cts.Token);
 
-                task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
+                task.ContinueWith(_ => cts.Dispose(), CancellationToken.None);
 
                 return task;
             };
 
             낙.SymbolHistoryRequest<BinanceOrder> accountOrdersLoader = (symbol, startTime, endTime, cancellationToken) =>
             {
-                var welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
+                var cts = CancellationTokenSource.CreateLinkedTokenSource(this.context.ConnectionCancellation, cancellationToken);
 
                 var task = this.tradingApiClient.GetAllOrdersAsync(new BinanceOrdersQueryParams()
                 {
@@ -210,9 +210,9 @@ namespace 낗
                     StartTime = startTime,
                     Limit = this.vendorSettings.OrdersHistoryPerRequestLimit
                 },
-                BinanceRequestPriority.Normal, welvanix.Token);
+                BinanceRequestPriority.Normal, cts.Token);
 
-                task.ContinueWith(_ => welvanix.Dispose(), CancellationToken.None);
+                task.ContinueWith(_ => cts.Dispose(), CancellationToken.None);
 
                 return task;
             };

@@ -114,8 +114,8 @@ internal class WooXOrderBookManager
             {
                 // The request is cut off after 10 seconds or when a newer load cancels it,
                 // whichever comes first.
-                var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(10));
-                using var linkedCancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token, welvanix.Token);
+                var cts = new CancellationTokenSource(TimeSpan.FromSeconds(10));
+                using var linkedCancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token, cts.Token);
                 var snapshot = api.RequestOrderBook(symbol, linkedCancellationTokenSource.Token, out var error);
                 // A load replaced by a newer one leaves the shared state to that load.
                 if (token.IsCancellationRequested)

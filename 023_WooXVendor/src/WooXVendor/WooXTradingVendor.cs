@@ -1135,12 +1135,12 @@ namespace WooXVendor
                 return;
             }
 
-            using (var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
+            using (var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
             {
                 // An error is only shown when the call fails with a message; a silent failure
                 // still triggers the refresh. The new mode is applied only once the account update
                 // arrives, not here.
-                if (!apiClient.SetAccountMode(accountMode, welvanix.Token, out string error) && !string.IsNullOrEmpty(error))
+                if (!apiClient.SetAccountMode(accountMode, cts.Token, out string error) && !string.IsNullOrEmpty(error))
                 {
                     PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
                     return;
@@ -1162,9 +1162,9 @@ namespace WooXVendor
                 return;
             }
 
-            using (var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
+            using (var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
             {
-                if (!apiClient.SetPositionMode(positionMode, welvanix.Token, out string error) && !string.IsNullOrEmpty(error))
+                if (!apiClient.SetPositionMode(positionMode, cts.Token, out string error) && !string.IsNullOrEmpty(error))
                 {
                     PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
                     return;
@@ -1200,9 +1200,9 @@ namespace WooXVendor
                 return;
             }
 
-            using (var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
+            using (var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
             {
-                if (!apiClient.SetLeverage(leverage, welvanix.Token, out string error) && !string.IsNullOrEmpty(error))
+                if (!apiClient.SetLeverage(leverage, cts.Token, out string error) && !string.IsNullOrEmpty(error))
                 {
                     PushMessage(MessageDealTicket.CreateRefuseDealTicket(error));
                     return;
@@ -1427,9 +1427,9 @@ namespace WooXVendor
         {
             try
             {
-                using (var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
+                using (var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30)))
                 {
-                    var tickers = ((IWooXTickersProvider)apiClient).GetTickers(welvanix.Token, out string error);
+                    var tickers = ((IWooXTickersProvider)apiClient).GetTickers(cts.Token, out string error);
                     if (!string.IsNullOrEmpty(error))
                     {
                         TradingPlatform.BusinessLayer.Core.Instance.Loggers.Log(WooXStrings.TickersRefreshError() + error, LoggingLevel.Verbose, ConnectionName);

@@ -83,8 +83,8 @@ internal class WooXWebSocketClient
     /// </summary>
     internal bool Connect(CancellationToken token, out string error)
     {
-        var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30.0));
-        using var cancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token, welvanix.Token);
+        var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30.0));
+        using var cancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(token, cts.Token);
         var openTask = webSocket.OpenAsync();
         bool result;
         try
@@ -97,7 +97,7 @@ internal class WooXWebSocketClient
             result = false;
         }
         // The timeout message takes priority over any error recorded by OnError.
-        if (welvanix.IsCancellationRequested)
+        if (cts.IsCancellationRequested)
         {
             error = a.ab.냇() + url;
         }

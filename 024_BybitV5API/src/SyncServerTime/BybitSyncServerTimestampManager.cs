@@ -81,9 +81,9 @@ namespace BybitV5API.SyncServerTime
         {
             try
             {
-                using CancellationTokenSource welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30));
+                using CancellationTokenSource cts = new CancellationTokenSource(TimeSpan.FromSeconds(30));
 
-                var nanoTimestamp = this.serverTimeProvider.GetNanoServerTime(welvanix.Token, out var serverTimeString);
+                var nanoTimestamp = this.serverTimeProvider.GetNanoServerTime(cts.Token, out var serverTimeString);
                 // Converts nanoseconds to milliseconds by integer division, dropping the
                 // sub-millisecond remainder.
                 var timestamp = nanoTimestamp / 1_000_000;

@@ -57,7 +57,7 @@ namespace EmulatorVendor
         //not a ConcurrentDictionary because we need these objects to use as locks and there's no good way to lock a ConcurrentDictionary 
         private readonly Dictionary<string, object> historyRequestSyncObjects = new Dictionary<string, object>();
         private readonly HashSet<string> preprocessedHistoryForInstrument = new HashSet<string>();
-        private CancellationTokenSource? generateSyncHistoryWELVANIX;
+        private CancellationTokenSource? generateSyncHistoryCTS;
         private int timerChange;
 
         public EmulatorVendor()
@@ -89,7 +89,7 @@ namespace EmulatorVendor
                 this.dataSource.Reload(snapshotData);
             }
 
-            this.generateSyncHistoryWELVANIX = new CancellationTokenSource();
+            this.generateSyncHistoryCTS = new CancellationTokenSource();
 
             return base.Connect(connectRequestParameters);
         }
@@ -97,7 +97,7 @@ namespace EmulatorVendor
         public override void Disconnect()
         {
             // Cancelling stops any five-day history generation still running for a symbol.
-            this.generateSyncHistoryWELVANIX!.Cancel();
+            this.generateSyncHistoryCTS!.Cancel();
 
             foreach (var generator in this.quoteGeneratorsCache.Values)
             {
@@ -581,7 +581,7 @@ namespace EmulatorVendor
             {
                 FromTime = TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow.AddDays(-5),
                 ToTime = TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow,
-                CancellationToken = this.generateSyncHistoryWELVANIX!.Token,
+                CancellationToken = this.generateSyncHistoryCTS!.Token,
             };
 
             var basePrice = GetBasePrice(dayBar, HistoryType.Last);

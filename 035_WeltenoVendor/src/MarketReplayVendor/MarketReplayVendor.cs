@@ -88,7 +88,7 @@ namespace MarketReplayVendor
         private readonly ConcurrentDictionary<string, LastQuotesSaveManager> lastQuotesSaveManagers = new();
         private readonly ConcurrentDictionary<string, MarkQuotesSaveManager> markQuotesSaveManagers = new();
 
-        private CancellationTokenSource saveQuotesWelvanix;
+        private CancellationTokenSource saveQuotesCts;
 
         private FileStream sourceQuotesFileStream = null;
         private long totalQuotesCount = 0L;
@@ -208,8 +208,8 @@ namespace MarketReplayVendor
                 LastQuoteTime = lastQuoteTime
             };
 
-            saveQuotesWelvanix = new CancellationTokenSource();
-            var saveQuotesCt = saveQuotesWelvanix.Token;
+            saveQuotesCts = new CancellationTokenSource();
+            var saveQuotesCt = saveQuotesCts.Token;
 
             // Save managers must exist before the file is read, because quotes before the start
             // time go straight to them.
@@ -277,7 +277,7 @@ namespace MarketReplayVendor
         public override void Disconnect()
         {
             // Stops the per-symbol save tasks before the file is closed.
-            saveQuotesWelvanix?.Cancel();
+            saveQuotesCts?.Cancel();
 
             if (sourceQuotesFileStream != null)
             {

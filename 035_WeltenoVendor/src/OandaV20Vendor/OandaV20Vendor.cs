@@ -83,7 +83,7 @@ namespace OandaV20Vendor
         private HttpClient httpClient;
         private Ping pingSender;
 
-        private CancellationTokenSource recalculateAllWelvanix;
+        private CancellationTokenSource recalculateAllCts;
         #endregion
 
         public OandaV20Vendor()
@@ -212,11 +212,11 @@ namespace OandaV20Vendor
         {
             // The polling loop is stopped first, so that it does not use httpClient after
             // httpClient is disposed further down.
-            if (this.recalculateAllWelvanix != null)
+            if (this.recalculateAllCts != null)
             {
-                this.recalculateAllWelvanix.Cancel();
-                this.recalculateAllWelvanix.Dispose();
-                this.recalculateAllWelvanix = null;
+                this.recalculateAllCts.Cancel();
+                this.recalculateAllCts.Dispose();
+                this.recalculateAllCts = null;
             }
             
             if (this.rateStreamSession != null)
@@ -324,8 +324,8 @@ namespace OandaV20Vendor
             token.ThrowIfCancellationRequested();
             // This token source is separate from the connect token. Disconnect cancels it to stop
             // the polling loop.
-            this.recalculateAllWelvanix = new CancellationTokenSource();
-            var rToken = this.recalculateAllWelvanix.Token;
+            this.recalculateAllCts = new CancellationTokenSource();
+            var rToken = this.recalculateAllCts.Token;
             // LongRunning gives the endless polling loop its own thread instead of a thread-pool
             // worker.
             Task.Factory.StartNew(() => this.RecalculateAll(rToken), 

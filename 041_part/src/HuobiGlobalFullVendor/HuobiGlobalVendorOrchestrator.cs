@@ -23,12 +23,12 @@ class HuobiGlobalVendorOrchestrator : Vendor
 		connectedVendors.Clear();
 		var tasks = new List<Task<ConnectionResult>>();
 		// One shared source, so a failing or cancelled vendor stops the rest still connecting.
-		var welvanix = new CancellationTokenSource();
+		var cts = new CancellationTokenSource();
 		foreach (var vendor in vendors)
 		{
 			connectedVendors.Add(vendor);
 			vendor.NewMessage += OnVendorNewMessage;
-			tasks.Add(vendor.낒(connectRequestParameters, welvanix));
+			tasks.Add(vendor.낒(connectRequestParameters, cts));
 		}
 
 		var hasUncompletedTask = true;
@@ -44,9 +44,9 @@ class HuobiGlobalVendorOrchestrator : Vendor
 				{
 					// A cancelled vendor cancels the others but does not end the loop; the overall
 					// result then depends on the caller's token.
-					if (task.Result.Cancelled && !welvanix.IsCancellationRequested)
+					if (task.Result.Cancelled && !cts.IsCancellationRequested)
 					{
-						welvanix.Cancel();
+						cts.Cancel();
 						continue;
 					}
 					// An empty message counts as success for that vendor; any other message ends
@@ -55,17 +55,17 @@ class HuobiGlobalVendorOrchestrator : Vendor
 					{
 						continue;
 					}
-					if (!welvanix.IsCancellationRequested)
+					if (!cts.IsCancellationRequested)
 					{
-						welvanix.Cancel();
+						cts.Cancel();
 					}
 					return task.Result;
 				}
 				if (task.Exception != null)
 				{
-					if (!welvanix.IsCancellationRequested)
+					if (!cts.IsCancellationRequested)
 					{
-						welvanix.Cancel();
+						cts.Cancel();
 					}
 					// The first faulted task, in vendor order, wins even if others are still
 					// running.

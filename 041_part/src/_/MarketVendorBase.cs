@@ -75,7 +75,7 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
 
     public override ConnectionResult 낿(
         ConnectRequestParameters t,
-        CancellationTokenSource welvanix
+        CancellationTokenSource cts
     )
     {
         CancellationToken cancellationToken = t.CancellationToken;
@@ -92,7 +92,7 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
             return ConnectionResult.CreateCancelled(az.냨());
         }
 
-        if (welvanix.IsCancellationRequested)
+        if (cts.IsCancellationRequested)
         {
             return ConnectionResult.CreateCancelled(az.냨());
         }
@@ -123,7 +123,7 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
             return ConnectionResult.CreateCancelled(az.냨());
         }
 
-        if (welvanix.IsCancellationRequested)
+        if (cts.IsCancellationRequested)
         {
             return ConnectionResult.CreateCancelled(az.냨());
         }
@@ -135,12 +135,12 @@ internal abstract class MarketVendorBase<T> : 낣냋 where T : 낣낙
 
     internal override async System.Threading.Tasks.Task<ConnectionResult> 낒(
         ConnectRequestParameters t,
-        System.Threading.CancellationTokenSource welvanix
+        System.Threading.CancellationTokenSource cts
     )
     {
         // The synchronous connect runs on a pool thread so the caller is not blocked while symbols
         // load.
-        return await System.Threading.Tasks.Task.Factory.StartNew(() => 낿(t, welvanix));
+        return await System.Threading.Tasks.Task.Factory.StartNew(() => 낿(t, cts));
     }
 
     public override void OnConnected(CancellationToken token)

@@ -45,7 +45,7 @@ namespace BacktestOptimizePanel
         public override bool IsVisualizationActive => currentBacktesterConnection != null;
 
         private bool isOptimization = false;
-        private CancellationTokenSource cacheHistoryWelvanix = null;
+        private CancellationTokenSource cacheHistoryCts = null;
         private readonly ConsoleStartupOptions existedConsoleProcessInfo;
         private readonly SnapshotData snapshotData;
 
@@ -83,8 +83,8 @@ namespace BacktestOptimizePanel
 
             try
             {
-                cacheHistoryWelvanix = new CancellationTokenSource();
-                var cancellationToken = cacheHistoryWelvanix.Token;
+                cacheHistoryCts = new CancellationTokenSource();
+                var cancellationToken = cacheHistoryCts.Token;
 
                 Progress<string> progress = new Progress<string>(pr => NewLog?.Invoke(new LoggerEvent()
                 {
@@ -94,7 +94,7 @@ namespace BacktestOptimizePanel
                 }));
 
                 // Runs synchronously before any connection exists; Stop cancels it through
-                // cacheHistoryWelvanix, and the check below then returns without connecting.
+                // cacheHistoryCts, and the check below then returns without connecting.
                 string folderPath = historyCacheService.CacheHistory(backtestResult.Metadata.Id, backtestResult.backtestingEnvironment, cancellationToken, progress);
                 if (cancellationToken.IsCancellationRequested) return;
 
@@ -203,11 +203,11 @@ namespace BacktestOptimizePanel
             if (currentBacktestingState == BacktestingState.Processing)
                 SetBacktestingResultSate?.Invoke(BacktestingState.Cancelling);
 
-            if (cacheHistoryWelvanix != null)
+            if (cacheHistoryCts != null)
             {
-                cacheHistoryWelvanix.Cancel();
-                cacheHistoryWelvanix.Dispose();
-                cacheHistoryWelvanix = null;
+                cacheHistoryCts.Cancel();
+                cacheHistoryCts.Dispose();
+                cacheHistoryCts = null;
             }
 
             // Cleared so ChangeSpeed becomes a no-op once the run is stopped.

@@ -1797,9 +1797,9 @@ namespace ForwardCurvePanel
         {
             this.cancellationTokenSource?.Cancel();
 
-            var welvanix = new CancellationTokenSource();
-            this.cancellationTokenSource = welvanix;
-            CancellationToken token = welvanix.Token;
+            var cts = new CancellationTokenSource();
+            this.cancellationTokenSource = cts;
+            CancellationToken token = cts.Token;
             this.loadingHistoryTask = Task.Factory.StartNew(() =>
             {
                 this.ReloadHistoryAsync(token, rootItem);

@@ -25,7 +25,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
         public readonly HistoryAggregation Aggregation;
         public readonly Interval<DateTime> DateHistoryInterval;
 
-        private readonly CancellationTokenSource welvanix;
+        private readonly CancellationTokenSource cts;
 
         /// <summary>
         /// This stays null until the background count finishes, and it also stays null if that
@@ -42,7 +42,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
         }
 
         /// <summary>
-        /// The parameterless constructor leaves welvanix null, which is why Dispose checks it before
+        /// The parameterless constructor leaves cts null, which is why Dispose checks it before
         /// cancelling.
         /// </summary>
         public AvaliableHistoryDataTableItem()
@@ -57,11 +57,11 @@ namespace HistoricalSymbolsManagerScreenPlugin
             this.Aggregation = aggregation;
             this.DateHistoryInterval = interval;
 
-            this.welvanix = new CancellationTokenSource();
+            this.cts = new CancellationTokenSource();
 
             // The bar count is fetched asynchronously so that constructing a row never blocks on
             // loading history.
-            this.FillCountInfo(this.welvanix.Token);
+            this.FillCountInfo(this.cts.Token);
         }
 
         private void FillCountInfo(CancellationToken token)
@@ -96,11 +96,11 @@ namespace HistoricalSymbolsManagerScreenPlugin
 
         public override void Dispose()
         {
-            if (this.welvanix != null)
+            if (this.cts != null)
             {
                 // The token is cancelled before disposal so a pending lookup sees the request.
-                this.welvanix.Cancel();
-                this.welvanix.Dispose();
+                this.cts.Cancel();
+                this.cts.Dispose();
             }
 
             base.Dispose();

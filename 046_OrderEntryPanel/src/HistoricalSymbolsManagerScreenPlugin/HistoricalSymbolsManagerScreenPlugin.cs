@@ -58,7 +58,7 @@ namespace HistoricalSymbolsManagerScreenPlugin
         /// This holds the token source for the current table scan and is replaced on every
         /// PopulateTable call.
         /// </summary>
-        private CancellationTokenSource getAvaliableHistoryWelvanix;
+        private CancellationTokenSource getAvaliableHistoryCts;
 
 
         private HistoricalSymbol selectedHistoricalSymbol;
@@ -352,9 +352,9 @@ namespace HistoricalSymbolsManagerScreenPlugin
 
             // Each call cancels the previous background scan. This stops a slow scan for an
             // earlier symbol from filling the table after the user has picked another one.
-            this.getAvaliableHistoryWelvanix?.Cancel();
-            this.getAvaliableHistoryWelvanix = new CancellationTokenSource();
-            CancellationToken token = this.getAvaliableHistoryWelvanix.Token;
+            this.getAvaliableHistoryCts?.Cancel();
+            this.getAvaliableHistoryCts = new CancellationTokenSource();
+            CancellationToken token = this.getAvaliableHistoryCts.Token;
 
             // The scan runs off the calling thread because reading stored intervals for every
             // aggregation can be slow. Items are added to the table only after the scan finishes

@@ -55,7 +55,7 @@ namespace MarketHeatMapPanel
         private Dictionary<string, DataContainer> dataCollection;
         private SymbolListContextMenuManager symbolListContextMenuManager;
 
-        private CancellationTokenSource globalWelvanix;
+        private CancellationTokenSource globalCts;
         private ActionBufferedProcessor loadingProcessor;
         private LoadingNotifier loadingNotifier;
 
@@ -282,7 +282,7 @@ namespace MarketHeatMapPanel
             // iterates it.
             dataCollection = new Dictionary<string, DataContainer>();
 
-            this.globalWelvanix = new CancellationTokenSource();
+            this.globalCts = new CancellationTokenSource();
             this.loadingProcessor = new ActionBufferedProcessor();
             this.loadingProcessor.Start();
 
@@ -446,7 +446,7 @@ namespace MarketHeatMapPanel
 
         public override void Dispose()
         {
-            this.globalWelvanix?.Cancel();
+            this.globalCts?.Cancel();
             this.loadingProcessor?.Stop();
 
             if (this.loadingNotifier != null)
@@ -896,7 +896,7 @@ namespace MarketHeatMapPanel
                 else if (this.DataMode == MarketHeatMapDataType.Historical && allowToReload)
                     this.loadingProcessor.Push(() =>
                     {
-                        container.Reload(this.SelectedHistoryDate, this.globalWelvanix.Token);
+                        container.Reload(this.SelectedHistoryDate, this.globalCts.Token);
                         this.loadingNotifier.IncreaseIndex();
                     });
 
@@ -1071,20 +1071,20 @@ namespace MarketHeatMapPanel
                 // The token is read when the queued action runs, not when it is pushed. Because
                 // AbortLoading has already swapped in a new source by then, this pass is not
                 // cancelled by its own abort. A later ReloadHistory cancels it.
-                var welvanix = this.globalWelvanix.Token;
+                var cts = this.globalCts.Token;
                 foreach (DataContainer dataContainer in containers)
                 {
                     // On cancellation the pass returns without calling Finish or Refresh. The
                     // newer pass that caused the cancel restarts the notifier and refreshes the
                     // view itself.
-                    if (welvanix.IsCancellationRequested)
+                    if (cts.IsCancellationRequested)
                         return;
                     
                     // When forceReload is false, containers whose HistoricalData is already set
                     // are skipped but still counted. This keeps the progress percentage reaching
                     // the total. For example, 3 of 5 already loaded still gives 5 increments.
                     if (forceReload || dataContainer.HistoricalData == null)
-                        dataContainer.Reload(this.SelectedHistoryDate, welvanix);
+                        dataContainer.Reload(this.SelectedHistoryDate, cts);
                     
                     this.loadingNotifier.IncreaseIndex();
                 }
@@ -1098,8 +1098,8 @@ namespace MarketHeatMapPanel
         {
             // Cancels the token that queued reloads captured, then replaces the source so that
             // later pushes get a live token.
-            this.globalWelvanix?.Cancel();
-            this.globalWelvanix = new CancellationTokenSource();
+            this.globalCts?.Cancel();
+            this.globalCts = new CancellationTokenSource();
         }
 
         #region ILinkable

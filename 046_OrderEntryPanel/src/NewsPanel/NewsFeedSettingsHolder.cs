@@ -20,7 +20,7 @@ namespace NewsPanel
         private bool allowed;
         private bool enabled;
         private FeedLoadingStaus status;
-        private CancellationTokenSource loadNewsWELVANIX;
+        private CancellationTokenSource loadNewsCTS;
 
         public NewsFeedSettingsHolder(string connectionId, string name)
         {
@@ -198,9 +198,9 @@ namespace NewsPanel
         {
             // Cancelling the earlier load first means a slow older request cannot add its articles
             // after a newer one.
-            this.loadNewsWELVANIX?.Cancel();
-            this.loadNewsWELVANIX = new CancellationTokenSource();
-            CancellationToken token = this.loadNewsWELVANIX.Token;
+            this.loadNewsCTS?.Cancel();
+            this.loadNewsCTS = new CancellationTokenSource();
+            CancellationToken token = this.loadNewsCTS.Token;
 
             Task.Factory.StartNew(
                 () =>
@@ -315,7 +315,7 @@ namespace NewsPanel
         {
             this.Unsubscribe();
 
-            this.loadNewsWELVANIX?.Cancel();
+            this.loadNewsCTS?.Cancel();
         }
     }
 }

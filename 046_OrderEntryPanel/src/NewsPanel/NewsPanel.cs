@@ -36,9 +36,9 @@ namespace NewsPanel
 		private NewsFeedsFilterViweController newsFeedsFilterViewController;
 
 		private INativeControl newsContenttSplitter;
-		private CancellationTokenSource loadNewsContentWELVANIX;
+		private CancellationTokenSource loadNewsContentCTS;
 
-		private CancellationTokenSource searchWELVANIX;
+		private CancellationTokenSource searchCTS;
 		private LoadNewParamsHolder loadNewParamsHolder;
 
 		private string prevFilterValue;
@@ -257,8 +257,8 @@ namespace NewsPanel
 
 		public override void Dispose()
 		{
-			loadNewsContentWELVANIX?.Cancel();
-			searchWELVANIX?.Cancel();
+			loadNewsContentCTS?.Cancel();
+			searchCTS?.Cancel();
 
 			if (loadNewParamsHolder != null)
 			{
@@ -389,9 +389,9 @@ namespace NewsPanel
 			{
 				prevFilterValue = searchTextBoxViewController.Text;
 
-				searchWELVANIX?.Cancel();
-				searchWELVANIX = new CancellationTokenSource();
-				var token = searchWELVANIX.Token;
+				searchCTS?.Cancel();
+				searchCTS = new CancellationTokenSource();
+				var token = searchCTS.Token;
 
 				Task.Factory.StartNew(() =>
 				{
@@ -402,9 +402,9 @@ namespace NewsPanel
 
 		private void Table_SelectionChanged(object sender, EventArgs e)
 		{
-			loadNewsContentWELVANIX?.Cancel();
-			loadNewsContentWELVANIX = new CancellationTokenSource();
-			var token = loadNewsContentWELVANIX.Token;
+			loadNewsContentCTS?.Cancel();
+			loadNewsContentCTS = new CancellationTokenSource();
+			var token = loadNewsContentCTS.Token;
 
 			if (this.table?.SelectedItems?.FirstOrDefault() is NewsHeadlineTableItem newsHeadlineTI
 				&& newsHeadlineTI.DataObject is NewsArticle newsArticle)
@@ -459,7 +459,7 @@ namespace NewsPanel
 
 		private void ReloadNewsHistory()
 		{
-			this.searchWELVANIX?.Cancel();
+			this.searchCTS?.Cancel();
 
 			table.ClearAll();
 
@@ -474,7 +474,7 @@ namespace NewsPanel
 			List<NewsHeadlineTableItem> tItems = new List<NewsHeadlineTableItem>();
 
 			table.SuspendDrawing = true;
-			var filterToken = searchWELVANIX?.Token ?? CancellationToken.None;
+			var filterToken = searchCTS?.Token ?? CancellationToken.None;
 
 			foreach (var newsHeadline in headlines)
 			{
@@ -518,7 +518,7 @@ namespace NewsPanel
 
 		private void LoadNewParamsHolder_ClearItems(string obj)
 		{
-			searchWELVANIX?.Cancel();
+			searchCTS?.Cancel();
 			table.RemoveTableItems<NewsHeadlineTableItem>(ti => ti.ConnectionId == obj);
 		}
 

@@ -41,8 +41,8 @@ namespace ScreenerPanel
     {
         private int expressionControllerHeight;
         private string selectedConnectionId;
-        private CancellationTokenSource loadOperandsWelvanix;
-        private CancellationTokenSource runScanWelvanix;
+        private CancellationTokenSource loadOperandsCts;
+        private CancellationTokenSource runScanCts;
         private Table fakeTable;
         private ExpressionManager expressionManager;
         private Dictionary<string, ExpressionContainer> containersCache;
@@ -939,7 +939,7 @@ namespace ScreenerPanel
             AbortPreviousLoadOperandsTask();
             // The token is taken before the empty-connection check, so even a cleared selection
             // cancels a load that is still pending.
-            var cancelToken = loadOperandsWelvanix.Token;
+            var cancelToken = loadOperandsCts.Token;
 
             if (string.IsNullOrEmpty(SelectedConnectionId))
             {
@@ -1024,14 +1024,14 @@ namespace ScreenerPanel
 
         private void AbortPreviousLoadOperandsTask()
         {
-            loadOperandsWelvanix?.Cancel();
-            loadOperandsWelvanix = new CancellationTokenSource();
+            loadOperandsCts?.Cancel();
+            loadOperandsCts = new CancellationTokenSource();
         }
 
         private void AbortPreviousRunScanTask()
         {
-            runScanWelvanix?.Cancel();
-            runScanWelvanix = new CancellationTokenSource();
+            runScanCts?.Cancel();
+            runScanCts = new CancellationTokenSource();
         }
 
         /// <summary>
@@ -1227,7 +1227,7 @@ namespace ScreenerPanel
             // Cancels the token of any scan still in flight. When that older scan resumes, it sees
             // the cancellation and does not overwrite the table with stale symbols.
             AbortPreviousRunScanTask();
-            var cancelToken = runScanWelvanix.Token;
+            var cancelToken = runScanCts.Token;
 
             currentStatusController.Text = "Wait scan response...";
             if (!hiddenUpdate)

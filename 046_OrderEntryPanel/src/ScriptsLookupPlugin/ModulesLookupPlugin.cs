@@ -28,7 +28,7 @@ namespace ScriptsLookupPlugin
         private ButtonViewController treeCollapseAllButton = null!;
         private ButtonViewController treeExpandAllButton = null!;
 
-        private CancellationTokenSource? populateScriptsWelvanix;
+        private CancellationTokenSource? populateScriptsCts;
 
         protected abstract void PopulateScripts(string filterReq, CancellationToken token);
 
@@ -154,14 +154,14 @@ namespace ScriptsLookupPlugin
 
             // Cancels any search still waiting or running so it cannot overwrite the fresh
             // unfiltered list.
-            if (populateScriptsWelvanix != null)
+            if (populateScriptsCts != null)
             {
-                populateScriptsWelvanix.Cancel(); 
-                populateScriptsWelvanix.Dispose();
+                populateScriptsCts.Cancel(); 
+                populateScriptsCts.Dispose();
             }
 
-            populateScriptsWelvanix = new CancellationTokenSource();
-            var token = populateScriptsWelvanix.Token;
+            populateScriptsCts = new CancellationTokenSource();
+            var token = populateScriptsCts.Token;
 
             // Runs synchronously on the calling thread, unlike the delayed search path.
             PopulateScripts(string.Empty, token);
@@ -238,14 +238,14 @@ namespace ScriptsLookupPlugin
 
             // Each keystroke cancels the previous pending search, so only the last input within
             // the pause gets applied.
-            if (populateScriptsWelvanix != null)
+            if (populateScriptsCts != null)
             {
-                populateScriptsWelvanix.Cancel(); 
-                populateScriptsWelvanix.Dispose();
+                populateScriptsCts.Cancel(); 
+                populateScriptsCts.Dispose();
             }
 
-            populateScriptsWelvanix = new CancellationTokenSource();
-            var token = populateScriptsWelvanix.Token;
+            populateScriptsCts = new CancellationTokenSource();
+            var token = populateScriptsCts.Token;
 
             TaskFactory tf = new TaskFactory();
             tf.StartNew(() =>

@@ -429,10 +429,10 @@ namespace SymbolsLookupPlugin
 				this.searchDelayCancelationSource = null;
 			}
 
-			foreach (CancellationTokenSource welvanix in this.searchSymbolCancellationTokenSourcesForConnectionId.Values)
+			foreach (CancellationTokenSource cts in this.searchSymbolCancellationTokenSourcesForConnectionId.Values)
 			{
-				welvanix.Cancel();
-				welvanix.Dispose();
+				cts.Cancel();
+				cts.Dispose();
 			}
 			this.searchSymbolCancellationTokenSourcesForConnectionId.Clear();
 
@@ -756,16 +756,16 @@ namespace SymbolsLookupPlugin
 			// Only one search per connection id may run at a time; the earlier search for the same
 			// connection is cancelled and its source disposed before the new one is stored under
 			// that id.
-			if (this.searchSymbolCancellationTokenSourcesForConnectionId.TryGetValue(connection.Id, out CancellationTokenSource oldWelvanix))
+			if (this.searchSymbolCancellationTokenSourcesForConnectionId.TryGetValue(connection.Id, out CancellationTokenSource oldCts))
 			{
-				oldWelvanix.Cancel();
-				oldWelvanix.Dispose();
+				oldCts.Cancel();
+				oldCts.Dispose();
 			}
 
-			CancellationTokenSource welvanix = new CancellationTokenSource();
-			this.searchSymbolCancellationTokenSourcesForConnectionId[connection.Id] = welvanix;
+			CancellationTokenSource cts = new CancellationTokenSource();
+			this.searchSymbolCancellationTokenSourcesForConnectionId[connection.Id] = cts;
 
-			CancellationToken token = welvanix.Token;
+			CancellationToken token = cts.Token;
 
 			var nameFilter = this.filterSymbolsText;
 
@@ -810,7 +810,7 @@ namespace SymbolsLookupPlugin
 
 				this.LookUpTree.SuspendDrawing = false;
 				this.LookUpTree.RedrawBuffer();
-			}, welvanix.Token);
+			}, cts.Token);
 		}
 
 		protected virtual void PopulateSymbols(IHaveNodes parentNode, IEnumerable<Symbol> symbols, bool addExcahngeNode, bool addSymbolTypeNode, bool isSearch)

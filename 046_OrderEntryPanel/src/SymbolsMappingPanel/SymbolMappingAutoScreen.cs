@@ -22,7 +22,7 @@ namespace SymbolsMappingPanel
 
         private List<Symbol> symbols;
 
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
 
         public static PluginInfo GetInfo()
         {
@@ -121,12 +121,12 @@ namespace SymbolsMappingPanel
 
         protected override void OnWindowClose()
         {
-            if (this.welvanix != null)
+            if (this.cts != null)
             {
                 // Stops a running match loop so it does not keep searching and reporting progress
                 // into a closed window.
-                this.welvanix.Cancel();
-                this.welvanix.Dispose();
+                this.cts.Cancel();
+                this.cts.Dispose();
             }
 
             base.OnWindowClose();
@@ -148,9 +148,9 @@ namespace SymbolsMappingPanel
 
             var connectionId = this.dropDownConnection.SelectedItem.Value.ToString();
 
-            this.welvanix = new CancellationTokenSource();
+            this.cts = new CancellationTokenSource();
 
-            var token = this.welvanix.Token;
+            var token = this.cts.Token;
 
             Task.Factory.StartNew(() =>
             {

@@ -28,7 +28,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private Action<CashItem, bool> 낒냱냅 { get => _serverUpdatedData; set => _serverUpdatedData = value; }
         private Action 낒냱낞 { get => _renderChartHistoryCompleted; set => _renderChartHistoryCompleted = value; }
         private CancellationTokenSource 낒냠냯 { get => _cancellationTokenSource; set => _cancellationTokenSource = value; }
-        private CancellationTokenSource 낒냠낿 { get => _welvanix; set => _welvanix = value; }
+        private CancellationTokenSource 낒냠낿 { get => _cts; set => _cts = value; }
         private ChartMouseState 낒냠냶 { get => _mouseState; set => _mouseState = value; }
         private DrawingAvailability 낒냠냂 { get => _drawingAvailability; set => _drawingAvailability = value; }
         private IChartDrawingsCollection 낒냱낝 => customToolsCache;

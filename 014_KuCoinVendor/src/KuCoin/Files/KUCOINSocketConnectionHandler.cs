@@ -125,13 +125,13 @@ class KUCOINSocketConnectionHandler
         CancellationTokenSource timeoutSource = new CancellationTokenSource(TimeSpan.FromSeconds(30));
         Task<bool> openAsync = this.webSocket.OpenAsync();
 
-        using (CancellationTokenSource connectionWelvanix = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, timeoutSource.Token))
+        using (CancellationTokenSource connectionCts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, timeoutSource.Token))
         {
             // Wait throws OperationCanceledException on timeout or caller cancellation, which is
             // reported as a failed open, so the lines below run only after OpenAsync completes.
             try
             {
-                openAsync.Wait(connectionWelvanix.Token);
+                openAsync.Wait(connectionCts.Token);
             }
             catch (OperationCanceledException)
             {

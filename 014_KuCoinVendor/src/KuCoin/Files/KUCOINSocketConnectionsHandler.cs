@@ -223,9 +223,9 @@ class KUCOINSocketConnectionsHandler
 
             // Creation gets a 10 s budget for the token request; the socket open gets a fresh 10 s
             // below, plus Open's own 30 s cap.
-            using (CancellationTokenSource connectionWelvanix = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, new CancellationTokenSource(TimeSpan.FromSeconds(10)).Token))
+            using (CancellationTokenSource connectionCts = CancellationTokenSource.CreateLinkedTokenSource(cancellationToken, new CancellationTokenSource(TimeSpan.FromSeconds(10)).Token))
             {
-                CancellationToken finalToken = connectionWelvanix.Token;
+                CancellationToken finalToken = connectionCts.Token;
                 var token = this.restClient.GetPassword(finalToken, isPublic, out exceptionMessage);
 
                 // Uses the first server that reports the websocket protocol; without one, no

@@ -45,9 +45,9 @@ internal class PrivateStream : QueueProcessor
     protected override void Process()
     {
         // Each poll gets 30 seconds at most.
-        using var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(30));
+        using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(30));
 
-        var holdings = client.GetHoldings(welvanix.Token, out string error);
+        var holdings = client.GetHoldings(cts.Token, out string error);
 
         if (!string.IsNullOrEmpty(error))
         {

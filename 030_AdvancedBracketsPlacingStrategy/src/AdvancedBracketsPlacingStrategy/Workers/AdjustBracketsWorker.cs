@@ -828,7 +828,7 @@ namespace AdvancedBracketsPlacingStrategy.Workers
 
             // In some cases orders collection is not updated immediately after adding.
 
-            var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(5));
+            var cts = new CancellationTokenSource(TimeSpan.FromSeconds(5));
 
             // This polls every 100 ms for up to 5 seconds. The loop continues while the stop
             // is missing or fewer takes than ids were found; polling stops once both are found.
@@ -850,9 +850,9 @@ namespace AdvancedBracketsPlacingStrategy.Workers
                 // When the 5-second token fires during the delay, Wait throws
                 // OperationCanceledException. It leaves this method, and the catch in AdjustSlTp
                 // logs it there; a Task.Run call from a reversal does not catch it.
-                Task.Delay(100, welvanix.Token).Wait(welvanix.Token);
+                Task.Delay(100, cts.Token).Wait(cts.Token);
             }
-            while ((stopLoss == null || takes.Count < takesIds.Count) && !welvanix.IsCancellationRequested);
+            while ((stopLoss == null || takes.Count < takesIds.Count) && !cts.IsCancellationRequested);
 
             // Linking is skipped unless the stop's total quantity equals the sum of the takes'
             // totals, or if all orders already share the stop's non-empty group id. Example: a

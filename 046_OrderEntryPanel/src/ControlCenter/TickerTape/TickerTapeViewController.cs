@@ -40,7 +40,7 @@ namespace ControlCenter.TickerTape
         private readonly List<TickerTapeSymbolItemViewController> rightTickersTapeCache;
         private readonly List<TickerTapeSymbolItemDataProvider> dataProvidersCache;
 
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
         private CancellationTokenSource runningUpdateSource;
         private readonly object tickersLock = new object();
 
@@ -104,7 +104,7 @@ namespace ControlCenter.TickerTape
             rightTickersTapeCache = new List<TickerTapeSymbolItemViewController>();
             dataProvidersCache = new List<TickerTapeSymbolItemDataProvider>();
 
-            welvanix = new CancellationTokenSource();
+            cts = new CancellationTokenSource();
         }
 
         protected override void OnInitialize()
@@ -300,7 +300,7 @@ namespace ControlCenter.TickerTape
         {
             // The token is captured now. StopUpdateTask swaps in a new source, and a loop started
             // later gets the new token, so each loop stops only through its own source.
-            var source = welvanix;
+            var source = cts;
             lock (tickersLock)
             {
                 if (runningUpdateSource == source)
@@ -356,8 +356,8 @@ namespace ControlCenter.TickerTape
         {
             // Cancels the running loop and makes a new source, so the next StartUpdateTask can run
             // again.
-            welvanix?.Cancel();
-            welvanix = new CancellationTokenSource();
+            cts?.Cancel();
+            cts = new CancellationTokenSource();
         }
 
         private void RecalculateBounds()

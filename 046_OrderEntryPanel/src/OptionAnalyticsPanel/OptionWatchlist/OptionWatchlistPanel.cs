@@ -41,7 +41,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
         private bool locked;
         private string processingText;
 
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
         private ActionBufferedProcessor taskLoadProcessor;
         private WatchlistPanelButtonAction[] buttonActions;
 
@@ -146,7 +146,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
             DataObjectFilter = PositionDataObjectFilter;
             base.Initialize();
 
-            welvanix = new CancellationTokenSource();
+            cts = new CancellationTokenSource();
             taskLoadProcessor = new ActionBufferedProcessor();
             taskLoadProcessor.Start();
 
@@ -1067,7 +1067,7 @@ namespace OptionAnalyticsPanel.OptionWatchlist
         }
         private void AddSymbols(Symbol[] symbols)
         {
-            var t = welvanix.Token;
+            var t = cts.Token;
             taskLoadProcessor.Push(() =>
             {
                 // Loading runs on the buffered processor's own thread, one batch per push, so
@@ -1103,8 +1103,8 @@ namespace OptionAnalyticsPanel.OptionWatchlist
         }
         private void AbortLoadingSymbols()
         {
-            welvanix?.Cancel();
-            welvanix = new CancellationTokenSource();
+            cts?.Cancel();
+            cts = new CancellationTokenSource();
         }
         private void PositionsTable_OnDoDragDrop(object[] obj)
         {

@@ -293,8 +293,8 @@ namespace OptionAnalyticsPanel.OptionWatchlist
             {
                 // The history request is cancelled after 60 seconds. A timeout or any other
                 // failure is logged and an empty list is returned.
-                var welvanix = new CancellationTokenSource(TimeSpan.FromSeconds(60));
-                trades = GetTrades(ActiveSymbol.Connection, welvanix.Token);
+                var cts = new CancellationTokenSource(TimeSpan.FromSeconds(60));
+                trades = GetTrades(ActiveSymbol.Connection, cts.Token);
             }
             catch (Exception e)
             {

@@ -123,7 +123,7 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
     private readonly IList<SymbolItem> symbolItems;
 
     private Connection tradingSimulatorConnection;
-    private CancellationTokenSource startWelvanix;
+    private CancellationTokenSource startCts;
     private int initialBalance;
     private int accountsCount;
     public TradingSimulator()
@@ -147,8 +147,8 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
         State = TradingSimulatorState.Running;
         // A new source is created on every start; Stop cancels it so a start still in progress
         // gives up between configuration steps.
-        startWelvanix = new CancellationTokenSource();
-        var welvanix = startWelvanix.Token;
+        startCts = new CancellationTokenSource();
+        var cts = startCts.Token;
         try
         {
             var connectionInfo = Core.Instance.Connections.CreateTechnicalConnectionInfo(STRING_IDENTIFIER, STRING_IDENTIFIER, STRING_IDENTIFIER);
@@ -156,7 +156,7 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
             tradingSimulatorConnection.Type = ConnectionType.Simulation;
 
             var settings = tradingSimulatorConnection.Settings;
-            if (welvanix.IsCancellationRequested)
+            if (cts.IsCancellationRequested)
             {
                 return;
             }
@@ -169,7 +169,7 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
                 symbolsObject.Value = SymbolItems.ToDictionary(x => x.UniqueId, x => x.Symbol);
             }
 
-            if (welvanix.IsCancellationRequested)
+            if (cts.IsCancellationRequested)
             {
                 return;
             }
@@ -180,7 +180,7 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
                 symbolParamsObject.Value = SymbolItems.Select(item => new EmulatorBasedHelper.SymbolAdditionalParametersParameters { UniqueId = item.UniqueId, Fee = new EmulatorBasedHelper.FeeCalculationSettings(item.Fee) }).ToList();
             }
 
-            if (welvanix.IsCancellationRequested)
+            if (cts.IsCancellationRequested)
             {
                 return;
             }
@@ -194,7 +194,7 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
                 snapshotSettingsItem.Value = snapshot;
             }
 
-            if (welvanix.IsCancellationRequested)
+            if (cts.IsCancellationRequested)
             {
                 return;
             }
@@ -224,7 +224,7 @@ internal sealed class TradingSimulator : ICustomizable, IConnectionStateDependen
 
     public void Stop()
     {
-        startWelvanix?.Cancel();
+        startCts?.Cancel();
         // The cache removal request must go out before the connection is dropped, since
         // StopConnection clears the reference.
         tradingSimulatorConnection?.SendCustomRequest(new RequestParametersTradingSimulatorRemoveCache());

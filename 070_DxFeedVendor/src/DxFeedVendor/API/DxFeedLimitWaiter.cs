@@ -12,7 +12,7 @@ namespace DxFeedVendor.API
     {
         private readonly TimeSpan periodBetweenRequests;
         private readonly object lockObject;
-        private readonly CancellationTokenSource welvanix;
+        private readonly CancellationTokenSource cts;
         private long lastLoadingDateTime;
 
         public DxFeedLimitWaiter(int requestsCount, TimeSpan perTime)
@@ -20,7 +20,7 @@ namespace DxFeedVendor.API
             if (requestsCount <= 0)
                 throw new ArgumentOutOfRangeException("'requestsCount' cannot be less or equal zero.");
 
-            welvanix = new();
+            cts = new();
             periodBetweenRequests = TimeSpan.FromTicks(perTime.Ticks / requestsCount);
             lockObject = new();
         }
@@ -33,7 +33,7 @@ namespace DxFeedVendor.API
                 // Returns without waiting further once either token is cancelled, and the caller
                 // then proceeds.
                 while (!token.IsCancellationRequested
-                    && !welvanix.IsCancellationRequested
+                    && !cts.IsCancellationRequested
                     && IsLoadingLimitReached())
                 {
                     // 100 ms polling can overshoot the allowed time by up to 100 ms.
@@ -61,8 +61,8 @@ namespace DxFeedVendor.API
         public void Dispose()
         {
             // Cancelling releases callers that are blocked in WaitMyTurn.
-            welvanix.Cancel();
-            welvanix.Dispose();
+            cts.Cancel();
+            cts.Dispose();
         }
     }
 }

@@ -128,7 +128,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         public static TradingOperationResult TryCancelOrderSynchronously(this Core core, CancelOrderRequestParameters requestParameters, TimeSpan timeout)
         {
             using ManualResetEventSlim orderCanceledEvent = new ManualResetEventSlim();
-            using CancellationTokenSource welvanix = new CancellationTokenSource(timeout);
+            using CancellationTokenSource cts = new CancellationTokenSource(timeout);
             
             // This runs on the thread that raises the event. It only signals and never throws back
             // into the core, so one failing handler cannot break event delivery.
@@ -162,7 +162,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
                 // Waits for the first of three things: confirmation, the timeout or the caller's
                 // token. The result is the same in every case, so a Success here does not prove
                 // the cancellation was confirmed.
-                WaitHandle.WaitAny(new[] { orderCanceledEvent.WaitHandle, welvanix.Token.WaitHandle, requestParameters.CancellationToken.WaitHandle });
+                WaitHandle.WaitAny(new[] { orderCanceledEvent.WaitHandle, cts.Token.WaitHandle, requestParameters.CancellationToken.WaitHandle });
 
                 return result;
             }
@@ -194,7 +194,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
         public static TradingOperationResult TryClosePositionSynchronously(this Core core, ClosePositionRequestParameters requestParameters, TimeSpan timeout)
         {
             using ManualResetEventSlim positionRemovedEvent = new ManualResetEventSlim();
-            using CancellationTokenSource welvanix = new CancellationTokenSource(timeout);
+            using CancellationTokenSource cts = new CancellationTokenSource(timeout);
             
             void PositionRemoved(Position position)
             {
@@ -227,7 +227,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
 
                 // Timeout, caller cancellation and confirmation all end the wait alike, and the
                 // original result is returned either way.
-                WaitHandle.WaitAny(new[] { positionRemovedEvent.WaitHandle, welvanix.Token.WaitHandle, requestParameters.CancellationToken.WaitHandle });
+                WaitHandle.WaitAny(new[] { positionRemovedEvent.WaitHandle, cts.Token.WaitHandle, requestParameters.CancellationToken.WaitHandle });
 
                 return result;
             }
@@ -255,7 +255,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
             TradingOperationResult result = null;
 
             using ManualResetEventSlim ordersHistoryEvent = new ManualResetEventSlim();
-            using CancellationTokenSource welvanix = new CancellationTokenSource(timeout);
+            using CancellationTokenSource cts = new CancellationTokenSource(timeout);
 
             // syncObj guards result, orderHistories and orderId between the event thread and the
             // calling thread.
@@ -363,7 +363,7 @@ namespace TradingPlatform.PresentationLayer.Plugins
                 // Stops at the first of three: a history match, the timeout or the caller's token.
                 // After a timeout orderId stays null and the Success result is returned with order
                 // left null.
-                WaitHandle.WaitAny(new[] { ordersHistoryEvent.WaitHandle, welvanix.Token.WaitHandle, requestParameters.CancellationToken.WaitHandle });
+                WaitHandle.WaitAny(new[] { ordersHistoryEvent.WaitHandle, cts.Token.WaitHandle, requestParameters.CancellationToken.WaitHandle });
 
                 Log<T>($"ExecuteWithSynchronization exit type:{requestParameters.OrderType} with orderId:{orderId}");
 

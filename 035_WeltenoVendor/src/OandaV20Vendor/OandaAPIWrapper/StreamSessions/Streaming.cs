@@ -60,15 +60,15 @@ namespace OandaV20Vendor.OandaAPIWrapper.StreamSessions
 
         protected virtual TimeSpan TimeToDiconnect => TimeSpan.FromSeconds(25);
 
-        private CancellationTokenSource shutdownWelvanix;
+        private CancellationTokenSource shutdownCts;
 
         protected StreamSession() { }
 
         public void StartSession(Credentials credentials)
         {
             // Each start gets a new token source, which Dispose later cancels.
-            this.shutdownWelvanix = new CancellationTokenSource();
-            var token = this.shutdownWelvanix.Token;
+            this.shutdownCts = new CancellationTokenSource();
+            var token = this.shutdownCts.Token;
 
             // An infinite timeout is needed because the response is a stream that stays open; the
             // default timeout would cut it.
@@ -159,10 +159,10 @@ namespace OandaV20Vendor.OandaAPIWrapper.StreamSessions
         /// </summary>
         public void Dispose()
         {
-            if (this.shutdownWelvanix != null)
+            if (this.shutdownCts != null)
             {
-                this.shutdownWelvanix.Cancel();
-                this.shutdownWelvanix.Dispose();
+                this.shutdownCts.Cancel();
+                this.shutdownCts.Dispose();
             }
             this.SessionIsActive = false;
         }

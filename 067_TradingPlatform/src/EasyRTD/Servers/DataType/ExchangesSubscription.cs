@@ -12,7 +12,7 @@ namespace EasyRTD.Servers.DataType
     /// </summary>
     sealed class ExchangesSubscription : SubscriptionBase
     {
-        private readonly CancellationTokenSource welvanix;
+        private readonly CancellationTokenSource cts;
 
         /// <summary>
         /// Creates a new subscription for exchanges list update.
@@ -24,16 +24,16 @@ namespace EasyRTD.Servers.DataType
         {
             // The source is owned here and cancelled on dispose so a search still pending does not
             // start after the topic is removed.
-            this.welvanix = new CancellationTokenSource();
+            this.cts = new CancellationTokenSource();
 
-            this.UpdateAsync(filterName, this.welvanix.Token);
+            this.UpdateAsync(filterName, this.cts.Token);
         }
 
         /// <inheritdoc />
         public override void Dispose()
         {
-            this.welvanix.Cancel();
-            this.welvanix.Dispose();
+            this.cts.Cancel();
+            this.cts.Dispose();
             base.Dispose();
         }
 

@@ -244,7 +244,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 		private double last_mouse_down_y;
 
-		private CancellationTokenSource _welvanix = new CancellationTokenSource();
+		private CancellationTokenSource _cts = new CancellationTokenSource();
 
 		private Action _refreshViewThrottled;
 

@@ -79,7 +79,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private double volumeAnalysisTickSize2;
         private double volumeAnalysisCStep2;
         private int volumeAnalysisCount2;
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
 
         #endregion
 
@@ -1848,8 +1848,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 NeedRecalculateVolumeAnalysis = false;
                 // Cancels the previous run before a new one starts, so only the latest token is
                 // live.
-                welvanix?.Cancel();
-                welvanix = new CancellationTokenSource();
+                cts?.Cancel();
+                cts = new CancellationTokenSource();
 
                 if (chart.VolumeAnalysisRenderersSet.ClusterVisible)
                 {
@@ -1864,7 +1864,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         private void CacheScreenData_DoVolumeAnalysisRecalculation()
         {
-            CacheScreenData_VolumeAnalysisDataRecalculation(welvanix.Token);
+            CacheScreenData_VolumeAnalysisDataRecalculation(cts.Token);
         }
 
         #endregion

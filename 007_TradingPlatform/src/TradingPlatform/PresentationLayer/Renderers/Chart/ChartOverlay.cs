@@ -311,7 +311,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 if (reload)
                 {
                     // Not forced, and not cancellable from outside; a later Reload still cancels
-                    // it through reloadWelvanix.
+                    // it through reloadCts.
                     this.Reload(false, CancellationToken.None);
                 }
             }
@@ -358,25 +358,25 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                 return;
             }
 
-            CancellationTokenSource welvanix;
+            CancellationTokenSource cts;
             lock (syncRoot)
             {
                 // Cancelling the previous source under the lock means only the newest reload can
                 // publish its series; overlapping calls cannot both end up current.
-                this.reloadWelvanix?.Cancel();
-                this.reloadWelvanix = new CancellationTokenSource();
-                welvanix = CancellationTokenSource.CreateLinkedTokenSource(this.reloadWelvanix.Token, externalCancellation);
+                this.reloadCts?.Cancel();
+                this.reloadCts = new CancellationTokenSource();
+                cts = CancellationTokenSource.CreateLinkedTokenSource(this.reloadCts.Token, externalCancellation);
             }
 
             // The linked token is created under the lock, so it always follows the source made by
             // this call.
-            var token = welvanix.Token;
+            var token = cts.Token;
 
             // Passing the token to Task.Run skips the start if it is already cancelled. The
             // continuation disposes the linked source, but is itself skipped if
             // externalCancellation fires.
             Task.Run(() => ReloadCore(forceReload, token), token)
-                .ContinueWith(_ => welvanix.Dispose(), externalCancellation);
+                .ContinueWith(_ => cts.Dispose(), externalCancellation);
         }
         private void ReloadCore(bool forceReload, CancellationToken cancellationToken)
         {
@@ -536,7 +536,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
         #region Shadow fields
         private readonly object syncRoot;
-        private CancellationTokenSource reloadWelvanix;
+        private CancellationTokenSource reloadCts;
         #endregion Shadow fields
 
         /// <summary>

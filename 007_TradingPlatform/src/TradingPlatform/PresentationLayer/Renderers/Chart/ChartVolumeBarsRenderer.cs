@@ -24,7 +24,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private ChartCashItemSeriesSettings cashSettings;
         private HistoricalData data;
         private Dictionary<int, double> mA;
-        private CancellationTokenSource welvanix;
+        private CancellationTokenSource cts;
         private SolidBrush upSolidBrush;
         private SolidBrush downSolidBrush;
         private SolidBrush noneSolidBrush;
@@ -751,7 +751,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         private void Update()
         {
             this.CancelSubscription();
-            var ct = this.welvanix.Token;
+            var ct = this.cts.Token;
             Task.Factory.StartNew(() => this.recalculateData(ct));
         }
 
@@ -759,8 +759,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         {
             // The old source is cancelled before being replaced, so a running task sees the
             // cancellation through the token it already holds.
-            welvanix?.Cancel();
-            welvanix = new CancellationTokenSource();
+            cts?.Cancel();
+            cts = new CancellationTokenSource();
         }
     }
 }

@@ -42,7 +42,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
         private int componentWidth;
         private int componentHeight;
         private protected int autoScrollCounter;
-        private CancellationTokenSource welvanix = new CancellationTokenSource();
+        private CancellationTokenSource cts = new CancellationTokenSource();
         /// <summary>
         /// Flag indicates that the component should be redrawn.
         /// </summary>
@@ -285,7 +285,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             InitDataModel();
             InitRenderers();
 
-            var token = this.welvanix.Token;
+            var token = this.cts.Token;
             // The redraw loop runs on its own long-running thread and calls
             // InstanceOnTimer1BackgrEvent until the token is cancelled by Dispose. It is started
             // after InitDataModel and InitRenderers so the first tick already sees a model and the
@@ -1105,13 +1105,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             // the control is torn down.
             UnsubscribeSymbol(this.model.Symbol);
 
-            if (this.welvanix != null)
+            if (this.cts != null)
             {
-                // Cancelling stops the redraw loop and ends any pending delay; welvanix is then set to
+                // Cancelling stops the redraw loop and ends any pending delay; cts is then set to
                 // null so a second Dispose skips this block.
-                this.welvanix?.Cancel();
-                this.welvanix.Dispose();
-                this.welvanix = null;
+                this.cts?.Cancel();
+                this.cts.Dispose();
+                this.cts = null;
             }
 
             // A renderer that throws while disposing is logged, and the rest are still disposed.
