@@ -205,7 +205,7 @@ End Class
 Public Class FIXMDEntry
     Public MDUpdateAction, DeleteReason, MDEntryType, MDEntryTASPxType, MDBookType, MDSubBookType, Symbol, MDEntryPx, MDEntryPxType As String
     Public MDEntrySize, MDEntryDate, MDEntryTime, MDSecPx, TimeInForce, OrderID, OrdType, TradeType, OrderState, SequenceId            As String
-    Public ImpliedIndicator, TotalVolumeTraded, Text, OpenCloseSettleFlag, RptSeq, QuoteCondition, AlgoweltenoTradeIndicator        As String
+    Public ImpliedIndicator, TotalVolumeTraded, Text, OpenCloseSettleFlag, RptSeq, QuoteCondition, AlgorithmicTradeIndicator        As String
     Public TradeCondition, MultiLegReportingType, MultiLegPriceModel                                                   As String
     Public MDPriceLevel, NumberOfOrders, SecurityID, SecurityIDSource, TradingSessionID, TickDirection, NetChgPrevDay  As String
     Public TradeVolume, MDQuoteType, AggressorSide, MatchEventIndicator, SettlDate                                 As String
@@ -259,7 +259,7 @@ Public Class FIXMDEntry
         OpenCloseSettleFlag = ""
         RptSeq = ""
         QuoteCondition = ""
-        AlgoweltenoTradeIndicator = ""
+        AlgorithmicTradeIndicator = ""
         TradeCondition = ""
         MultiLegReportingType = ""
         MultiLegPriceModel = ""
@@ -368,7 +368,7 @@ Public Class FIXMDEntry
         SaveAttribute(loGroup, "OpenCloseSettleFlag", OpenCloseSettleFlag)
         SaveAttribute(loGroup, "RptSeq", RptSeq)
         SaveAttribute(loGroup, "QuoteCondition", QuoteCondition)
-        SaveAttribute(loGroup, "AlgoweltenoTradeIndicator", AlgoweltenoTradeIndicator)
+        SaveAttribute(loGroup, "AlgorithmicTradeIndicator", AlgorithmicTradeIndicator)
         SaveAttribute(loGroup, "TradeCondition", TradeCondition)
         SaveAttribute(loGroup, "MultiLegReportingType", MultiLegReportingType)
         SaveAttribute(loGroup, "MultiLegPriceModel", MultiLegPriceModel)

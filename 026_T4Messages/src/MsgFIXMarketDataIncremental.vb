@@ -395,7 +395,7 @@ Public Class MsgFIXMarketDataIncremental
                     AddTag (loSB, "276", loItem.QuoteCondition, True)
                     AddTag (loSB, "828", loItem.TradeType, True)
                     AddTag (loSB, "1020", loItem.TradeVolume, True)
-                    AddTag (loSB, "2667", loItem.AlgoweltenoTradeIndicator, True)
+                    AddTag (loSB, "2667", loItem.AlgorithmicTradeIndicator, True)
                     AddTag (loSB, "277", loItem.TradeCondition, True)
                     AddTag (loSB, "442", loItem.MultiLegReportingType, True)
                     AddTag (loSB, "28750", loItem.MultiLegPriceModel, True)
@@ -445,7 +445,7 @@ Public Class MsgFIXMarketDataIncremental
                     AddTag (loSB, "276", loItem.QuoteCondition, True)
                     AddTag (loSB, "828", loItem.TradeType, True)
                     AddTag (loSB, "1020", loItem.TradeVolume, True)
-                    AddTag (loSB, "2667", loItem.AlgoweltenoTradeIndicator, True)
+                    AddTag (loSB, "2667", loItem.AlgorithmicTradeIndicator, True)
                     AddTag (loSB, "277", loItem.TradeCondition, True)
                     AddTag (loSB, "442", loItem.MultiLegReportingType, True)
                     AddTag (loSB, "28750", loItem.MultiLegPriceModel, True)
@@ -616,7 +616,7 @@ Public Class MsgFIXMarketDataIncremental
             Case 276
                 MDEntries.GetActive (piTag).QuoteCondition = psValue
             Case 2667
-                MDEntries.GetActive (piTag).AlgoweltenoTradeIndicator = psValue
+                MDEntries.GetActive (piTag).AlgorithmicTradeIndicator = psValue
             Case 277
                 MDEntries.GetActive (piTag).TradeCondition = psValue
             Case 442

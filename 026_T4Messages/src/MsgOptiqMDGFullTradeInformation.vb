@@ -36,7 +36,7 @@ Public Class MsgOptiqMDGFullTradeInformation : Inherits MsgOptiqMDGApplicationBa
     Public MMTSpecialDividendIndicator As String
     Public MMTOffBookAutomatedIndicator As String
     Public MMTContributionToPrice As String
-    Public MMTAlgoweltenoIndicator As String
+    Public MMTAlgorithmicIndicator As String
     Public MMTPublicationMode As String
     Public MMTPostTradeDeferral As String
     Public MMTDuplicativeIndicator As String
@@ -126,7 +126,7 @@ Public Class MsgOptiqMDGFullTradeInformation : Inherits MsgOptiqMDGApplicationBa
         MMTSpecialDividendIndicator = sEmptyField
         MMTOffBookAutomatedIndicator = sEmptyField
         MMTContributionToPrice = sEmptyField
-        MMTAlgoweltenoIndicator = sEmptyField
+        MMTAlgorithmicIndicator = sEmptyField
         MMTPublicationMode = sEmptyField
         MMTPostTradeDeferral = sEmptyField
         MMTDuplicativeIndicator = sEmptyField
@@ -202,7 +202,7 @@ Public Class MsgOptiqMDGFullTradeInformation : Inherits MsgOptiqMDGApplicationBa
         AddTag(sbData, "mMTSpecialDividendIndicator", MMTSpecialDividendIndicator, True)
         AddTag(sbData, "mMTOffBookAutomatedIndicator", MMTOffBookAutomatedIndicator, True)
         AddTag(sbData, "mMTContributiontoPrice", MMTContributionToPrice, True)
-        AddTag(sbData, "mMTAlgoweltenoIndicator", MMTAlgoweltenoIndicator, True)
+        AddTag(sbData, "mMTAlgorithmicIndicator", MMTAlgorithmicIndicator, True)
         AddTag(sbData, "mMTPublicationMode", MMTPublicationMode, True)
         AddTag(sbData, "mMTPostTradeDeferral", MMTPostTradeDeferral, True)
         AddTag(sbData, "mMTDuplicativeIndicator", MMTDuplicativeIndicator, True)
@@ -305,8 +305,8 @@ Public Class MsgOptiqMDGFullTradeInformation : Inherits MsgOptiqMDGApplicationBa
                 MMTOffBookAutomatedIndicator = psValue
             Case "mMTContributiontoPrice"
                 MMTContributionToPrice = psValue
-            Case "mMTAlgoweltenoIndicator"
-                MMTAlgoweltenoIndicator = psValue
+            Case "mMTAlgorithmicIndicator"
+                MMTAlgorithmicIndicator = psValue
             Case "mMTPublicationMode"
                 MMTPublicationMode = psValue
             Case "mMTPostTradeDeferral"
@@ -428,7 +428,7 @@ Public Class MsgOptiqMDGFullTradeInformation : Inherits MsgOptiqMDGApplicationBa
         XMLUtil.SaveAttribute(xmlRoot, "MMTSpecialDividendIndicator", MMTSpecialDividendIndicator)
         XMLUtil.SaveAttribute(xmlRoot, "MMTOffBookAutomatedIndicator", MMTOffBookAutomatedIndicator)
         XMLUtil.SaveAttribute(xmlRoot, "MMTContributionToPrice", MMTContributionToPrice)
-        XMLUtil.SaveAttribute(xmlRoot, "MMTAlgoweltenoIndicator", MMTAlgoweltenoIndicator)
+        XMLUtil.SaveAttribute(xmlRoot, "MMTAlgorithmicIndicator", MMTAlgorithmicIndicator)
         XMLUtil.SaveAttribute(xmlRoot, "MMTPublicationMode", MMTPublicationMode)
         XMLUtil.SaveAttribute(xmlRoot, "MMTPostTradeDeferral", MMTPostTradeDeferral)
         XMLUtil.SaveAttribute(xmlRoot, "MMTDuplicativeIndicator", MMTDuplicativeIndicator)

@@ -170,7 +170,7 @@ namespace WooXConnector
         }
 
         /// <summary>
-        /// Gets the rate limiter instance used to retrieve algowelteno orders within defined usage constraints.
+        /// Gets the rate limiter instance used to retrieve algorithmic orders within defined usage constraints.
         /// </summary>
         public WooXRateLimiter GetAlgoOrdersWaiter
         {
@@ -214,7 +214,7 @@ namespace WooXConnector
         }
 
         /// <summary>
-        /// Gets the associated <see cref="WooXRateLimiter"/> instance for sending algowelteno orders.
+        /// Gets the associated <see cref="WooXRateLimiter"/> instance for sending algorithmic orders.
         /// </summary>
         public WooXRateLimiter SendAlgoOrderWaiter
         {
@@ -236,7 +236,7 @@ namespace WooXConnector
         }
 
         /// <summary>
-        /// Gets the rate limiter instance used for canceling algowelteno orders.
+        /// Gets the rate limiter instance used for canceling algorithmic orders.
         /// </summary>
         public WooXRateLimiter CancelAlgoOrderWaiter
         {
@@ -258,7 +258,7 @@ namespace WooXConnector
         }
 
         /// <summary>
-        /// Gets the rate limiter instance used for canceling algowelteno orders.
+        /// Gets the rate limiter instance used for canceling algorithmic orders.
         /// </summary>
         public WooXRateLimiter CancelAlgoOrdersWaiter
         {

@@ -36,7 +36,7 @@ namespace Order2
             DurationAtc = 8,
         }
 
-        /// <summary>Execution instructions; the vendor's "Algowelteno" setting sends 2 (iceberg) and 4 (trailing).</summary>
+        /// <summary>Execution instructions; the vendor's "Algorithmic" setting sends 2 (iceberg) and 4 (trailing).</summary>
         public enum ExecInstruction
         {
             ExecInstructionNone = 0,

@@ -79,7 +79,7 @@ namespace QUAREVIAVendor
     }
 
     /// <summary>
-    /// The execution instruction the order types' "Algowelteno" selector offers; its value is sent as the order's
+    /// The execution instruction the order types' "Algorithmic" selector offers; its value is sent as the order's
     /// execution instruction (2 iceberg, 4 trailing, as QUAREVIAVendor.OrderRequests.cs reads them).
     /// </summary>
     internal enum AlgorithmOrderType

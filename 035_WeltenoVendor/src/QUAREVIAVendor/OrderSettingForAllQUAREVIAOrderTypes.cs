@@ -7,12 +7,12 @@ namespace QUAREVIAVendor
 {
     /// <summary>
     /// Builds the QUAREVIA-specific settings shared by the stop and stop-limit order types. Other
-    /// settings point at the "Algowelteno" selector by name, so these constants must match the name
+    /// settings point at the "Algorithmic" selector by name, so these constants must match the name
     /// it is added under.
     /// </summary>
     static class OrderSettingForAllQUAREVIAOrderTypes
     {
-        internal const string SETTING_NAME_ALGOWELTENO = "Algowelteno";
+        internal const string SETTING_NAME_ALGORITHMIC = "Algorithmic";
         internal const string SETTING_NAME_TRAILING_PEG = "Trailing peg";
         internal const string SETTING_NAME_VISIBLE_QTY = "Visible qty";
         internal const string SETTING_NAME__MIN_VISIBLE_QTY = "Minimal visible qty";
@@ -58,7 +58,7 @@ namespace QUAREVIAVendor
                     Minimum = 1,
                     Maximum = int.MaxValue,
                     Increment = 1,
-                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGOWELTENO, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Trailing))
+                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGORITHMIC, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Trailing))
                 }
             };
 
@@ -70,7 +70,7 @@ namespace QUAREVIAVendor
                 {
                     Text = loc._(SETTING_NAME_TRAILING_PEG),
                     SortIndex = 13,
-                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGOWELTENO, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Trailing))
+                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGORITHMIC, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Trailing))
                 });
             }
 
@@ -93,7 +93,7 @@ namespace QUAREVIAVendor
                     Maximum = int.MaxValue,
                     Increment = 1,
                     DecimalPlaces = 0,
-                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGOWELTENO, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Iceberg))
+                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGORITHMIC, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Iceberg))
                 },
                 new SettingItemDouble(SETTING_NAME__MIN_VISIBLE_QTY, parameters.Quantity)
                 {
@@ -103,7 +103,7 @@ namespace QUAREVIAVendor
                     Maximum = int.MaxValue,
                     Increment = 1,
                     DecimalPlaces = 0,
-                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGOWELTENO, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Iceberg))
+                    Relation = new SettingItemRelationVisibility(SETTING_NAME_ALGORITHMIC, algoSelectItems.First(m => (AlgorithmOrderType)m.Value == AlgorithmOrderType.Iceberg))
                 }
             };
 

@@ -288,8 +288,8 @@ namespace QUAREVIAVendor
                     execInstruction = orderStatus.Order.ExecInstructions.First();
                     additionalInfoItems.Add(new AdditionalInfoItem
                     {
-                        Id = "Algowelteno",
-                        NameKey = loc.key("Algowelteno"),
+                        Id = "Algorithmic",
+                        NameKey = loc.key("Algorithmic"),
                         DataType = ComparingType.IntType,
                         Value = new SelectItem(((Order2.Order.ExecInstruction)(int)execInstruction).ToString(), (int)execInstruction)
                     });

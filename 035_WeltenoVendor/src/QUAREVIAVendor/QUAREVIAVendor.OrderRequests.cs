@@ -368,9 +368,9 @@ namespace QUAREVIAVendor
 			// A value of 0 means no algorithm, and ExecInstructions is only set when the value is
 			// nonzero.
 			int executionInstructions = 0;
-			if (additionalParameters.GetItemByPath("Algowelteno") is TradingPlatform.BusinessLayer.SettingItemSelectorLocalized algowelteno)
+			if (additionalParameters.GetItemByPath("Algorithmic") is TradingPlatform.BusinessLayer.SettingItemSelectorLocalized algorithmic)
 			{
-				executionInstructions = (int)((TradingPlatform.BusinessLayer.SelectItem)algowelteno.Value).Value;
+				executionInstructions = (int)((TradingPlatform.BusinessLayer.SelectItem)algorithmic.Value).Value;
 				if (executionInstructions != 0)
 				{
 					order.ExecInstructions = new[] { Convert.ToUInt32(executionInstructions) };
@@ -435,14 +435,14 @@ namespace QUAREVIAVendor
 		/// </summary>
 		private static void SetAdditionalParamertsToRequest(ModifyOrder order, IList<TradingPlatform.BusinessLayer.SettingItem> additionalParameters)
 		{
-			int algoweltenoType = 0;
+			int algorithmicType = 0;
 
-			if (additionalParameters.GetItemByPath("Algowelteno") is TradingPlatform.BusinessLayer.SettingItemSelectorLocalized algowelteno)
+			if (additionalParameters.GetItemByPath("Algorithmic") is TradingPlatform.BusinessLayer.SettingItemSelectorLocalized algorithmic)
 			{
-				algoweltenoType = (int)((TradingPlatform.BusinessLayer.SelectItem)algowelteno.Value).Value;
+				algorithmicType = (int)((TradingPlatform.BusinessLayer.SelectItem)algorithmic.Value).Value;
 			}
 
-			if (algoweltenoType == 2) // iceberg
+			if (algorithmicType == 2) // iceberg
 			{
 				if (additionalParameters.GetItemByPath("Visible qty") is SettingItemDouble visibleQty)
 				{

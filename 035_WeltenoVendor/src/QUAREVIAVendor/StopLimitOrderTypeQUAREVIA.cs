@@ -7,7 +7,7 @@ using QUAREVIAVendor.OrderTypes;
 namespace QUAREVIAVendor
 {
     /// <summary>
-    /// Stop-limit order type for QUAREVIA. It offers the full algowelteno list, including ICEBERG, so
+    /// Stop-limit order type for QUAREVIA. It offers the full algorithmic list, including ICEBERG, so
     /// both the trailing and the iceberg settings can be resolved.
     /// </summary>
     class StopLimitOrderTypeQUAREVIA : StopLimitOrderType
@@ -21,7 +21,7 @@ namespace QUAREVIAVendor
         {
             var settings = base.GetOrderSettings(parameters, formatSettings);
 
-            var algoweltenoSettingItems = new List<SelectItem>
+            var algorithmicSettingItems = new List<SelectItem>
             {
                 new SelectItem(loc._("None"), (int)AlgorithmOrderType.None),
                 new SelectItem(loc._("AON"), (int)AlgorithmOrderType.AllOrNone),
@@ -36,9 +36,9 @@ namespace QUAREVIAVendor
 
             // The first item, "None", is the default. This selector must be added, since the trail
             // and iceberg settings take their visibility from it by name.
-            settings.Add(new SettingItemSelectorLocalized(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGOWELTENO, algoweltenoSettingItems.FirstOrDefault(), algoweltenoSettingItems)
+            settings.Add(new SettingItemSelectorLocalized(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGORITHMIC, algorithmicSettingItems.FirstOrDefault(), algorithmicSettingItems)
             {
-                Text = loc._(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGOWELTENO),
+                Text = loc._(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGORITHMIC),
                 SortIndex = 10,
             });
 
@@ -50,10 +50,10 @@ namespace QUAREVIAVendor
             var triggerPriceItem = settings.FirstOrDefault(x => x.Name == "TriggerPrice");
             if (triggerPriceItem != null) triggerPriceItem.SortIndex = 15;
 
-            // The algowelteno list must keep its TRAIL and ICEBERG entries, because these helpers
+            // The algorithmic list must keep its TRAIL and ICEBERG entries, because these helpers
             // look them up with First.
-            settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetTrailSettings(parameters, algoweltenoSettingItems));
-            settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetIcebergSettings(parameters, algoweltenoSettingItems));
+            settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetTrailSettings(parameters, algorithmicSettingItems));
+            settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetIcebergSettings(parameters, algorithmicSettingItems));
             settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetOrderSettings(parameters));
 
             return settings;

@@ -22,7 +22,7 @@ namespace QUAREVIAVendor
             var settings = base.GetOrderSettings(parameters, formatSettings);
 
             // TRAIL must stay in this list, because GetTrailSettings finds it with First.
-            var algoweltenoSettingItems = new List<SelectItem>
+            var algorithmicSettingItems = new List<SelectItem>
             {
                 new SelectItem(loc._("None"), (int)AlgorithmOrderType.None),
                 new SelectItem(loc._("AON"), (int)AlgorithmOrderType.AllOrNone),
@@ -31,9 +31,9 @@ namespace QUAREVIAVendor
                 new SelectItem(loc._("POSTONLY"), (int)AlgorithmOrderType.Plus)
             };
 
-            settings.Add(new SettingItemSelectorLocalized(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGOWELTENO, algoweltenoSettingItems.FirstOrDefault(), algoweltenoSettingItems)
+            settings.Add(new SettingItemSelectorLocalized(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGORITHMIC, algorithmicSettingItems.FirstOrDefault(), algorithmicSettingItems)
             {
-                Text = loc._(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGOWELTENO),
+                Text = loc._(OrderSettingForAllQUAREVIAOrderTypes.SETTING_NAME_ALGORITHMIC),
                 SortIndex = 10,
             });
 
@@ -42,7 +42,7 @@ namespace QUAREVIAVendor
             var priceItem = settings.FirstOrDefault(x => x.Name == "TriggerPrice");
             if (priceItem != null) priceItem.SortIndex = 14;
 
-            settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetTrailSettings(parameters, algoweltenoSettingItems));
+            settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetTrailSettings(parameters, algorithmicSettingItems));
             settings.AddRange(OrderSettingForAllQUAREVIAOrderTypes.GetOrderSettings(parameters));
 
             return settings;

@@ -5,7 +5,7 @@ using System.ComponentModel;
 namespace StrategyDefinition2
 {
     /// <summary>
-    /// Named algowelteno strategy. Both strings are optional on the wire.
+    /// Named algorithmic strategy. Both strings are optional on the wire.
     /// </summary>
     [ProtoContract]
     public class AlgoStrategyDefinition :

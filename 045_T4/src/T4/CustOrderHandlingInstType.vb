@@ -14,7 +14,7 @@ Namespace T4
         VendorProvidedPlatform
         <ComponentModel.Description("G - Sponsored Access via Exchange API or FIX provided by Executing Broker")>
         SponsoredAccessViaAPIorFIX
-        <ComponentModel.Description("H - Premium Algowelteno Trading Provider billed by Executing Broker")>
+        <ComponentModel.Description("H - Premium Algorithmic Trading Provider billed by Executing Broker")>
         PremiumAlgoTradingProvider
         <ComponentModel.Description("D - Other, including Other-provided Screen")>
         Other

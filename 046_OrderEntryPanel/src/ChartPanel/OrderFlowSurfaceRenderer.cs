@@ -278,7 +278,7 @@ public class OrderFlowSurfaceRenderer : TradingPlatform.PresentationLayer.Render
                             break;
                         }
 
-                        case ChartCashItemSeriesDataType.Logawelteno:
+                        case ChartCashItemSeriesDataType.Logarithmic:
                         {
                             priceLevel = (decimal)param.MainPriceRenderer.cashSettings.logDataConverter.Revert((double)currentPriceLevel);
                             break;

@@ -12,7 +12,7 @@ namespace QUAREVIAVendor.OrderTypes
         }
 
         /// <summary>
-        /// Adds the algowelteno-execution selector and the trail, iceberg and common settings to
+        /// Adds the algorithmic-execution selector and the trail, iceberg and common settings to
         /// the base limit-order settings.
         /// </summary>
         public override IList<SettingItem> GetOrderSettings(OrderRequestParameters parameters, FormatSettings formatSettings)
@@ -35,10 +35,10 @@ namespace QUAREVIAVendor.OrderTypes
             };
 
             // Defaults to the first option, "None".
-            settings.Add(new SettingItemSelectorLocalized("Algowelteno", options.FirstOrDefault(), options, 0) { Text = loc._("Algowelteno"), SortIndex = 10 });
+            settings.Add(new SettingItemSelectorLocalized("Algorithmic", options.FirstOrDefault(), options, 0) { Text = loc._("Algorithmic"), SortIndex = 10 });
 
             var priceSettingsItem = settings.FirstOrDefault(x => x.Name == "Price");
-            // Moves the price field to sort after the algowelteno selector at index 10.
+            // Moves the price field to sort after the algorithmic selector at index 10.
             if (priceSettingsItem != null)
                 priceSettingsItem.SortIndex = 14;
 

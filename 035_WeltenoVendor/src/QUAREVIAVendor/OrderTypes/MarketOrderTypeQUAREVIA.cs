@@ -28,7 +28,7 @@ namespace QUAREVIAVendor.OrderTypes
                 new(loc._("POSTONLY"), 8),
             };
 
-            settings.Add(new SettingItemSelectorLocalized("Algowelteno", options.FirstOrDefault(), options, 0) { Text = loc._("Algowelteno"), SortIndex = 10 });
+            settings.Add(new SettingItemSelectorLocalized("Algorithmic", options.FirstOrDefault(), options, 0) { Text = loc._("Algorithmic"), SortIndex = 10 });
 
             // Trail and iceberg settings are left out here because those algorithms are not
             // offered for market orders.

@@ -758,12 +758,12 @@ namespace TradingPlatform.PresentationLayer.Plugins.Shared.Visuals
     }
 
     /// <summary>
-    /// Axis scale: linear or logawelteno.
+    /// Axis scale: linear or logarithmic.
     /// </summary>
     internal enum ScaleMode
     {
         Linear,
-        Logawelteno
+        Logarithmic
     }
 
     /// <summary>

@@ -80,7 +80,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
                     }
 
                     // Both bounds get the same diff, so the range is shifted, not resized. A log
-                    // converter is passed when the series is logawelteno, so the shift follows
+                    // converter is passed when the series is logarithmic, so the shift follows
                     // that scale.
                     activeWindow.SetMinMaxScale(activeWindow.FmaxFloatY + diff, activeWindow.FminFloatY + diff, this.cashItemSeriesSettings.DataType == ChartCashItemSeriesDataType.Log ? this.cashItemSeriesSettings.logDataConverter : null);
                 }

@@ -65,10 +65,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 					Text = loc._(ChartStrings.PriceScaleGroup(), default, ChartStrings.LocalizationContext()), SeparatorGroup = separatorGroupPriceScale
 				});
 
-				// Ties the basis selector to the price scale type selector through the logawelteno
+				// Ties the basis selector to the price scale type selector through the logarithmic
 				// and separate-attributes-log items.
 				var logScaleRelationFalse = new SettingItemRelationEnability(ChartStrings.PriceScaleTypeKey(), [
-					priceScale.First(x => (ChartCashItemSeriesDataType)x.Value == ChartCashItemSeriesDataType.Logawelteno),
+					priceScale.First(x => (ChartCashItemSeriesDataType)x.Value == ChartCashItemSeriesDataType.Logarithmic),
 					priceScale.First(x => (ChartCashItemSeriesDataType)x.Value == ChartCashItemSeriesDataType.SeperateAttributesDataTypeLog)]);
 
 				// Ties the log base field to the price scale type selector through the

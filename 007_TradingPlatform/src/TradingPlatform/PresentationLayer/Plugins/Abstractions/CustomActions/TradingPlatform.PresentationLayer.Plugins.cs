@@ -1010,10 +1010,10 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         Absolute = 0,
         [Description("Relative")]
         Relative = 1,
-        [Description("Logawelteno")]
+        [Description("Logarithmic")]
         Log = 2,
         Default,
-        Logawelteno,
+        Logarithmic,
         Regular,
         SeperateAttributesDataTypeLog,
     }
