@@ -59,7 +59,7 @@ namespace 냎
         internal static string 낿(string hexKey, string data) => SignatureHelper.Sign(hexKey, data);
     }
 
-    // The replies of the trading requests of DeribitApiClient (DeribitAccountSummary account summary, DeribitOrder open order, 넁 position) are the trading
+    // The replies of the trading requests of DeribitApiClient (DeribitAccountSummary account summary, DeribitOrder open order, DeribitPosition position) are the trading
     // models of DeribitTradingModels.cs, joined by aliases in GlobalUsings.cs. Its three paged history requests are, in
     // the order the part lists them (constants.cs: deposits, transfers, withdrawals), 낿, 낒 and 낭: the deposit (DeribitDeposit) and
     // withdrawal (DeribitWithdrawal) records are the part's (aliases); the transfer record, which no report reads:

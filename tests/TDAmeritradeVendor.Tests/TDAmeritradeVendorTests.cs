@@ -201,7 +201,7 @@ public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
 
     /// <summary>
     /// What Connect does past the streamer address it can't build here: the socket to the streamer, wired to the vendor's
-    /// handler (.9's WebSocket4Net_MessageReceived, as Connect attaches it), and the principal.
+    /// handler (StreamerMessages' WebSocket4Net_MessageReceived, as Connect attaches it), and the principal.
     /// </summary>
     private async Task<Vendor56> StreamingVendor()
     {

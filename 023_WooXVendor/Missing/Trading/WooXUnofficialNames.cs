@@ -1,5 +1,5 @@
 // The names the part's request and history classes (src/_/WooXUnofficial.cs, namespace 냭) stand under: the trading
-// vendor names them WooXOrderRequest, WooXChildOrderRequest and WooXCancelOrderRequest; their hidden types are the
+// vendor names them WooXOrderRequest, WooXChildOrderRequest and WooXCancelOrderRequest; they name the
 // part's symbol info (WooXSymbol) and execution (IWooXExecution, the trade row being one).
 global using WooXOrderRequest = 냭.WooXPlaceOrderRequest;
 global using WooXChildOrderRequest = 냭.WooXChildOrder;

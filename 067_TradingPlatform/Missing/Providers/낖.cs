@@ -1,7 +1,7 @@
 // The part's hidden constant table (absent from the repository): the topic kinds and field names RtdDataProvider.Create
 // matches, its error texts and the connection name it refuses. Their texts are not known here: each constant is a
 // marker made from its own name, so an RTD formula names a kind or field by that marker. The six values it hands
-// GreekDataTopic (널) are GreekType's members in their order, as the six fields stand in the factory.
+// GreekDataTopic are GreekType's members in their order, as the six fields stand in the factory.
 using TradingPlatform.RTD.Server;
 
 namespace RtdProviders;
