@@ -518,7 +518,7 @@ namespace TradingPlatform.PresentationLayer.Plugins.ViewControllers
             string numericSymbols = string.Join(string.Empty, GetNumericSymbols());
             // Inside the character class the culture symbols are added with
             // Resources.escapedSymbol in front of each one.
-            wordsPattern = new Regex($"[^-+{numericSymbols}]");
+            wordsPattern = new Regex($"[^-+0-9{numericSymbols}]");
         }
 
         private CultureInfo CurrentCulture
