@@ -148,6 +148,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
             IsSupportedValueVisualisationSettings = false;
 
             _mousePrice = double.NaN;
+            _mouseDownPrice = double.NaN;
 
             // Объекты торговли, например PL/SL/TP/TS
             _visibleObjectsByPrice = new ConcurrentDictionary<double, VisibleObject>();
