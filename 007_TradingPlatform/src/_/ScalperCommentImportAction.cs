@@ -28,10 +28,6 @@ namespace 냣
             {
                 if (ScalperCommentCache?.CacheBySymbol != null)
                 {
-                    // The cache is reset before loading. If the load fails, the cache stays in its
-                    // reset state and the loaded entries are not merged back.
-                    ScalperCommentCache.냎();
-
                     ScalperCommentCache loaded = currentWrapper.낿(타입, out string message);
                     if (loaded == null)
                     {
@@ -42,6 +38,9 @@ namespace 냣
                         }
                         return;
                     }
+
+                    // The cache is reset only once a load has returned one, so a failed load keeps it.
+                    ScalperCommentCache.냎();
 
                     // A loaded symbol replaces the whole existing entry for that symbol rather
                     // than merging its prices.
