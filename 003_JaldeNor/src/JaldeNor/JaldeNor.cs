@@ -945,9 +945,15 @@ namespace JaldeNor
         private void RegisterInstrument(BarchartWebServicesInstrument instrument)
         {
             instrumentsById[instrument.GUID] = instrument;
-            // This throws if Exchange_channel has no bucket yet. Strikes registered in GetStrikes
-            // use the underlier's channel.
-            instrumentsByExchange[instrument.Exchange_channel][instrument.Name] = instrument;
+            // Filed under the normalized channel name, as Connect does, with a bucket made if there
+            // is none yet. Strikes registered in GetStrikes use the underlier's channel.
+            string key = NormalizeExchange(instrument.Exchange_channel);
+            Dictionary<string, BarchartWebServicesInstrument> dictionary;
+            if (!instrumentsByExchange.TryGetValue(key, out dictionary))
+            {
+                instrumentsByExchange[key] = (dictionary = new Dictionary<string, BarchartWebServicesInstrument>());
+            }
+            dictionary[instrument.Name] = instrument;
         }
         private static string NormalizeExchange(string exchange)
         {
