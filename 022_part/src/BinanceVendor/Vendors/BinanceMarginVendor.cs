@@ -1026,7 +1026,7 @@ namespace BinanceVendor.Vendors
             // Symbols present before this refresh are captured before the cache is replaced. Only
             // pairs that appear for the first time get their open orders and a user-data stream
             // loaded below.
-            var exists = Context.Cache.IsolatedMarginAccountInformation.Assets.Select(x => x.Symbol).ToArray();
+            var exists = Context.Cache.IsolatedMarginAccountInformation.Assets?.Select(x => x.Symbol).ToArray() ?? Array.Empty<string>();
             var incomings = isolatedAccountInfo.Assets.Select(x => x.Symbol).ToArray();
             var newly = incomings.Except(exists).ToArray();
 
