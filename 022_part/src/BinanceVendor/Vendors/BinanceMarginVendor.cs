@@ -775,7 +775,7 @@ namespace BinanceVendor.Vendors
 
             if (symbol != null)
             {
-                var pair = Context.Cache.IsolatedMarginAccountInformation.Assets.FirstOrDefault(x => x.Symbol == symbol.Id);
+                var pair = Context.Cache.IsolatedMarginAccountInformation.Assets?.FirstOrDefault(x => x.Symbol == symbol.Id);
 
                 if (pair != null)
                 {
@@ -818,7 +818,7 @@ namespace BinanceVendor.Vendors
             }
             else if (symbol != null)
             {
-                var pair = Context.Cache.IsolatedMarginAccountInformation.Assets.FirstOrDefault(x => x.Symbol == symbol.Id);
+                var pair = Context.Cache.IsolatedMarginAccountInformation.Assets?.FirstOrDefault(x => x.Symbol == symbol.Id);
 
                 if (pair != null)
                 {
