@@ -44,12 +44,12 @@ internal abstract class WooXPeriodicWorker : IDisposable
 
     private void OnTimer(object state)
     {
+        if (!CanRun())
+        {
+            return;
+        }
         try
         {
-            if (!CanRun())
-            {
-                return;
-            }
             isRunning = true;
             Execute();
         }
