@@ -117,13 +117,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
         /// </summary>
         public List<IDrawing> GetAll(Symbol symbol = null)
         {
-            // Without a symbol the copy is made outside the lock, unlike the filtered branch
-            // below.
-            if (symbol is null)
-                return _toolsList.ToList<IDrawing>();
-
             lock (_listLock)
             {
+                if (symbol is null)
+                    return _toolsList.ToList<IDrawing>();
+
                 // Tools with no symbol are never matched by a specific symbol.
                 return _toolsList.Where(drawing => drawing.Symbol is not null && drawing.Symbol.Equals(symbol)).ToList<IDrawing>();
             }
