@@ -154,10 +154,10 @@ Public Class WebTestConnectionSvr
                 Return True
             Case Else
                 Trace.WriteLine("WebTestConnectionSvr::ServerCertificateValidationCallback  PolicyErrors: " & sslPolicyErrors.ToString & vbCrLf & "Received Certificate: " & certificate.ToString(True), gcsCatagory)
-                If certificate.Subject.StartsWith("CN=*.tradeportal.example") OrElse certificate.Subject.StartsWith("CN=*.sim.tradeportal.example") OrElse _
+                If certificate.Subject.StartsWith("CN=*.tradeportal.example,") OrElse certificate.Subject.StartsWith("CN=*.sim.tradeportal.example,") OrElse _
                    certificate.Subject Like "*.tradeportal.example" OrElse certificate.Subject Like "*.sim.tradeportal.example" Then
                     Return True
-                ElseIf certificate.Subject.StartsWith("CN=live.brokerdesk.example") OrElse certificate.Subject.StartsWith("CN=sim.brokerdesk.example") OrElse _
+                ElseIf certificate.Subject.StartsWith("CN=live.brokerdesk.example,") OrElse certificate.Subject.StartsWith("CN=sim.brokerdesk.example,") OrElse _
                   certificate.Subject Like "live.brokerdesk.example" OrElse certificate.Subject Like "sim.brokerdesk.example" Then
                     Return True
                 End If
