@@ -124,11 +124,10 @@ namespace DeribitVendor.Core
             switch (order.OrderState)
             {
                 case DeribitOrderState.Open:
-                    return OrderStatus.Opened;
-                // Untriggered orders are reported as partially filled, the same as real partial
-                // fills.
-                case DeribitOrderState.PartiallyFilled:
+                // A stop or take order that has not triggered yet is resting, as an open one is.
                 case DeribitOrderState.Untriggered:
+                    return OrderStatus.Opened;
+                case DeribitOrderState.PartiallyFilled:
                     _ = order.Replaced;
                     return OrderStatus.PartiallyFilled;
                 case DeribitOrderState.Filled:
