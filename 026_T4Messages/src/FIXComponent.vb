@@ -427,7 +427,7 @@ Public Class FIXMDEntry
         SaveAttribute(loGroup, "EncodedTextCRC", EncodedTextCRC)
         SaveAttribute(loGroup, "TradeID", TradeID)
         SaveAttribute(loGroup, "SettlPriceType", SettlPriceType)
-        SaveAttribute(loGroup, "TradingReferenceData", TradingReferenceDate)
+        SaveAttribute(loGroup, "TradingReferenceDate", TradingReferenceDate)
         SaveAttribute(loGroup, "HighLimitPrice", HighLimitPrice)
         SaveAttribute(loGroup, "LowLimitPrice", LowLimitPrice)
         SaveAttribute(loGroup, "MaxPriceVariation", MaxPriceVariation)
