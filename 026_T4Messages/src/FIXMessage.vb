@@ -131,7 +131,7 @@ Public Class FIXChartData
         XMLUtil.SaveAttribute(oMessage, "BarCloseTime", Me.BarCloseTime, False)
         XMLUtil.SaveAttribute(oMessage, "BarOpenPrice", Me.BarOpenPrice, False)
         XMLUtil.SaveAttribute(oMessage, "BarHighPrice", Me.BarHighPrice, False)
-        XMLUtil.SaveAttribute(oMessage, "BarLowTicks", Me.BarLowPrice, False)
+        XMLUtil.SaveAttribute(oMessage, "BarLowPrice", Me.BarLowPrice, False)
         XMLUtil.SaveAttribute(oMessage, "BarClosePrice", Me.BarClosePrice, False)
         XMLUtil.SaveAttribute(oMessage, "BarVolume", Me.BarVolume, False)
         XMLUtil.SaveAttribute(oMessage, "BarBidVolume", Me.BarBidVolume, False)
