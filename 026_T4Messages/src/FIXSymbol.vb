@@ -467,7 +467,7 @@ Public Class FIXSymbol
 
         ' Group children are appended in the fixed order of these loops: Events, FeedTypes,
         ' Underlyings, InstAttribs, Legs, LotTypes, SecurityAltIDs, Strikes, MarketSegments,
-        ' InstrumentParties, BlockDetails, TesTickRules, then UnderlyingSecurityAltIDs. Within
+        ' SecurityClassifications, InstrumentParties, BlockDetails, TesTickRules, then UnderlyingSecurityAltIDs. Within
         ' a group, items are written in list order. Reordering the loops reorders the children
         ' under Symbol.
         For Each component As FIXEvent In Events
@@ -507,6 +507,10 @@ Public Class FIXSymbol
         Next
 
         For Each component As FIXMarketSegment In MarketSegments
+            component.AddMessageXML(loNode)
+        Next
+
+        For Each component As FIXSecurityClassification In SecurityClassifications
             component.AddMessageXML(loNode)
         Next
 
