@@ -119,11 +119,11 @@ Public Class MsgICEImpactFixingIndicativePriceMessage
     Public NumDecimalsPriceInGram As Byte
 
     Public Sub New()
-        MyBase.New(MessageType.ICEImpactFixingLockdown, MessageCategory.Depth)
+        MyBase.New(MessageType.ICEImpactFixingIndicativePrice, MessageCategory.Depth)
     End Sub
 
     Public Sub New(piMessageVersion As Int16, pbData As Byte())
-        MyBase.New(MessageType.ICEImpactFixingLockdown, MessageCategory.Depth, piMessageVersion, pbData)
+        MyBase.New(MessageType.ICEImpactFixingIndicativePrice, MessageCategory.Depth, piMessageVersion, pbData)
     End Sub
 
     Protected Overrides Sub InitMessageData()

@@ -348,4 +348,20 @@ Public Class MessageRoundTripTests
         Dim loBack = RoundTrip(New MsgBannerRefresh() With {.UserID = "user1"})
         Assert.Equal("user1", loBack.UserID)
     End Sub
+
+    <Fact>
+    Public Sub FixGroups_WriteEachFieldUnderItsName()
+        Dim loDoc As New System.Xml.XmlDocument()
+        Dim loRoot = loDoc.AppendChild(loDoc.CreateElement("Root"))
+        Call New FIXMDEntry() With {.TradingReferenceDate = "20260601"}.AddMessageXML(loRoot)
+        Call New FIXChartData() With {.BarLowPrice = "4499.25"}.AddMessageXML(loRoot)
+        Dim loSymbol As New FIXSymbol()
+        loSymbol.SecurityClassifications.Add(New FIXSecurityClassification() With {.Reason = "1", .Value = "EQ"})
+        loSymbol.AddMessageXML(loRoot)
+        Assert.Equal("20260601", loRoot.SelectSingleNode("MDEntry/@TradingReferenceDate")?.Value)
+        Assert.Equal("4499.25", loRoot.SelectSingleNode("ChartData/@BarLowPrice")?.Value)
+        Assert.Equal("EQ", loRoot.SelectSingleNode("Symbol/FIXSecurityClassification/@Value")?.Value)
+        ' An indicative price goes out under its own type and comes back as that message.
+        RoundTrip(New MsgICEImpactFixingIndicativePriceMessage() With {.Currency = "USD", .Price = 123})
+    End Sub
 End Class
