@@ -2487,7 +2487,7 @@ Partial Public Class MsgFIXSecurityDefinition
                 AddTag(message, "9558", Symbol.HighLimitPrice, True)
                 AddTag(message, "9559", Symbol.LowLimitPrice, True)
                 AddTag(message, "9560", TradingCollarVariationType, True)
-                AddTag(message, "9560", TradingCollarVariation, True)
+                AddTag(message, "9561", TradingCollarVariation, True)
                 ' ProductGroupCode is a message property and is passed a different flag from
                 ' the fields around it.
                 AddTag(message, "9749", ProductGroupCode, False)
