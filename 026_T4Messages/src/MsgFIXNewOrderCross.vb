@@ -73,7 +73,7 @@ Public Class MsgFIXNewOrderCross : Inherits MsgFIXBase
                 AddTag(sb, "662", BenchmarkPrice, True)
                 AddTag(sb, "663", BenchmarkPriceType, True)
                 ' With no sides, neither the side group nor the leg group is written, even when
-                ' Legs has entries, because the legs are emitted inside the side loop.
+                ' Legs has entries, because the legs are written once after the side loop.
                 If Sides.Count > 0 Then
                     ' ParseTag stores nothing for the 552 count. GetActive decides which side a
                     ' field belongs to from the tag sequence alone, so keep the field order of
@@ -134,19 +134,19 @@ Public Class MsgFIXNewOrderCross : Inherits MsgFIXBase
                         AddTag(sb, "9822", fixOrder.SelfMatchPreventionInstruction, True)
                         AddTag(sb, "1028", fixOrder.ManualOrderIndicator, True)
 
-                        ' Unlike 552, the leg count is written even when Legs is empty, giving a
-                        ' count of 0.
-                        AddTag(sb, "555", Legs.Count)
-                        For Each fixLeg In Legs
-                            AddTag(sb, "609", fixLeg.LegSecurityType, True)
-                            AddTag(sb, "600", fixLeg.LegSymbol, True)
-                            AddTag(sb, "602", fixLeg.LegSecurityID, True)
-                            AddTag(sb, "603", fixLeg.LegSecurityIDSource, True)
-                            AddTag(sb, "613", fixLeg.LegOptAttribute, True)
-                            AddTag(sb, "687", fixLeg.LegRatioQty, True)
-                            AddTag(sb, "566", fixLeg.LegPrice, True)
-                            AddTag(sb, "9122", fixLeg.LegMemoField, True)
-                        Next
+                    Next
+                    ' Unlike 552, the leg count is written even when Legs is empty, giving a
+                    ' count of 0.
+                    AddTag(sb, "555", Legs.Count)
+                    For Each fixLeg In Legs
+                        AddTag(sb, "609", fixLeg.LegSecurityType, True)
+                        AddTag(sb, "600", fixLeg.LegSymbol, True)
+                        AddTag(sb, "602", fixLeg.LegSecurityID, True)
+                        AddTag(sb, "603", fixLeg.LegSecurityIDSource, True)
+                        AddTag(sb, "613", fixLeg.LegOptAttribute, True)
+                        AddTag(sb, "687", fixLeg.LegRatioQty, True)
+                        AddTag(sb, "566", fixLeg.LegPrice, True)
+                        AddTag(sb, "9122", fixLeg.LegMemoField, True)
                     Next
                 End If
         End Select

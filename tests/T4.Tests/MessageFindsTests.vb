@@ -16,4 +16,15 @@ Public Class MessageFindsTests
         Assert.Equal("2.5", loBack.TradingCollarVariation)
     End Sub
 
+    <Fact>
+    Public Sub IceCrossOrder_KeepsItsLegsOnceWithTwoSides()
+        Dim loMsg As New MsgFIXNewOrderCross() With {.MessageVersion = FIXUtil.FixMessageVersion.ICE, .CrossID = "X1"}
+        loMsg.Sides.Add(New MsgFIXNewOrder() With {.ClOrdID = "B1", .Side = "1"})
+        loMsg.Sides.Add(New MsgFIXNewOrder() With {.ClOrdID = "S1", .Side = "2"})
+        loMsg.Legs.Add(New FIXLeg() With {.LegSymbol = "L1", .LegRatioQty = "1"})
+        Dim loBack = RoundTrip(loMsg)
+        Assert.Equal({"B1", "S1"}, loBack.Sides.Select(Function(s) s.ClOrdID))
+        Assert.Equal({"L1"}, loBack.Legs.Select(Function(l) l.LegSymbol))
+    End Sub
+
 End Class
