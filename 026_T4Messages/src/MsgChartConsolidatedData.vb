@@ -9,9 +9,9 @@ Public Class MsgChartConsolidatedData
 #Region " Constants "
     ''' <summary>
     ''' Version 2 appended CacheGenerationDate to the end of the payload, so version 1 payloads end
-    ''' before it.
+    ''' before it. Version 3 appended Flags after it.
     ''' </summary>
-    Const mciMessageVersion As Short = 2
+    Const mciMessageVersion As Short = 3
 #End Region
 
 #Region " Public Message Data "
@@ -60,6 +60,7 @@ Public Class MsgChartConsolidatedData
         Message.WriteInt(olWriter, ConsolidatedChartData.Length, IntSize.Int)
         olWriter.Write(ConsolidatedChartData)
         olWriter.Write(CacheGenerationDate.Ticks)
+        olWriter.Write(Convert.ToInt32(Flags))
 
         Return olMS.ToArray
 
@@ -88,6 +89,9 @@ Public Class MsgChartConsolidatedData
         ' whatever value it already had.
         If MessageVersion > 1 Then
             CacheGenerationDate = New Date(olReader.ReadInt64)
+        End If
+        If MessageVersion > 2 Then
+            Flags = olReader.ReadInt32
         End If
 
     End Sub

@@ -27,4 +27,10 @@ Public Class MessageFindsTests
         Assert.Equal({"L1"}, loBack.Legs.Select(Function(l) l.LegSymbol))
     End Sub
 
+    <Fact>
+    Public Sub ChartConsolidatedData_KeepsItsFlags()
+        Dim loBack = RoundTrip(New MsgChartConsolidatedData() With {.RequestID = "R1", .Flags = ChartDataResponseFlags.NoCache})
+        Assert.Equal(ChartDataResponseFlags.NoCache, loBack.Flags)
+    End Sub
+
 End Class
