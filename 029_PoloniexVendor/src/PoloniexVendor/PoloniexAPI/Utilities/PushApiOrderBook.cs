@@ -146,8 +146,8 @@ namespace PoloniexVendor.PoloniexAPI.Utilities
                             Price = item[3].Value<double>()
                         };
                         double amount = item[4].Value<double>();
-                        // Size is price times amount, i.e. quote value, e.g. 0.02 x 5 gives 0.1.
-                        trade.Size = trade.Price * amount;
+                        // Size is the traded amount, e.g. 5 for 5 units at 0.02.
+                        trade.Size = amount;
                         // Time is given in Unix seconds; the cast to int limits it to dates up to
                         // the year 2038.
                         trade.DateTime = DateTimeOffset.FromUnixTimeSeconds((int)item[5].Value<long>()).UtcDateTime;
