@@ -244,6 +244,22 @@ public sealed class OandaVendorTests
         Assert.DoesNotContain(fixture.Connection.BusinessObjects.Positions, p => p.Symbol.Id == "XAU_USD");
     }
 
+    private sealed class QuietRatesSession : OandaV20Vendor.OandaAPIWrapper.StreamSessions.StreamSession<OandaV20Vendor.OandaAPIWrapper.DataTypes.Price>
+    {
+        protected override TimeSpan TimeToDiconnect => TimeSpan.FromSeconds(1);
+        public QuietRatesSession(Credentials c) => requestUrl = $"{c.StreamingUri}/v3/accounts/{OandaFixture.AccountId}/pricing/stream?instruments=GBP_USD";
+    }
+
+    [Fact]
+    public void AStreamThatFallsSilentIsDroppedAfterItsSilenceLimit()
+    {
+        // the server's first heartbeat comes after 5 s, so the stream is silent for longer than the 1 s limit
+        var credentials = new Credentials(EEnvironment.Practice, OandaFixture.Token);
+        using var session = new QuietRatesSession(credentials);
+        session.StartSession(credentials);
+        Assert.True(SpinWait.SpinUntil(() => !session.SessionIsActive, TimeSpan.FromSeconds(4)), "the silent session still reports active");
+    }
+
     [Fact]
     public void MarketOrderWithoutAPriceIsRefusedWithTheBrokersMessage()
     {

@@ -95,8 +95,10 @@ namespace OandaV20Vendor.OandaAPIWrapper.StreamSessions
             {
                 try
                 {
-                    // The silence check runs only after a line arrives, so a fully stalled stream
-                    // holds here until the read itself fails or ends.
+                    // TimeToDiconnect without a parsed line closes the body, which also ends a read
+                    // that a fully stalled stream holds here.
+                    using var silence = new CancellationTokenSource(TimeToDiconnect);
+                    silence.Token.Register(body.Dispose);
                     while (!reader.EndOfStream)
                     {
                         var data = reader.ReadLine();
@@ -110,6 +112,7 @@ namespace OandaV20Vendor.OandaAPIWrapper.StreamSessions
                             // The timer is set only after a line parses, so lines that fail to
                             // parse do not count as live data.
                             lastReciveDataTime = DateTime.UtcNow;
+                            silence.CancelAfter(TimeToDiconnect);
                             if (item.IsHeartbeat() == false)
                                 DataReceived?.Invoke(item);
                         }
