@@ -79,9 +79,9 @@ public class ThemeColorsContainer :
         // Each line has the slot's attribute Name and its colour as an HTML string from
         // ColorTranslator.ToHtml, between fixed resource strings.
         string str2 = $"{StringResources.냎낦()}{colorDescriptionAttribute.Name}{StringResources.냡()}{ColorTranslator.ToHtml(value)}{StringResources.낭낿()}";
-        yield return str2;
         if (str1 != null && str1 != colorDescriptionAttribute.Group)
           yield return StringResources.낭냪();
+        yield return str2;
         str1 = colorDescriptionAttribute.Group;
       }
     }
