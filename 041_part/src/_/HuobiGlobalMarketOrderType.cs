@@ -26,9 +26,9 @@ namespace 낣
 			{
 				return orderSettings;
 			}
-			// Unlike the limit type, margin mode is added for any 낣낫 derivative, without checking
-			// the supported modes.
-			if (instrument.SymbolType != 0 && instrument is 낣낫)
+			// As in the limit type, margin mode is offered only when the swap supports both cross
+			// and isolated, defaulting to isolated.
+			if (instrument.SymbolType != 0 && instrument is 낣낫 swapInstrument && swapInstrument.SupportedMardinMode == HoubiGlobalUsdtSwapMaringMode.CrossAndIsolated)
 			{
 				낣낤.낿(orderSettings, HoubiGlobalDirevativeUsdtSwapMarginMode.Isolated, 0);
 			}
