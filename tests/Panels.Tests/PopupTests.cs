@@ -105,3 +105,15 @@ public class PopupTests
         Assert.Equal((new DateTime(2026, 3, 2), new DateTime(2026, 3, 5)), (picked.RangeSelector.From, picked.RangeSelector.To));
     }
 }
+
+public class DateRangePickerTests
+{
+    [Fact]
+    public void Populate_runs_the_click_script_instead_of_replacing_the_markup()
+    {
+        var args = new PluginParameters { { "PARAMETER", new DatePickerParams { Format = DatePickerPluginFormat.Classic, Ranges = new(), RangeSelector = new DateTimeRange(DateTime.Today, DateTime.Today.AddDays(1)) } } };
+        var panel = PanelTests.Open<DateRangePicker.DateRangePickerPlugin>("DateRangePickerPlugin", args);
+
+        Assert.Contains(((Headless)(object)panel.Window.Browser).Updates, u => u.Value == "$('#demo').click();" && u.Action == HtmlAction.DoInJavaScript);
+    }
+}

@@ -59,7 +59,7 @@ namespace DateRangePicker
 
             // This has to follow the markup update so that the calendar exists when its click is
             // triggered.
-            Window!.Browser.UpdateHtml(string.Empty, HtmlAction.InnerHtml, "$('#demo').click();");
+            Window!.Browser.UpdateHtml(string.Empty, HtmlAction.DoInJavaScript, "$('#demo').click();");
         }
 
         public override void UpdateSettings()
