@@ -178,8 +178,8 @@ namespace CorrelationMatrixPanel.Views
                     var exportCell = new ExporterCell() { Value = currCell.Value, FormattedValue = currCell.Value.ToString() };
                     // Export keeps the full grid shape and blanks the hidden half with empty
                     // strings rather than removing those cells.
-                    if ((this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[0] && currCell.State == CellState.Dublicate) ||
-                        (this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[1] && currCell.State == CellState.Working))
+                    if ((this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[0] && currCell.State == CellState.Working) ||
+                        (this.MatrixValuesPosition == MATRIX_VALUES_POSITION_OPTIONS[1] && currCell.State == CellState.Dublicate))
                     {
                         exportCell.Value = string.Empty;
                         exportCell.FormattedValue = string.Empty;
