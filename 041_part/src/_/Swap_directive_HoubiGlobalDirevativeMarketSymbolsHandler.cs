@@ -122,7 +122,7 @@ namespace 낣
                 [Constants.Common.symbol] = symbol.Symbol,
                 [Constants.Common.leverRate] = leverRate
             };
-            var url = 냝냹.Build(HttpMethod.Post, Constants.HuobiGlobalDirevativeSwap.HuobiGlobalDirevativeCommonInquiry.set_swap_switch_lever_rate(), TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow);
+            var url = 냝냹.Build(HttpMethod.Post, Constants.HuobiGlobalDirevativeSwap.HuobiGlobalDirevativeCommonInquiry.set_swap_cross_order_margin_mode(), TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.DateTimeUtcNow);
             return 낿<낰.낰냌>(url, parameters, token, out error);
         }
 
