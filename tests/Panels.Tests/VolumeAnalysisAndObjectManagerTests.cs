@@ -111,6 +111,21 @@ public class VolumeAnalysisAndObjectManagerTests
         Assert.True(chart.VolumeAnalysisRenderersSet.LeftProfileVisible);
     }
 
+    // The VWAP screen's Populate shows its window and keeps the settings button and VWAP rows it drew.
+    [Fact]
+    public void Vwap_screen_shows_its_window_without_replacing_its_markup()
+    {
+        var chart = NewChart();
+        var screen = PanelTests.Open<VolumeAnalysisPlugin.VolumeAnalysisScreen>("VolumeAnalysisScreen", new PluginParameters
+        {
+            { "PARAMETER", new VolumeAnalysisParameters { Type = VolumeAnalysisPluginType.Vwap, Parameter = new ChartVwapRenderer[0], Chart = chart, SymbolVolumeType = SymbolVolumeType.Volume } },
+        });
+
+        var updates = ((Headless)(object)screen.Window.Browser).Updates;
+        Assert.DoesNotContain(updates, u => u.Id == "VWAP" && u.Action == HtmlAction.InnerHTML);
+        Assert.Contains(updates, u => u.Id == "VWAP" && u.Action == HtmlAction.Visible && u.Value == "true");
+    }
+
     // The object manager lists the chart's indicator; its remove button takes the indicator off the chart.
     [Fact]
     public void Object_manager_lists_the_charts_indicator_and_removes_it()

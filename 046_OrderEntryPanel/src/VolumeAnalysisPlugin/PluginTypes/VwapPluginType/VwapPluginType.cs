@@ -62,7 +62,7 @@ public class VwapPluginType : IPluginType
 
     public void Populate()
     {
-        this.browser.UpdateHtml(ID.WINDOW, HtmlAction.InnerHTML, "true");
+        this.browser.UpdateHtml(ID.WINDOW, HtmlAction.Visible, "true");
     }
 
     public void Dispose()
