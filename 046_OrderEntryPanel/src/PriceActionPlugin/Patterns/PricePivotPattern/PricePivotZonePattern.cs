@@ -112,6 +112,8 @@ namespace PriceActionPlugin.Patterns.PricePivotPattern
         {
             PatternDate = default;
             Age = 0;
+            IntersectedZonesBottom.Clear();
+            IntersectedZonesTop.Clear();
             var result = new List<SlTpIntersection>();
             var rightBorder = Core.Instance.TimeUtils.DateTimeUtcNow;
             // Start of the newest zone window: PazZoneLength periods back from now. The replay
@@ -343,8 +345,8 @@ namespace PriceActionPlugin.Patterns.PricePivotPattern
             {
                 if (Calculator.IsClosePriceIntersectZoneBottom(open, close, zone))
                 {
-                    // These lists are fields and keep zones across windows, so a breakout stays
-                    // open until a later bar hits its stop or target.
+                    // These lists are fields and keep zones across windows of one run, so a
+                    // breakout stays open until a later bar hits its stop or target.
                     IntersectedZonesBottom.Add(zone);
                 }
                 
