@@ -342,6 +342,40 @@ public class LocalCopyTradingPanelTests
     }
 
     [Fact]
+    public void A_masters_cancel_all_is_repeated_on_each_follower_of_a_portfolio_copying_bot()
+    {
+        var market = NewMarket();
+        var other = NewMarket();
+        var symbol = AddSymbol(market, "EURUSD");
+        other.Vendor.AddSymbol(symbol.Id);
+        var bot = NewBot(market, 1, CopyTradingAlgorithmType.PortfolioCopying);
+        bot.Dependencies = [.. bot.Dependencies, new LocalCopyTradingDependency(bot)
+            { ConnectionId = other.Connection.Id, Account = other.Follower, QuantityMode = LocalCopyTradingQuantityMode.Multiplier, QuantityMultiplier = 1, IsActive = true }];
+        // the followers taken one after another, as where they outnumber the cores
+        CustomSessionsManagerTests.Get<ParallelOptions>(CustomSessionsManagerTests.Get<object>(bot, "algorithm"), "ParallelOptions").MaxDegreeOfParallelism = 1;
+        try
+        {
+            bot.IsActive = true;
+            var result = Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = market.Master, Side = Side.Sell, OrderTypeId = OrderType.Limit, Price = 1.15, Quantity = 0.1 });
+            var order = Core.Instance.GetOrderById(result.OrderId, market.Connection.Id);
+            Order[] FollowerOrders() => Core.Instance.Orders.Where(o => Equals(o.Account, market.Follower) || Equals(o.Account, other.Follower)).ToArray();
+            Assert.True(SpinWait.SpinUntil(() => FollowerOrders().Length == 2, 60000));
+
+            // the master connection announces a cancel-all of the master account, and the vendor cancels its order
+            typeof(Core).GetMethod("OnNewRequest", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)!
+                .Invoke(Core.Instance, [market.Connection, new CancelAllOpenOrdersRequests.CancelAllOpenOrdersOnAccountRequest { AccountComplexIdentifier = market.Master.ComplexId }]);
+            market.Vendor.CancelOrder(new CancelOrderRequestParameters { Order = order });
+
+            // mended: the first follower to repeat the cancel-all marked it handled for all, so the other kept its order
+            Assert.True(SpinWait.SpinUntil(() => FollowerOrders().Length == 0, 10000), string.Join(", ", FollowerOrders().Select(o => o.Account.Connection.Name)));
+        }
+        finally
+        {
+            LocalCopyTradingManager.Instance.Remove(bot);
+        }
+    }
+
+    [Fact]
     public void When_the_master_reverses_the_follower_reverses_and_stays_linked()
     {
         var market = NewMarket();

@@ -422,17 +422,21 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
             {
                 Logger.DebugLog(dependency.ToString(), $"Request founded: {requestParameters} ({triggeredOrderHistory.Id})", nameof(CancelOrder));
 
-                // One cancel-all on the parent produces an event per cancelled order. The request
-                // id recorded here makes sure the group cancel is repeated only once.
-                if (handledGroupedRequest.Contains(requestParameters.RequestId))
+                // One cancel-all on the parent produces an event per cancelled order. The follower
+                // and request id recorded here make sure each follower repeats the group cancel only once.
+                lock (handledGroupedRequest)
                 {
-                    Logger.DebugLog(dependency.ToString(), $"Request already handled: {requestParameters} ({triggeredOrderHistory.Id})", nameof(CancelOrder));
-                    return;
+                    if (handledGroupedRequest.Contains((dependency, requestParameters.RequestId)))
+                    {
+                        Logger.DebugLog(dependency.ToString(), $"Request already handled: {requestParameters} ({triggeredOrderHistory.Id})", nameof(CancelOrder));
+                        return;
+                    }
                 }
                 
                 if (TryHandleGroupRequest())
                 {
-                    handledGroupedRequest.Add(requestParameters.RequestId);
+                    lock (handledGroupedRequest)
+                        handledGroupedRequest.Add((dependency, requestParameters.RequestId));
                     return;
                 }
             }

@@ -27,10 +27,10 @@ namespace LocalCopyTradingPanel.BusinessLayer.Algorithms
         private Task linkOrdersTask;
 
         /// <summary>
-        /// Request ids of cancel-all requests already repeated. It is not cleared when the active
-        /// state changes.
+        /// Followers and request ids of cancel-all requests already repeated, guarded by locking the
+        /// set itself. It is not cleared when the active state changes.
         /// </summary>
-        private readonly HashSet<long> handledGroupedRequest;
+        private readonly HashSet<(LocalCopyTradingDependency, long)> handledGroupedRequest;
         private readonly ActionBufferedProcessor forceExecutionOrderProcessor;
 
         public PortfolioCopyTradingAlgorithm(ICopyTradingBotContext context) : base(context)
