@@ -47,7 +47,7 @@ namespace TDAmeritradeVendor
 				new() { Id = Strings.Long_Option_Value_Id(), NameKey = loc.key(Strings.Long_Option_Value_Name()), DataType = ComparingType.Double, Value = q.longOptionMarketValue, SortIndex = r++, GroupInfo = Strings.Balances_Group() },
 				new() { Id = Strings.Long_Stock_Value_Id(), NameKey = loc.key(Strings.Long_Stock_Value_Name()), DataType = ComparingType.Double, Value = q.longStockValue, SortIndex = r++, GroupInfo = Strings.Balances_Group() },
 				new() { Id = Strings.Maintenance_Call_Id(), NameKey = loc.key(Strings.Maintenance_Call_Name()), DataType = ComparingType.Double, Value = q.maintenanceCall, SortIndex = r++, GroupInfo = Strings.Balances_Group() },
-				new() { Id = Strings.Maintenance_Requirement_Id(), NameKey = loc.key(Strings.Maintenance_Requirement_Name()), DataType = ComparingType.Double, Value = q.maintenanceCall, SortIndex = r++, GroupInfo = Strings.Balances_Group() },
+				new() { Id = Strings.Maintenance_Requirement_Id(), NameKey = loc.key(Strings.Maintenance_Requirement_Name()), DataType = ComparingType.Double, Value = q.maintenanceRequirement, SortIndex = r++, GroupInfo = Strings.Balances_Group() },
 				new() { Id = Strings.Margin_Id(), NameKey = loc.key(Strings.Margin_Name()), DataType = ComparingType.Double, Value = q.margin, SortIndex = r++, GroupInfo = Strings.Balances_Group() },
 				new() { Id = Strings.Margin_Equity_Id(), NameKey = loc.key(Strings.Margin_Equity_Name()), DataType = ComparingType.Double, Value = q.marginEquity, SortIndex = r++, GroupInfo = Strings.Balances_Group() },
 				new() { Id = Strings.Money_Market_Fund_Id(), NameKey = loc.key(Strings.Money_Market_Fund_Name()), DataType = ComparingType.Double, Value = q.moneyMarketFund, SortIndex = r++, GroupInfo = Strings.Balances_Group() },

@@ -100,6 +100,14 @@ public sealed class TDAmeritradeVendorTests : IClassFixture<BrokerFixture>
     }
 
     [Fact]
+    public void OpeningBalancesShowTheMaintenanceRequirementInItsRow()
+    {
+        var create = typeof(Vendor56).GetMethod("CreateInitialBalancesInfo", BindingFlags.Static | BindingFlags.NonPublic);
+        var items = (IEnumerable<AdditionalInfoItem>)create.Invoke(null, new object[] { new RestApi.InitialBalances { maintenanceCall = 1, maintenanceRequirement = 250 } });
+        Assert.Equal(250.0, items.Single(i => i.Id == Strings.Maintenance_Requirement_Id()).Value);
+    }
+
+    [Fact]
     public void PlaceThenCancelOrder()
     {
         f.Vendor.GetNonFixedSymbol(new GetSymbolRequestParameters { SymbolId = "MSFT" });
