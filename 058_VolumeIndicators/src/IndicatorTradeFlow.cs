@@ -116,6 +116,7 @@ namespace VolumeIndicators
                     // New trades go in at index 0, so the list runs newest first and painting
                     // walks from the right edge leftward.
                     trades.Insert(0, tradeData);
+                    CircleCalculation();
 
                 }
 
@@ -430,8 +431,8 @@ namespace VolumeIndicators
 
         /// <summary>
         /// Sizes every stored circle again, then removes the oldest trades from the end until the
-        /// total width, less the spacing between circles, fits under 110% of the window width. If
-        /// the list becomes empty while the condition still holds, the indexing throws.
+        /// total width, less the spacing between circles, fits under 110% of the window width or
+        /// the list is empty. It runs at init and after each new trade is stored.
         /// </summary>
         private void CircleCalculation()
         {
@@ -445,7 +446,7 @@ namespace VolumeIndicators
 
             // The limit is rechecked on every pass because removing a trade also reduces the
             // spacing term by one gap.
-            while (totalTradesSize >= CurrentChart?.MainWindow.ClientRectangle.Width * 1.1 - circleDistance * (trades.Count - 1))
+            while (trades.Count > 0 && totalTradesSize >= CurrentChart?.MainWindow.ClientRectangle.Width * 1.1 - circleDistance * (trades.Count - 1))
             {
                 totalTradesSize -= trades[trades.Count - 1].circleDiameter;
                 trades.RemoveAt(trades.Count - 1);

@@ -141,6 +141,22 @@ public class VolumeIndicatorsTests
     }
 
     [Fact]
+    public void TradesFlow_KeepsOnlyTheTradesTheWindowCanShow()
+    {
+        var symbol = TestMarket.AddSymbol(0.25, TestMarket.MinuteBars(Start, new double[] { 100 }, new double[] { 1 }));
+        var history = symbol.GetHistory(Period.MIN1, Start);
+        var indicator = Create("Trades Flow");
+        indicator.CurrentChart = new TestChart(history);
+        history.AddIndicator(indicator);
+
+        for (int i = 0; i < 300; i++)
+            TestMarket.Vendor.PushLast(symbol.Id, 100 + i % 4 * 0.25, 1, Start.AddSeconds(20 + i), i % 2 == 0 ? AggressorFlag.Buy : AggressorFlag.Sell);
+
+        Assert.InRange(TestMarket.GetField<List<TradeData>>(indicator, "trades").Count, 1, 100);
+        history.RemoveIndicator(indicator);
+    }
+
+    [Fact]
     public void DynamicVpoc_BuildsTheSessionProfileFromTickHistory_AndMovesWithLiveTrades()
     {
         var ticks = new List<HistoryItemLast>
