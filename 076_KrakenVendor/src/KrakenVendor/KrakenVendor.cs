@@ -812,11 +812,11 @@ namespace KrakenVendor
 
 			Quote bidAsk = CreateQuote(symbolName, data);
 			aggressorFlagCalculator.CollectBidAsk(bidAsk);
-			// Quote and Last are subscriber counts. A day bar subscription adds a quote subscriber
-			// without a trade one, so quotes are pushed only while quote subscribers outnumber
-			// trade ones. For example, Quote=2, Last=1 pushes, while Quote=1, Last=1 does not. The
+			// Quote and Level2 are subscriber counts. A Level2 subscription adds a quote subscriber
+			// too, so quotes are pushed only while quote subscribers outnumber Level2 ones. For
+			// example, Quote=2, Level2=1 pushes, while Quote=1, Level2=1 does not. The
 			// calculator still receives every quote.
-			if (subscriptions[symbolName].Quote - subscriptions[symbolName].Last > 0)
+			if (subscriptions[symbolName].Quote - subscriptions[symbolName].Level2 > 0)
 			{
 				PushMessage(bidAsk);
 			}
