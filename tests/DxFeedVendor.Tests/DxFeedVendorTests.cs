@@ -212,4 +212,15 @@ public sealed class DxFeedVendorTests
         });
         Assert.Equal(new[] { DxFeedFixture.Front }, found.Select(s => s.Id).Distinct());
     }
+
+    [Fact]
+    public void AFailedHistoryRequestLetsTheNextOneOfItsSymbolRun()
+    {
+        var client = new DxFeedClient(); // not connected: the history subscription can't be made
+        var symbol = com.dxfeed.api.candle.CandleSymbol.ValueOf(DxFeedFixture.Front);
+        client.GetHistory(symbol, DxFeedFixture.HistoryStart, DxFeedFixture.HistoryStart.AddMinutes(3), CancellationToken.None);
+        using var cts = new CancellationTokenSource(TimeSpan.FromSeconds(10));
+        client.GetHistory(symbol, DxFeedFixture.HistoryStart, DxFeedFixture.HistoryStart.AddMinutes(3), cts.Token);
+        Assert.False(cts.IsCancellationRequested, "the second request waited for the failed one");
+    }
 }

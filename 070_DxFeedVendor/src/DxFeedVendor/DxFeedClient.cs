@@ -367,6 +367,7 @@ namespace DxFeedVendor
                 FromTime = fromUTC,
                 ToTime = toUTC
             };
+            IDxSubscription historySubscription = null;
             try
             {
                 // Only one history request per base symbol runs at a time. Under the lock, the
@@ -385,22 +386,25 @@ namespace DxFeedVendor
                     candleListenersCache[candleSymbol.BaseSymbol] = listener;
                 }
 
-                var historySubscription = connection.CreateSnapshotSubscription(fromUTC, listener);
+                historySubscription = connection.CreateSnapshotSubscription(fromUTC, listener);
 
                 historySubscription.AddSymbol(candleSymbol);
                 // Blocks until the listener reports that the range is complete or the token is
                 // cancelled.
                 listener.WaitForResponse(token);
                 historySubscription.Clear();
-                historySubscription.Dispose();
-                candleListenersCache.Remove(candleSymbol.BaseSymbol);
-                // Marking the listener disposed releases any caller spinning in WaitMyTurn for
-                // this base symbol.
-                listener.IsDisposed = true;
             }
             catch (Exception e)
             {
                 Core.Instance.Loggers.Log(e, "dxFeed: Get history");
+            }
+            finally
+            {
+                historySubscription?.Dispose();
+                // Only this request's own listener is removed, and marking it disposed releases
+                // any caller spinning in WaitMyTurn for this base symbol.
+                candleListenersCache.Remove(new KeyValuePair<string, HistoryCandleListener>(candleSymbol.BaseSymbol, listener));
+                listener.IsDisposed = true;
             }
             // On an exception, whatever the listener had collected so far is still returned.
             return listener.Responce;
