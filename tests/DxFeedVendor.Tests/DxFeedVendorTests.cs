@@ -223,4 +223,12 @@ public sealed class DxFeedVendorTests
         client.GetHistory(symbol, DxFeedFixture.HistoryStart, DxFeedFixture.HistoryStart.AddMinutes(3), cts.Token);
         Assert.False(cts.IsCancellationRequested, "the second request waited for the failed one");
     }
+
+    [Fact]
+    public void AHolidayTheScheduleListsWithoutSessionsIsRecorded()
+    {
+        var front = fixture.Connection.BusinessObjects.GetSymbol(DxFeedFixture.Front);
+        // the schedule service lists weekends as holidays without sessions
+        Assert.Contains(front.CurrentSessionsInfo.Holidays, h => h.Date.DayOfWeek == DayOfWeek.Sunday);
+    }
 }

@@ -193,15 +193,11 @@ class DxFeedSymbolSessionsManager : IDisposable
 
             if (day.IsHoliday)
             {
-                // A holiday day is recorded only when it lists sessions; a holiday with an empty
-                // list is neither a holiday nor a trading day.
-                if (day.Sessions.Length > 0)
+                // A holiday day is recorded whether or not it lists sessions.
+                holidays.Add(new HolidayInfo
                 {
-                    holidays.Add(new HolidayInfo
-                    {
-                        Date = date,
-                    });
-                }
+                    Date = date,
+                });
 
                 continue;
             }
