@@ -266,7 +266,7 @@ namespace DeltaVendor.Vendors
 
             DeltaVendorRequestResult<DeltaOrder[]> RequestPage(string after)
             {
-                using var request = new DeltaHttpRequest(this.vendorSettings.Rest, Paths.Ticker(), HttpMethod.Get, this.vendorSettings.SecretKey, JsonOptions)
+                using var request = new DeltaHttpRequest(this.vendorSettings.Rest, Paths.OrdersHistory(), HttpMethod.Get, this.vendorSettings.SecretKey, JsonOptions)
                     .SetParameter("start_time", startTime)
                     .SetParameter("end_time", endTime)
                     .SetParameter("page_size", pageSize);
