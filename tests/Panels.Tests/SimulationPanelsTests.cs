@@ -109,6 +109,17 @@ public class SimulationPanelsTests
     }
 
     [Fact]
+    public void Market_replay_panel_shows_the_editable_settings_while_stopped()
+    {
+        var panel = PanelTests.Open<MarketReplayPanel.MarketReplayPanel>("MarketReplayPanel");
+        object View(string field) => typeof(MarketReplayPanel.MarketReplayPanel).GetField(field, BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
+
+        Assert.Equal("Stopped", Get(Shared(typeof(MarketReplayPanel.MarketReplayPanel), "historyPlayer"), "State").ToString());
+        Assert.True((bool)Get(View("enviromentEditableViewController"), "Visible"));
+        Assert.False((bool)Get(View("enviromentLockedViewController"), "Visible"));
+    }
+
+    [Fact]
     public void Trading_simulator_start_is_refused_by_the_licence_and_behind_it_the_simulator_takes_the_panels_symbol()
     {
         var source = SimulationSourceVendor.CreateSymbol("TS");

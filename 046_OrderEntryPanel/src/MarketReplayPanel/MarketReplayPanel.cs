@@ -404,8 +404,8 @@ public sealed class MarketReplayPanel : Plugin
 		switch (state)
 		{
 			case BacktesterState.Stopped:
-				this.enviromentEditableViewController.Visible = false;
-				this.enviromentLockedViewController.Visible = true;
+				this.enviromentEditableViewController.Visible = true;
+				this.enviromentLockedViewController.Visible = false;
 				this.startButtonController.Visible = true;
 				this.stopButtonController.Visible = false;
 				break;
@@ -413,8 +413,8 @@ public sealed class MarketReplayPanel : Plugin
 			case BacktesterState.Caching:
 			case BacktesterState.Initing:
 			case BacktesterState.Running:
-				this.enviromentEditableViewController.Visible = true;
-				this.enviromentLockedViewController.Visible = false;
+				this.enviromentEditableViewController.Visible = false;
+				this.enviromentLockedViewController.Visible = true;
 				// While a replay is active, the locked view is refreshed on every state change so
 				// it reflects the current player settings.
 				this.enviromentLockedViewController.Populate();
