@@ -264,6 +264,9 @@ Public Class User
                 msPassword = msNewPassword
                 msNewPassword = ""
             End If
+        Else
+            ' A refused change keeps the current password, so later logins ask for no change.
+            msNewPassword = ""
         End If
         RaisePasswordChangeResponse(poMessage.Result)
     End Sub
@@ -357,6 +360,7 @@ Public Class User
                     loMessage.Password = psOldPassword
                     loMessage.NewPassword = psNewPassword
                     If Not Me.Host.SendMessage(loMessage) Then
+                        Me.msNewPassword = ""
                         RaisePasswordChangeResponse(T4.LoginResult.ConnectionNotAvailable, "Not connected")
                     End If
                 Else

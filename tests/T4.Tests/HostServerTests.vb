@@ -99,6 +99,23 @@ Public Class HostServerTests
     End Sub
 
     <Fact>
+    Public Sub RefusedPasswordChange_IsNotAskedForAgainAtTheNextLogin()
+        Using loServer = NewServer()
+            Dim loResult As LoginResult
+            Dim loHost = Connect(Password, loResult)
+            Try
+                Assert.Equal(LoginResult.Success, loResult)
+                loHost.MasterUser.ChangePassword(Password, "N3w#Secret99", Sub(e) Return)
+                ' The stand-in answers no change, so the server's refusal is handed to the user list as the Host hands it on.
+                loHost.Users.ProcessChangePasswordResponse(New T4.Messages.MsgChangePasswordResponse With {.UserID = loHost.MasterUser.UserID, .Result = LoginResult.Failed})
+                Assert.Equal("", loHost.MasterUser.GetLoginMaster().NewPassword)
+            Finally
+                loHost.Dispose()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AdditionalUser_WithLongPassword_LogsIn_AndItsAccountJoinsTheSortedList()
         Const LongPassword As String = "a-passphrase-of-29-characters"
         Using loServer = NewServer()
