@@ -206,4 +206,28 @@ public class NotificationCenterTests
         Assert.True(copy.IsCategoryForNotification(new DealTicket { Header = "Order filled" }));
         Assert.False(copy.IsCategoryForNotification(new DealTicket { Header = "Order cancelled" }));
     }
+
+    [Fact]
+    public void Popups_of_a_top_position_drop_the_bottom_alignment_and_of_a_bottom_position_take_it()
+    {
+        var popup = PanelTests.Open<NotificationCenterPlugin.NotificationPopupPlugin>("NotificationPopupPlugin", new PluginParameters());
+        var manager = NotificationCenterPlugin.NotificationCenterPlugin.NotificationsManager;
+        var position = manager.PopupsPosition;
+        try
+        {
+            var updates = ((Headless)(object)popup.Window.Browser).Updates;
+            foreach (var (where, action) in new[] { (PopupPosition.TopRight, HtmlAction.RemoveClass), (PopupPosition.BottomLeft, HtmlAction.AddClass) })
+            {
+                manager.PopupsPosition = where;
+                typeof(NotificationCenterPlugin.NotificationPopupPlugin).GetMethod("UpdateBounds", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(popup, null);
+                lock (updates)
+                    Assert.Equal(action, updates.Last(u => u.Id == "dt_body" && u.Value == "bottom").Action);
+            }
+        }
+        finally
+        {
+            manager.PopupsPosition = position;
+            popup.Dispose();
+        }
+    }
 }

@@ -156,25 +156,25 @@ namespace NotificationCenterPlugin
 			switch (NotificationCenterPlugin.NotificationsManager.PopupsPosition)
 			{
 				case global::NotificationCenterPlugin.Model.PopupPosition.TopLeft:
-					// Top positions add the "bottom" class and bottom positions remove it; the
+					// Bottom positions add the "bottom" class and top positions remove it; the
 					// vertical placement comes from that class in the HTML, since the window
 					// itself always starts 51 pixels below the top.
-					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.AddClass, "bottom");
+					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.RemoveClass, "bottom");
 					location = new Point(activeWindowBound.Left, activeWindowBound.Top + 51);
 					break;
 
 				case global::NotificationCenterPlugin.Model.PopupPosition.TopRight:
-					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.AddClass, "bottom");
+					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.RemoveClass, "bottom");
 					location = new Point(activeWindowBound.Right - size.Width, activeWindowBound.Top + 51);
 					break;
 
 				case global::NotificationCenterPlugin.Model.PopupPosition.BottomLeft:
-					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.RemoveClass, "bottom");
+					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.AddClass, "bottom");
 					location = new Point(activeWindowBound.Left, activeWindowBound.Top + 51);
 					break;
 
 				case global::NotificationCenterPlugin.Model.PopupPosition.BottomRight:
-					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.RemoveClass, "bottom");
+					this.Window.Browser.UpdateHtml(HTML_ID_DT_BODY, HtmlAction.AddClass, "bottom");
 					location = new Point(activeWindowBound.Right - size.Width, activeWindowBound.Top + 51);
 					break;
 
