@@ -93,6 +93,19 @@ public class OrderEntryPanelTests
         model.AdditionalParameters.GetItemByName("Quantity").Value = quantity;
     }
 
+    [Fact]
+    public void A_trailing_bracket_shows_its_editor_once_a_selection_that_allows_no_trailing_switches_trailing_off()
+    {
+        var bracket = new OrderEntryPanel.ViewControllers.Brackets.Single.BracketViewController.BracketViewController(
+            Headless.Create<IHtmlBindable>(), "tp", new OrderEntryPanel.ViewControllers.Brackets.Single.Behaviors.TakeProfitBehavior()) { IsTrailing = true };
+
+        bracket.Account = connection.Value.BusinessObjects.Accounts.Single();
+        bracket.Symbol = NewSymbol();
+
+        Assert.False(bracket.IsTrailing);
+        Assert.True(bracket.Visible);
+    }
+
     private static void Click(Plugin panel, string id)
     {
         panel.OnAsyncTimer(); // the trading state (the place button's enability) follows the timer

@@ -484,13 +484,13 @@ namespace OrderEntryPanel.ViewControllers.Brackets.Single.BracketViewController
                 else
                 {
                     this.IsTrailingAllowed = this.behavior.IsTrailingAllowed(this.Symbol, this.Account, this.OrderType);
-                    isAllowed1 = this.IsTrailing 
-                        ? this.IsTrailingAllowed 
-                        : this.behavior.IsAllowed(this.Symbol, this.Account, this.OrderType);
                     // If trailing is no longer allowed for the new selection, it is switched off
                     // rather than letting the editor stay hidden.
                     if (!this.IsTrailingAllowed && this.IsTrailing)
                         this.IsTrailing = false;
+                    isAllowed1 = this.IsTrailing 
+                        ? this.IsTrailingAllowed 
+                        : this.behavior.IsAllowed(this.Symbol, this.Account, this.OrderType);
                 }
             }
             catch
