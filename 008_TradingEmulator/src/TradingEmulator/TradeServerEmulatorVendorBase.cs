@@ -895,9 +895,8 @@ namespace TradingEmulator
 
 		private void OnNewQuote(MessageQuote l)
 		{
-			// Level1 quotes always go to SendLevel1 without checking subscriptions. Level2 quotes
-			// are pushed only for Level2 subscribers. DOM quotes are gated by the Last
-			// subscription set.
+			// Level1 quotes always go to SendLevel1 without checking subscriptions. Level2 and DOM
+			// quotes are pushed only for Level2 subscribers.
 			if (!(l is Last last))
 			{
 				if (l is Quote quote)
@@ -913,7 +912,7 @@ namespace TradingEmulator
 				}
 				else if (l is DOMQuote domQuote)
 				{
-					if (subscribedLevelLastSymbols.Contains(domQuote.SymbolId))
+					if (subscribedLevel2Symbols.Contains(domQuote.SymbolId))
 						base.PushMessage(domQuote);
 				}
 			}
