@@ -183,4 +183,27 @@ public class RestClientTests : IAsyncLifetime
             new[] { (limit.Content.OrderId, "LIMIT"), (stop.Content.OrderId, "STOP_MARKET") },
             open.Content.Select(o => (o.OrderId, o.OrderType)).OrderBy(o => o.OrderId).ToArray());
     }
+
+    [Fact]
+    public async Task CancelOcoByClientListId_SendsNoListId()
+    {
+        var handler = new RecordingHandler();
+        var api = Refit.RestService.For<IBinancePortfolioMarginApi>(new HttpClient(handler) { BaseAddress = new Uri(server.BaseAddress) });
+
+        await api.CancelMarginOcoAsync(new BinanceCancelOCOQueryParams { Symbol = "BTCUSDT", ListClientOrderId = "list-1" }, default);
+
+        Assert.Contains("listClientOrderId=list-1", handler.Query);
+        Assert.DoesNotContain("orderListId", handler.Query);
+    }
+
+    private class RecordingHandler : HttpMessageHandler
+    {
+        public string Query;
+
+        protected override Task<HttpResponseMessage> SendAsync(HttpRequestMessage request, CancellationToken cancellationToken)
+        {
+            Query = request.RequestUri.Query;
+            return Task.FromResult(new HttpResponseMessage(System.Net.HttpStatusCode.OK) { Content = new StringContent("{}") });
+        }
+    }
 }
