@@ -126,4 +126,16 @@ public class BybitV5ApiTests
             client.Disconnect();
         }
     }
+
+    [Fact]
+    public void DisconnectedClient_IsNoLongerConnected()
+    {
+        using var server = new BybitServer(API_KEY, SECRET);
+        var client = new BybitMarketClient(Settings(server));
+        Assert.True(client.Connect(CancellationToken.None, "test-" + Guid.NewGuid(), out var error), error);
+
+        client.Disconnect();
+
+        Assert.False(client.IsConnected);
+    }
 }

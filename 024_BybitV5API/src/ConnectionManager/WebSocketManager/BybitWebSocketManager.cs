@@ -50,10 +50,12 @@ namespace BybitV5API.ConnectionManager.WebSocketManager
                 IsConnected = true;
         }
         /// <summary>
-        /// Detaches handlers and unregisters the listener. IsConnected is not changed here.
+        /// Detaches handlers, unregisters the listener and marks the manager disconnected.
         /// </summary>
         internal virtual void Disconnect()
         {
+            IsConnected = false;
+
             if (Listener != null)
             {
                 Listener.OnMessageReceived -= Listener_OnMessageReceived;
