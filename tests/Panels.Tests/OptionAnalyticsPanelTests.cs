@@ -188,6 +188,32 @@ public class OptionAnalyticsPanelTests
     }
 
     [Fact]
+    public void A_real_position_row_dropped_when_its_position_closes_is_let_go()
+    {
+        using var panel = TablePanelHost.Open<OptionAnalyticsPositionsPanel>("OptionAnalyticsPositionsPanel");
+        panel.Processor = OptionsMarket.Processor();
+        var table = (TestAndRealPositionTable)typeof(OptionAnalyticsPositionsPanel).GetField("positionsTable", BindingFlags.NonPublic | BindingFlags.Instance)!.GetValue(panel)!;
+        void Push(Message message) => typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(OptionsMarket.Connection.Vendor, [message]);
+        string id = "P" + Guid.NewGuid().ToString("N")[..6];
+
+        var row = OpenRow();
+        Push(new MessageClosePosition { PositionId = id });
+        Assert.DoesNotContain(table.RowsArray, r => r.item is RealPositionTableItem item && item.PositionId == id);
+
+        GC.Collect();
+        GC.WaitForPendingFinalizers();
+        GC.Collect();
+        Assert.False(row.IsAlive); // the option symbol and the core no longer hold the dropped row
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)]
+        WeakReference OpenRow()
+        {
+            Push(new MessageOpenPosition($"{OptionsTestVendor.UNDERLIER}-{OptionType.Call}-100") { PositionId = id, AccountId = OptionsTestVendor.ACCOUNT_ID, Side = Side.Buy, Quantity = 1, OpenPrice = 3.4, OpenTime = DateTime.UtcNow });
+            return new WeakReference(Assert.Single(table.RowsArray, r => r.item is RealPositionTableItem item && item.PositionId == id).item);
+        }
+    }
+
+    [Fact]
     public void Paper_legs_survive_the_panel_settings_round_trip()
     {
         var processor = OptionsMarket.Processor();

@@ -39,11 +39,19 @@ namespace OptionAnalyticsPanel.InnerRenderers
 
 
             position.Updated += Position_Updated;
-            // These handlers are attached here and this class never detaches them, so the
-            // position, symbol and core keep the row referenced.
+            // These handlers are attached here and detached in Dispose, when the table drops the
+            // row.
             position.Symbol.NewQuote += Symbol_NewQuote;
 
             Core.Instance.OrderAdded += Instance_OrderAdded;
+        }
+
+        public override void Dispose()
+        {
+            position.Updated -= Position_Updated;
+            position.Symbol.NewQuote -= Symbol_NewQuote;
+            Core.Instance.OrderAdded -= Instance_OrderAdded;
+            base.Dispose();
         }
 
         /// <summary>
