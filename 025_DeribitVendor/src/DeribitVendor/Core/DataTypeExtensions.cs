@@ -289,9 +289,9 @@ namespace DeribitVendor.Core
         /// </summary>
         public static DateTime SkipDaysBackward(this DateTime dt, params DayOfWeek[] weekDays)
         {
-            // With no days given, this returns default(DateTime) rather than the input date.
+            // With no days given, this returns the input date unchanged.
             if (weekDays.Length == 0)
-                return default(DateTime);
+                return dt;
             var current = dt;
             // If all seven days are passed this loop never ends, or runs until AddDays throws at
             // DateTime.MinValue.
