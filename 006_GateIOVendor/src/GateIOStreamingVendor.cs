@@ -16,9 +16,9 @@ namespace GateIOVendor
         private readonly IDictionary<string, GateIOSpotOrder> pendingOrders;
         private readonly IDictionary<string, GateIOBalance> accounts;
         protected readonly HashSet<string> allInstruments;
-        protected readonly List<GateIORestUpdate> restUpdates;
+        protected readonly IDictionary<string, List<GateIORestUpdate>> restUpdates;
         public readonly object syncObj;
-        private long lastSynchronizedUpdateId;
+        private readonly IDictionary<string, long> lastSynchronizedUpdateIds;
 
         public GateIOVendor(GateIOStreamingClient s)
         {
@@ -33,7 +33,8 @@ namespace GateIOVendor
             this.api.OnOrderUpdate((StreamingListener<GateIOSpotOrder>)this.OnOrderUpdate);
             subscribedSymbols = (IDictionary<string, GateIOInstrumentContainer>)new Dictionary<string, GateIOInstrumentContainer>();
             allInstruments = new HashSet<string>();
-            restUpdates = new List<GateIORestUpdate>();
+            restUpdates = new Dictionary<string, List<GateIORestUpdate>>();
+            lastSynchronizedUpdateIds = new Dictionary<string, long>();
         }
 
         /// <summary>
@@ -369,10 +370,16 @@ namespace GateIOVendor
         {
             lock (this.syncObj)
             {
+                // Each symbol keeps its own sequence id and buffer.
+                this.lastSynchronizedUpdateIds.TryGetValue(alertSymbol.GateIOInstrumentId, out long lastSynchronizedUpdateId);
+                if (!this.restUpdates.TryGetValue(alertSymbol.GateIOInstrumentId, out var restUpdates))
+                {
+                    this.restUpdates[alertSymbol.GateIOInstrumentId] = restUpdates = new List<GateIORestUpdate>();
+                }
                 // A message that ends before the last applied id adds nothing new, so it is
                 // dropped before it is buffered. For example, with lastSynchronizedUpdateId = 100,
                 // a message with LastUpdateId 99 is ignored.
-                if(value.LastUpdateId < this.lastSynchronizedUpdateId)
+                if(value.LastUpdateId < lastSynchronizedUpdateId)
                 {
                     return;
                 }
@@ -387,8 +394,8 @@ namespace GateIOVendor
                 {
                     // The contiguity check: for example, with lastSynchronizedUpdateId = 100,
                     // [95..101] and [101..120] both match, while [102..120] waits in the buffer.
-                    if(update.FirstUpdateId <= (this.lastSynchronizedUpdateId + 1) &&
-                        update.LastUpdateId >= (this.lastSynchronizedUpdateId + 1))
+                    if(update.FirstUpdateId <= (lastSynchronizedUpdateId + 1) &&
+                        update.LastUpdateId >= (lastSynchronizedUpdateId + 1))
                     {
                         foreach(var price in update.Asks)
                         {
@@ -424,18 +431,18 @@ namespace GateIOVendor
                         }
                         // Recorded after both sides of the message are pushed, so the next
                         // buffered entry is tested against the end of this one.
-                        this.lastSynchronizedUpdateId = update.LastUpdateId;
+                        this.lastSynchronizedUpdateIds[alertSymbol.GateIOInstrumentId] = lastSynchronizedUpdateId = update.LastUpdateId;
                     }
                 }
 
                 // Drops every buffered message that is now fully covered by the applied range.
                 // This keeps restUpdates from growing while messages keep arriving in order.
-                this.restUpdates.RemoveAll(this.IsOutdatedUpdate);
+                restUpdates.RemoveAll(s => this.IsOutdatedUpdate(s, lastSynchronizedUpdateId));
                 // If the oldest message still waiting starts beyond the next expected id, a gap
                 // exists that no later message can fill. The whole book is then reloaded from a
                 // snapshot. For example, with the last id at 110 and the oldest buffered message
                 // at [115..120], a snapshot is requested.
-                if(this.restUpdates.Count > 0 && this.restUpdates.First().FirstUpdateId > this.lastSynchronizedUpdateId + 1)
+                if(restUpdates.Count > 0 && restUpdates.First().FirstUpdateId > lastSynchronizedUpdateId + 1)
                 {
                     this.RequestOrderBookSnapshot(alertSymbol);
                 }    
@@ -669,7 +676,7 @@ namespace GateIOVendor
             this.PushMessage(depthQuote);
             // Set only after the snapshot has been pushed. Depth messages up to this id are then
             // skipped as outdated, and the next one must cover Id + 1.
-            this.lastSynchronizedUpdateId = orderBookSnapshot.Id;
+            this.lastSynchronizedUpdateIds[instrument.GateIOInstrumentId] = orderBookSnapshot.Id;
         }
         private MessageAccount SelectAccount(GateIOBalance s)
         {
@@ -683,9 +690,9 @@ namespace GateIOVendor
         /// True when the message's range ends at or before the last applied id. For example, with
         /// lastSynchronizedUpdateId = 110, any message with LastUpdateId 110 or lower is removed.
         /// </summary>
-        private bool IsOutdatedUpdate(GateIORestUpdate s)
+        private bool IsOutdatedUpdate(GateIORestUpdate s, long lastSynchronizedUpdateId)
         {
-            return s.LastUpdateId < this.lastSynchronizedUpdateId + 1;
+            return s.LastUpdateId < lastSynchronizedUpdateId + 1;
         }
     }
 }
