@@ -970,6 +970,8 @@ namespace BinanceVendor.Vendors
 
             if (listenToken != null)
             {
+                listenTokensBySymbol[pair.Symbol] = listenToken;
+
                 this.Subscribe(new[]
                 {
                     new StreamMetadata
