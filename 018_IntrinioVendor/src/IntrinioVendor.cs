@@ -935,7 +935,7 @@ namespace IntrinioVendor
                 if (aggregationTick.HistoryType != HistoryType.Last)
                     return result;
 
-                int count = (int)(requestParameters.ToTime - requestParameters.FromTime).Ticks;
+                int count = (int)Math.Min((requestParameters.ToTime - requestParameters.FromTime).Ticks, int.MaxValue);
 
                 try
                 {
@@ -1064,7 +1064,7 @@ namespace IntrinioVendor
                         if (aggregationTick.HistoryType != HistoryType.Last)
                             return result;
 
-                        int count = (int)(requestParameters.ToTime - requestParameters.FromTime).Ticks;
+                        int count = (int)Math.Min((requestParameters.ToTime - requestParameters.FromTime).Ticks, int.MaxValue);
 
                         var response = _securityApi.GetSecurityTradesBySymbol(requestParameters.SymbolId, "timestamp", requestParameters.FromTime, null, requestParameters.ToTime, null, null, null, count, null, null);
                         result.AddRange(response.Trades!.Select(l => new HistoryItemLast()

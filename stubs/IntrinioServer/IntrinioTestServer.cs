@@ -1,7 +1,7 @@
 // Stands in for: the Intrinio data service (REST, JSON). A small server on 127.0.0.1 (free port) that holds
-// securities, indices (stock-market, economic, SIC), forex currencies and pairs, daily prices and realtime prices, and answers the GETs of the
+// securities, indices (stock-market, economic, SIC), forex currencies and pairs, daily prices, index values and realtime prices, and answers the GETs of the
 // SDK stand-in (stubs/IntrinioSDK) from them: searches filter by the query, prices are cut to the asked dates and
-// grouped into the asked frequency. Every request must carry a known api_key. What it does not hold answers 404.
+// grouped into the asked frequency. Every request must carry a known api_key. What it does not hold answers 404; a page_size that is not a positive number answers 400.
 using System.Collections.Concurrent;
 using System.Globalization;
 using ExchangeServers;
@@ -18,6 +18,7 @@ public sealed class IntrinioTestServer : LocalServer
     private readonly ConcurrentDictionary<string, List<StockPriceSummary>> dailyPrices = new(StringComparer.OrdinalIgnoreCase);
     private readonly ConcurrentDictionary<string, RealtimeStockPrice> realtimePrices = new(StringComparer.OrdinalIgnoreCase);
     private readonly ConcurrentDictionary<string, IndexDetails> stockMarketIndices = new(StringComparer.OrdinalIgnoreCase);
+    private readonly ConcurrentDictionary<string, List<HistoricalData>> indexValues = new(StringComparer.OrdinalIgnoreCase);
     private readonly ConcurrentDictionary<string, IndexDetails> economicIndices = new(StringComparer.OrdinalIgnoreCase);
     private readonly ConcurrentDictionary<string, IndexDetails> sicIndices = new(StringComparer.OrdinalIgnoreCase);
     private readonly ConcurrentDictionary<string, ForexCurrency> currencies = new(StringComparer.OrdinalIgnoreCase);
@@ -36,6 +37,13 @@ public sealed class IntrinioTestServer : LocalServer
     public void AddCurrency(ForexCurrency currency) => currencies[currency.Code] = currency;
     public void AddPair(ForexPair pair) => pairs[pair.Code] = pair;
 
+    public void AddIndexValue(string indexId, HistoricalData value)
+    {
+        var list = indexValues.GetOrAdd(indexId, _ => new List<HistoricalData>());
+        lock (list)
+            list.Add(value);
+    }
+
     public void AddDailyPrice(string securityId, StockPriceSummary price)
     {
         var list = dailyPrices.GetOrAdd(securityId, _ => new List<StockPriceSummary>());
@@ -50,7 +58,9 @@ public sealed class IntrinioTestServer : LocalServer
             return Error(401, "Unauthorized", "The API key is missing or not valid");
 
         var parts = request.Path.Trim('/').Split('/').Select(Uri.UnescapeDataString).ToArray();
-        int pageSize = query.TryGetValue("page_size", out var size) && int.TryParse(size, out var n) && n > 0 ? n : int.MaxValue;
+        int pageSize = query.TryGetValue("page_size", out var size) ? int.TryParse(size, out var n) && n > 0 ? n : 0 : int.MaxValue;
+        if (pageSize == 0)
+            return Error(400, "Bad Request", $"Page size {size} is not valid");
         string text = query.TryGetValue("query", out var q) ? q : string.Empty;
 
         switch (parts)
@@ -75,6 +85,8 @@ public sealed class IntrinioTestServer : LocalServer
                 return Ok(SearchIndices(sicIndices, text, pageSize));
             case ["indices", "stock_market", var id]:
                 return stockMarketIndices.TryGetValue(id, out var marketIndex) ? Ok(marketIndex) : NotFound($"No index {id}");
+            case ["indices", "stock_market", var id, "historical_data", _]:
+                return stockMarketIndices.ContainsKey(id) ? IndexValues(id, query, pageSize) : NotFound($"No index {id}");
             case ["indices", "economic", var id]:
                 return economicIndices.TryGetValue(id, out var economicIndex) ? Ok(economicIndex) : NotFound($"No index {id}");
             case ["indices", "sic", var id]:
@@ -128,6 +140,19 @@ public sealed class IntrinioTestServer : LocalServer
         });
 
         return Ok(new ApiResponseSecurityStockPrices { StockPrices = grouped.OrderByDescending(p => p.Date).Take(pageSize).ToList() });
+    }
+
+    /// <summary>Values of the index in [start_date, end_date], newest first, at most page_size.</summary>
+    private HttpResponseData IndexValues(string indexId, IReadOnlyDictionary<string, string> query, int pageSize)
+    {
+        DateTime? start = ParseDate(query, "start_date"), end = ParseDate(query, "end_date");
+        var list = indexValues.GetOrAdd(indexId, _ => new List<HistoricalData>());
+        lock (list)
+            return Ok(new ApiResponseIndexHistoricalData
+            {
+                HistoricalData = list.Where(v => v.Date.HasValue && (start == null || v.Date.Value.Date >= start) && (end == null || v.Date.Value.Date <= end))
+                    .OrderByDescending(v => v.Date).Take(pageSize).ToList()
+            });
     }
 
     private static ApiResponseIndicesSearch SearchIndices(ConcurrentDictionary<string, IndexDetails> indices, string text, int pageSize)

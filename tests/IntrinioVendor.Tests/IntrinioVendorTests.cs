@@ -121,6 +121,25 @@ public sealed class IntrinioVendorTests
         Assert.Equal(6000, bars[0].Volume);
     }
 
+    [Fact]
+    public void LoadsIndexTicksOfSeveralDays()
+    {
+        var start = new DateTime(2024, 2, 1, 0, 0, 0, DateTimeKind.Utc);
+        for (int day = 0; day < 5; day++)
+            fixture.Server.AddIndexValue("idx_ALP", new Intrinio.SDK.Model.HistoricalData { Date = start.AddDays(day), Value = 500 + day });
+        Core.Instance.SearchSymbols(new SearchSymbolsRequestParameters { ConnectionId = fixture.Connection.Id, FilterName = "alpha" });
+        var symbol = Core.Instance.GetSymbol(new GetSymbolRequestParameters { SymbolId = "idx_ALP" }, fixture.Connection.Id);
+
+        var ticks = symbol.GetHistory(new HistoryRequestParameters
+        {
+            Aggregation = new HistoryAggregationTick(HistoryType.Last),
+            FromTime = start,
+            ToTime = start.AddDays(4)
+        }).Cast<HistoryItemLast>().ToList();
+
+        Assert.Equal(new[] { 500.0, 501, 502, 503, 504 }, ticks.Select(t => t.Price).OrderBy(p => p).ToArray());
+    }
+
     private static List<HistoryItemBar> LoadDaily(Symbol symbol, DateTime from, DateTime to)
         => symbol.GetHistory(new HistoryRequestParameters
         {
