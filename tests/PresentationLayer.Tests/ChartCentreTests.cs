@@ -123,4 +123,15 @@ public class ChartCentreTests
 
         Assert.True(config.IsAllowed(7));
     }
+
+    // The TPO interval selector's items carry the period their label names (M10 is ten minutes, H4 four hours).
+    [Fact]
+    public void Tpo_interval_items_carry_the_period_of_their_label()
+    {
+        var settings = System.Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(typeof(TradingPlatform.PresentationLayer.Renderers.Chart.TPO.TPOChartSettings));
+        var items = (List<SelectItem>)settings.GetType()
+            .GetMethod("IntervalsCollection", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)!.Invoke(settings, null)!;
+
+        Assert.Equal(new object[] { Period.MIN5, new Period(BasePeriod.Minute, 10), Period.MIN30, Period.HOUR1, Period.HOUR4 }, items.Select(i => i.Value));
+    }
 }

@@ -156,11 +156,11 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
         {
             return new List<SelectItem>()
             {
-                new SelectItem(loc._("M5", default (string), "Options"), BasePeriod.Minute),
-                new SelectItem(loc._("M10", default (string), "Options"), BasePeriod.Hour),
-                new SelectItem(loc._("M30", default (string), "Options"), BasePeriod.Day),
-                new SelectItem(loc._("H1", default (string), "Options"), BasePeriod.Week),
-                new SelectItem(loc._("H4", default (string), "Options"), BasePeriod.Month)
+                new SelectItem(loc._("M5", default (string), "Options"), new Period(BasePeriod.Minute, 5)),
+                new SelectItem(loc._("M10", default (string), "Options"), new Period(BasePeriod.Minute, 10)),
+                new SelectItem(loc._("M30", default (string), "Options"), new Period(BasePeriod.Minute, 30)),
+                new SelectItem(loc._("H1", default (string), "Options"), new Period(BasePeriod.Hour, 1)),
+                new SelectItem(loc._("H4", default (string), "Options"), new Period(BasePeriod.Hour, 4))
             };
         }
 
