@@ -134,4 +134,15 @@ public class ChartCentreTests
 
         Assert.Equal(new object[] { Period.MIN5, new Period(BasePeriod.Minute, 10), Period.MIN30, Period.HOUR1, Period.HOUR4 }, items.Select(i => i.Value));
     }
+
+    // The TPO profile's row count is drawn at the side its alignment names.
+    [Fact]
+    public void Tpo_row_count_right_alignment_draws_at_the_far_side()
+    {
+        var settings = (TradingPlatform.PresentationLayer.Renderers.Chart.TPO.TPOChartSettings)System.Runtime.CompilerServices.RuntimeHelpers.GetUninitializedObject(typeof(TradingPlatform.PresentationLayer.Renderers.Chart.TPO.TPOChartSettings));
+
+        settings.ProfileRowTextAligment = NativeAlignment.Right;
+
+        Assert.Equal(System.Drawing.StringAlignment.Far, settings.profileRowStringFormat.Alignment);
+    }
 }

@@ -209,7 +209,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.TPO
                 this.profileRowAlignment = value;
                 this.profileRowStringFormat = new StringFormat()
                 {
-                    Alignment = this.profileRowAlignment == NativeAlignment.Center ? StringAlignment.Center : this.profileRowAlignment == NativeAlignment.Right ? StringAlignment.Near : StringAlignment.Far,
+                    Alignment = this.profileRowAlignment == NativeAlignment.Center ? StringAlignment.Center : this.profileRowAlignment == NativeAlignment.Left ? StringAlignment.Near : StringAlignment.Far,
                     LineAlignment = StringAlignment.Center,
                     Trimming = StringTrimming.EllipsisCharacter,
                     FormatFlags = StringFormatFlags.NoWrap
