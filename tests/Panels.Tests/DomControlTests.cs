@@ -330,6 +330,42 @@ public class DomControlTests
         Assert.True(SpinWait.SpinUntil(() => !Pending(), 20000));
     }
 
+    // An order shown with three take-profit levels and then updated to one keeps only that level on the ladder: the
+    // levels above it are taken off from the first one no longer carried.
+    [Fact]
+    public void Dom_control_drops_the_take_profit_levels_an_updated_order_no_longer_carries()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOML" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        vendor.SendBook(id, [(99.5, 3), (99, 7)], [(100, 2), (100.5, 4)]);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, null);
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+
+        var levels = new List<SlTpHolder> { SlTpHolder.CreateTP(101, PriceMeasurement.Absolute), SlTpHolder.CreateTP(101.5, PriceMeasurement.Absolute), SlTpHolder.CreateTP(102, PriceMeasurement.Absolute) };
+        Core.Instance.PlaceOrder(new PlaceOrderRequestParameters { Symbol = symbol, Account = account, Side = Side.Buy, OrderTypeId = OrderType.Limit, Price = 99, Quantity = 1, TimeInForce = TimeInForce.GTC, TakeProfitItems = levels });
+        var buy = Field<ScalperColumnRendererBase>(control, "bestBidRenderer");
+        var sellByPrice = Field<System.Collections.IDictionary>(Field<ScalperColumnRendererBase>(control, "bestAskRenderer"), "_visibleObjectsByPrice");
+        Assert.True(SpinWait.SpinUntil(() => sellByPrice.Contains(101d) && sellByPrice.Contains(101.5) && sellByPrice.Contains(102d), 60000));
+
+        var order = Core.Instance.Orders.Single(o => o.Symbol == symbol);
+        typeof(Vendor).GetMethod("PushMessage", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(vendor, [new MessageOpenOrder(id)
+        {
+            OrderId = order.Id, AccountId = DomControlTestVendor.ACCOUNT_ID, OrderTypeId = OrderType.Limit, Side = Side.Buy, TotalQuantity = 1, Price = 99,
+            TimeInForce = TimeInForce.GTC, Status = OrderStatus.Opened, LastUpdateTime = DateTime.UtcNow, TakeProfit = levels[0], TakeProfitItems = [levels[0]]
+        }]);
+        typeof(DOMControl).Assembly.GetType("TradingPlatform.PresentationLayer.Renderers.Scalper.TradingObjectsRendererBase")!.GetMethod("AddOrder", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(buy, [order]);
+
+        Assert.Equal((true, false, false), (sellByPrice.Contains(101d), sellByPrice.Contains(101.5), sellByPrice.Contains(102d)));
+    }
+
     // A position opened through the core stands in the DOM's buy column as the repository's position tool at its open
     // price (painted with its side's brushes); a right click on it opens the close screen with the position; with a
     // second position at that price the row is the position group, whose right click closes both through the core.

@@ -359,7 +359,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                         }
                         (OwnerRenderer ?? this).AddSlTp(order, visibleObject, stopLossPrice, true, i);
                     }
-                    RemoveOutdatedSlTp(order, visibleObject, true, order.StopLossItems.Length + 1);
+                    RemoveOutdatedSlTp(order, visibleObject, true, order.StopLossItems.Length);
                 }
                 else
                 {
@@ -386,7 +386,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Scalper
                         }
                         (OwnerRenderer ?? this).AddSlTp(order, visibleObject, takeProfitPrice, false, i);
                     }
-                    RemoveOutdatedSlTp(order, visibleObject, false, order.TakeProfitItems.Length + 1);
+                    RemoveOutdatedSlTp(order, visibleObject, false, order.TakeProfitItems.Length);
                 }
                 else
                 {
