@@ -187,6 +187,20 @@ public class TableTests
     }
 
     [Fact]
+    public void ATextFilterMenuRunsItsFilterOnceForEachChange()
+    {
+        var table = Open(("A", 1.0), ("B", 2.0), ("C", 3.0)).Table;
+        TableFilterMenu? menu = null;
+        table.TableFilterMenuReady += m => menu = m;
+
+        TableColumn.ShowFilterMenu(Point.Empty, table.columns[0]);
+
+        var textMenu = Assert.IsType<TableStringFilterMenu>(menu);
+        Assert.Equal(3, textMenu.Items.Count);
+        Assert.Equal((1, 1), (textMenu.ItemCheckedChanged.GetInvocationList().Length, textMenu.FilterStringChanged.GetInvocationList().Length));
+    }
+
+    [Fact]
     public void ARowAlertColoursTheRowsItMatches()
     {
         var table = Open(("A", 1.0), ("B", 2.0)).Table;

@@ -543,6 +543,8 @@ public class TableColumn : IDisposable, ICustomizable
 				list.Sort();
 				TableStringFilterMenu tableStringFilterMenu = new TableStringFilterMenu();
 				tableStringFilterMenu.Items = new List<TableStringFilterMenuItem>();
+				tableStringFilterMenu.ItemCheckedChanged += OnFilterItemCheckedChanged;
+				tableStringFilterMenu.FilterStringChanged += OnFilterStringChanged;
 				for (int i = 0; i < list.Count; i++)
 				{
 					string key = list[i];
@@ -565,11 +567,6 @@ public class TableColumn : IDisposable, ICustomizable
 					{
 						key = g.qf.냠();
 					}
-					// These handlers are attached once per list item to the same menu, so with n
-					// items each handler is subscribed n times and a single change fires it n
-					// times.
-					tableStringFilterMenu.ItemCheckedChanged += OnFilterItemCheckedChanged;
-					tableStringFilterMenu.FilterStringChanged += OnFilterStringChanged;
 					tableStringFilterMenu.Items.Add(new TableStringFilterMenuItem
 					{
 						Key = key,
