@@ -59,7 +59,7 @@ namespace 냣
             int quotesCount = (int)(Math.Round((bar.High - bar.Low) / minimalPriceStep) / this.quotesCountFactor) + 1;
 
             // calculate quotes sizes
-            double quotesSize = this.낿(bar.Volume / (quotesCount + 2));
+            double quotesSize = this.낿((double.IsNaN(bar.Volume) ? bar.Ticks : bar.Volume) / (quotesCount + 2));
 
             result.Add(new QuotesHolder
             {
