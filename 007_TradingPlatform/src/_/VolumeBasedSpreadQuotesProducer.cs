@@ -36,8 +36,7 @@ namespace 냣
                 return [];
             }
 
-            // Volume is used as is here, with no fallback to the tick count.
-            double quoteSize = this.낿(bar.Volume);
+            double quoteSize = this.낿(double.IsNaN(bar.Volume) ? bar.Ticks : bar.Volume);
 
             return
             [
