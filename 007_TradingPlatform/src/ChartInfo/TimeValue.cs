@@ -27,11 +27,14 @@ class TimeValue : ItemColumn, RangesWithHeaderItem
 
     protected override string GetFormattedValue(InfoWindowData args)
     {
-        // The value shown here is the bar index itself, not a formatted time.
+        // The value shown here is the bar's time in the chart's time zone.
         if (난.InfoWindowValues.낿(args.BarIndex, Series))
             return base.GetFormattedValue(args);
 
-        return args.BarIndex.ToString();
+        long time = 0L;
+        long time2 = 0L;
+        Series.GetTime(args.BarIndex, ref time, ref time2);
+        return TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.GetFormatedLongTime(TradingPlatform.BusinessLayer.Core.Instance.TimeUtils.ConvertFromUTCToTimeZone(new System.DateTime(time, System.DateTimeKind.Utc), chart.Model.CurrentTimeZone));
     }
 }
 
