@@ -145,4 +145,20 @@ public class ChartCentreTests
 
         Assert.Equal(System.Drawing.StringAlignment.Far, settings.profileRowStringFormat.Alignment);
     }
+
+    // The merged ticks of the DOM surface sum their volumes; rebuilding the merged list again leaves the raw ticks' volumes as they were.
+    [Fact]
+    public void Dom_surface_merged_twice_keeps_the_raw_ticks_volumes()
+    {
+        var history = new TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface.DomSurfaceHistoricalData(null);
+        var first = new TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface.DomSurfaceHistoryItem { TicksLeft = 1, VolumeAnalysisData = new VolumeAnalysisData { Total = new VolumeAnalysisItem { Volume = 2 } } };
+        var second = new TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface.DomSurfaceHistoryItem { TicksLeft = 2, VolumeAnalysisData = new VolumeAnalysisData { Total = new VolumeAnalysisItem { Volume = 3 } } };
+        typeof(HistoricalData).GetMethod("InsertRange", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)!.Invoke(history, [0, new IHistoryItem[] { first, second }]);
+
+        history.Aggregate(2, true);
+        history.Aggregate(2, true);
+
+        Assert.Equal(2, first.VolumeAnalysisData.Total.Volume);
+        Assert.Equal(5, history[0, SeekOriginHistory.Begin].VolumeAnalysisData.Total.Volume);
+    }
 }

@@ -290,7 +290,8 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
                 currentAggregatedItem.Aggressor = aggressor;
                 currentAggregatedItem.LastTickDirection = tickDirection;
-                currentAggregatedItem.VolumeAnalysisData = historyItem.VolumeAnalysisData;
+                currentAggregatedItem.VolumeAnalysisData = historyItem.VolumeAnalysisData == null ? null : new VolumeAnalysisData { TimeLeft = historyItem.VolumeAnalysisData.TimeLeft };
+                currentAggregatedItem.VolumeAnalysisData?.Combine(historyItem.VolumeAnalysisData);
 
                 if (forceAddResult)
                 {
@@ -336,12 +337,13 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart.DomSurface
 
             if (currentAggregatedItem.VolumeAnalysisData == null)
             {
-                currentAggregatedItem.VolumeAnalysisData = historyItem.VolumeAnalysisData;
+                currentAggregatedItem.VolumeAnalysisData = historyItem.VolumeAnalysisData == null ? null : new VolumeAnalysisData { TimeLeft = historyItem.VolumeAnalysisData.TimeLeft };
+                currentAggregatedItem.VolumeAnalysisData?.Combine(historyItem.VolumeAnalysisData);
             }
             else if (historyItem.VolumeAnalysisData != null)
             {
-                // Combine changes the first item's VolumeAnalysisData object, which is shared with
-                // that raw item because line 255 only copies the reference.
+                // The group holds its own copy of the figures, so combining leaves the raw
+                // items' VolumeAnalysisData as they were.
                 currentAggregatedItem.VolumeAnalysisData.Combine(historyItem.VolumeAnalysisData);
             }
 
