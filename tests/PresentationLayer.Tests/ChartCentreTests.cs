@@ -161,4 +161,24 @@ public class ChartCentreTests
         Assert.Equal(2, first.VolumeAnalysisData.Total.Volume);
         Assert.Equal(5, history[0, SeekOriginHistory.Begin].VolumeAnalysisData.Total.Volume);
     }
+
+    // A label drawn in the top-left corner of a chart window paints its text box there, offset by its distances.
+    [Fact]
+    public void Label_tool_is_drawn_in_its_corner()
+    {
+        TestApplication.Install();
+        if (TradingPlatform.PresentationLayer.Plugins.Resources.Fonts == null)
+            TradingPlatform.PresentationLayer.Plugins.Resources.Initialize();
+        var window = new ChartWindow(null, null) { Rectangle = new System.Drawing.Rectangle(0, 0, 200, 100) };
+        var label = new LabelDataCacheTool { CornerNum = 0, XDistance = 10, YDistance = 10, FontColor = System.Drawing.Color.Black };
+        var view = new LabelToolView(label);
+        using var bitmap = new System.Drawing.Bitmap(200, 100);
+        using var graphics = System.Drawing.Graphics.FromImage(bitmap);
+
+        view.Draw(graphics, window, null);
+
+        var painted = (from x in Enumerable.Range(0, 200) from y in Enumerable.Range(0, 100) where bitmap.GetPixel(x, y).A != 0 select (x, y)).ToList();
+        Assert.NotEmpty(painted);
+        Assert.All(painted, p => Assert.True(p.x >= 10 && p.y >= 10 && p.y < 40));
+    }
 }

@@ -38,34 +38,39 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
             // CornerNum 0 to 3 selects top-left, top-right, bottom-left or bottom-right, offset
             // inward by XDistance and YDistance; the right and bottom corners also subtract the
-            // text size.
+            // text size. The top corners sit below a top-docked info window.
+            int x = 0, y = 0;
             switch (labelDataCacheTool.CornerNum)
             {
                 case 0:
                 {
-                    int x = ww.ClientRectangle.Left + labelDataCacheTool.XDistance;
-                    int y = ww.ClientRectangle.Top + labelDataCacheTool.YDistance;
+                    x = ww.ClientRectangle.Left + labelDataCacheTool.XDistance;
+                    y = ww.ClientRectangle.Top + loadBarHeight + labelDataCacheTool.YDistance;
                 }
                 break;
                 case 1:
                 {
-                    int x = ww.ClientRectangle.Right - labelDataCacheTool.XDistance - (int)dimfonts.Width;
-                    int y = ww.ClientRectangle.Top + labelDataCacheTool.YDistance;
+                    x = ww.ClientRectangle.Right - labelDataCacheTool.XDistance - (int)dimfonts.Width;
+                    y = ww.ClientRectangle.Top + loadBarHeight + labelDataCacheTool.YDistance;
                 }
                 break;
                 case 2:
                 {
-                    int x = ww.ClientRectangle.Left + labelDataCacheTool.XDistance;
-                    int y = ww.ClientRectangle.Bottom - (int)dimfonts.Height - labelDataCacheTool.YDistance;
+                    x = ww.ClientRectangle.Left + labelDataCacheTool.XDistance;
+                    y = ww.ClientRectangle.Bottom - (int)dimfonts.Height - labelDataCacheTool.YDistance;
                 }
                 break;
                 case 3:
                 {
-                    int x = ww.ClientRectangle.Right - labelDataCacheTool.XDistance - (int)dimfonts.Width;
-                    int y = ww.ClientRectangle.Bottom - (int)dimfonts.Height - labelDataCacheTool.YDistance;
+                    x = ww.ClientRectangle.Right - labelDataCacheTool.XDistance - (int)dimfonts.Width;
+                    y = ww.ClientRectangle.Bottom - (int)dimfonts.Height - labelDataCacheTool.YDistance;
                 }
                 break;
             }
+
+            this.UpdateTextSize(gr);
+            this.SetTextAreas(x, y);
+            this.DrawTextArea(gr, this.TextArea, this.SelectedArea);
         }
     }
 }
