@@ -181,4 +181,26 @@ public class ChartCentreTests
         Assert.NotEmpty(painted);
         Assert.All(painted, p => Assert.True(p.x >= 10 && p.y >= 10 && p.y < 40));
     }
+
+    /// <summary>A window's points converter that maps each screen coordinate to the same data value.</summary>
+    public class SamePointsConverter : System.Reflection.DispatchProxy
+    {
+        protected override object? Invoke(System.Reflection.MethodInfo? targetMethod, object?[]? args) => args![0];
+    }
+
+    // A trend line dragged vertical (both ends on one X pixel) leaves the channel's third point where it was, not NaN.
+    [Fact]
+    public void Price_channel_with_a_vertical_trend_line_keeps_its_channel_point()
+    {
+        TestApplication.Install();
+        if (TradingPlatform.PresentationLayer.Plugins.Resources.Fonts == null)
+            TradingPlatform.PresentationLayer.Plugins.Resources.Initialize();
+        var window = new ChartWindow(null, null) { PointsConverter = System.Reflection.DispatchProxy.Create<IPointsConverter, SamePointsConverter>() };
+        var view = new PriceChannelToolView(new PriceChannelDataCacheTool()) { screenPoints = [[50, 10], [50, 60], [80, 30]] };
+
+        var point = (double[])typeof(PriceChannelToolView).GetMethod("UpdateScreenPoints2", System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.NonPublic)!
+            .Invoke(view, [window, -1, true, false, null])!;
+
+        Assert.Equal(new[] { 80.0, 30.0 }, point);
+    }
 }

@@ -201,11 +201,12 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 			double xChanel = screenPoints[2][0];
 			double yChanel = screenPoints[2][1];
 
-			if (needUpdateAll)
+			if (needUpdateAll && dX != 0)
 			{
 				// k and b are the Y-intercepts of the trend line and the channel line, and their
 				// difference is the constant vertical channel width. Example: intercepts 20 and 50
-				// give an offset of 30.
+				// give an offset of 30. A vertical trend line has no intercepts, so the third point
+				// then stays where it is.
 				var k = p1.Y - (t / dX) * p1.X;
 				var b = p3.Y - (t / dX) * p3.X;
 
@@ -225,7 +226,7 @@ namespace TradingPlatform.PresentationLayer.Renderers.Chart
 
 				// A zero offset is read as "not yet computed", so a channel of exactly zero width
 				// is recomputed from the current points.
-				if (channelOffset == 0)
+				if (channelOffset == 0 && dX != 0)
 				{
 					var k = p1.Y - (t / dX) * p1.X;
 					var b = p3.Y - (t / dX) * p3.X;
