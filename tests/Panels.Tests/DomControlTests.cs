@@ -749,6 +749,36 @@ public class DomControlTests
         Assert.Equal((true, 0), (Count(99, c => c.R) > 0, Count(99, c => c.G)));
     }
 
+    // In the P/L column's percent mode a row shows the position's return at that price: a long position of 2 lots opened
+    // at 99.5 makes 1 / 99.5 = 1.005% at 100.5, whatever its quantity.
+    [Fact]
+    public void Dom_control_pnl_column_in_percent_mode_shows_the_return_on_the_open_price()
+    {
+        var vendor = (DomControlTestVendor)connection.Value.Vendor;
+        string id = "DOMP" + Guid.NewGuid().ToString("N")[..6];
+        vendor.SendSymbol(id, 99.5, 100);
+        var symbol = connection.Value.BusinessObjects.GetSymbol(id);
+        var account = connection.Value.BusinessObjects.Accounts.Single();
+        vendor.SendPosition(id, "P" + id, Side.Buy, 2, 99.5);
+        Assert.True(SpinWait.SpinUntil(() => Core.Instance.Positions.Any(p => p.Symbol == symbol), 60000));
+        Headless.InstallApplication();
+        InstallFonts();
+        using var control = new DOMControl(DispatchProxy.Create<INativeWindow, DomSurfaceChartTests.SizedHeadless>(), new OrderParameters { Symbol = symbol, Account = account }, new FormattedValueProvider());
+        control.Initialize();
+        control.Populate();
+        control.Symbol = symbol;
+        control.Account = account;
+        control.ShowProfitLoss = true;
+        var column = Field<ScalperColumnRendererBase>(control, "profitLossRenderer");
+        var settings = column.Settings;
+        settings.OfType<SettingItemSelectorLocalized>().Single(i => i.Name == "{LocalStrings.DisplayModeSetting}").Value = 1; // percent
+        column.Settings = settings;
+
+        object[] args = [100.5, 0.5, 1, null, null];
+        Assert.True((bool)column.GetType().GetMethod("TryGetCellValue", BindingFlags.NonPublic | BindingFlags.Instance)!.Invoke(column, args)!);
+        Assert.Equal(1.005, (double)args[3], 3);
+    }
+
     // The DOM's recent last-trade size column is Plugins/Scalper/Columns' RecentLastTradeSizeColumn: after the price
     // traded up, the last price's row is filled with the column's buy colour (set in its settings) and no other row is.
     [Fact]

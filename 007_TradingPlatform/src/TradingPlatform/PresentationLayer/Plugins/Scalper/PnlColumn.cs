@@ -458,9 +458,9 @@ namespace TradingPlatform.PresentationLayer.Plugins.Scalper
                     break;
 
                 case PnlDisplayMode.Percent:
-                    // This divides an amount by a price, not by the position cost, so the number
-                    // depends on units. A zero open price gives infinity.
-                    value = CalculatePnl(price, CurrentPosition.Quantity, tickSize) * 100d / openPrice;
+                    // The price move from the open price, favorable moves positive for either
+                    // side, as a percent of the open price. A zero open price gives infinity.
+                    value = (CurrentPosition.Side == Side.Buy ? 1 : -1) * (price - openPrice) * 100d / openPrice;
                     text = value.Format(2, false);
                     if (showUnits)
                         text = text + LocalStrings.PercentSuffix();
